@@ -1,0 +1,7 @@
+namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
+{
+    public interface IBaseQueryRequestOptions : IBaseRequestOptions
+    {
+        IObservableCollectionBase PreviewItems { get; }
+    }
+}

@@ -1,0 +1,92 @@
+using Elnerex.RemoteData;
+using System;
+using System.Collections.Generic;
+
+namespace Elnerex.Wildcat.RestClient.RemoteData
+{
+    /// <summary>
+    /// JSON property names and type ids that are shared across remote data sources.
+    /// </summary>
+    public static class RemoteDataConstants
+    {
+        public const string AllowedValues = "allowedValues";
+        public const string Comments = "comments";
+        public const string DueDate = "dueDate";
+        public const string Group = "group";
+        public const string Html = "html";
+        public const string Hyperlinks = "links";
+        public const string Icons = "icons";
+        public const string Id = "id";
+        public const string MultipleValues = "multipleValues";
+        public const string Name = "name";
+        public const string Notes = "notesHtml";
+        public const string Priority = "priority";
+        public const string Progress = "progress";
+        public const string Properties = "properties";
+        public const string ReadOnly = "readOnly";
+        public const string Relationships = "relationships";
+        public const string Resources = "resources";
+        public const string StartDate = "startDate";
+        public const string Subtopics = "subtopics";
+        public const string Tags = "tags";
+        public const string Text = "text";
+        public const string Type = "type";
+        public const string Values = "values";
+
+        public const string TypeBooleanId = "boolean";
+        public const string TypeDateId = "date";
+        public const string TypeDateTimeId = "datetime";
+        public const string TypeIntegerId = "integer";
+        public const string TypeNumberId = "number";
+        public const string TypePercentageId = "percentage";
+        public const string TypeStringId = "string";
+        public const string TypeMultiLineTextId = "multiLineText";
+
+        public const string FieldId = "fieldId";
+        public const string Filter = "filter";
+        public const string Mappings = "mappings";
+        public const string Options = "options";
+        public const string TopicField = "topicField";
+
+        public const string Author = "author";
+        public const string CountPropertyId = "resultCount";
+        public const string Created = "created";
+        public const string Email = "email";
+        public const string Url = "url";
+
+        /// <summary>
+        /// The maximum length in characters of a user-entered connection or query name.
+        /// </summary>
+        public const int MaxConnectionNameLength = 80;
+        public const int MaxQueryNameLength = 80;
+
+        /// <summary>
+        /// Each topic field maps to the object member that carries it. All Property slots share
+        /// "properties". A field with no entry has no member, and the indexer throws for it.
+        /// </summary>
+        public static IReadOnlyDictionary<TopicField, string> c_topicFieldToObjectFieldName = new Dictionary<TopicField, string>
+        {
+            { Elnerex.RemoteData.TopicField.TopicText, Text },
+            { Elnerex.RemoteData.TopicField.Tags, Tags },
+            { Elnerex.RemoteData.TopicField.Icons, Icons },
+            { Elnerex.RemoteData.TopicField.Hyperlink, Hyperlinks },
+            // Properties
+            { Elnerex.RemoteData.TopicField.Property, Properties },
+            { Elnerex.RemoteData.TopicField.Property01, Properties },
+            { Elnerex.RemoteData.TopicField.Property02, Properties },
+            { Elnerex.RemoteData.TopicField.Property03, Properties },
+            { Elnerex.RemoteData.TopicField.Property04, Properties },
+            { Elnerex.RemoteData.TopicField.Property05, Properties },
+            { Elnerex.RemoteData.TopicField.Property06, Properties },
+            { Elnerex.RemoteData.TopicField.Property07, Properties },
+            { Elnerex.RemoteData.TopicField.Property09, Properties },
+            { Elnerex.RemoteData.TopicField.Priority, Priority },
+            { Elnerex.RemoteData.TopicField.Progress, Progress },
+            { Elnerex.RemoteData.TopicField.StartDate, StartDate },
+            { Elnerex.RemoteData.TopicField.DueDate, DueDate },
+            { Elnerex.RemoteData.TopicField.Resources, Resources },
+            { Elnerex.RemoteData.TopicField.Text, Notes },
+            { Elnerex.RemoteData.TopicField.Comments, Comments },
+        };
+    }
+}

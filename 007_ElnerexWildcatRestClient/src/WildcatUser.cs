@@ -1,0 +1,68 @@
+using System.Runtime.Serialization;
+
+namespace Elnerex.Wildcat.RestClient
+{
+    // This object represents a Wildcat User object.
+    [DataContract]
+    public class WildcatUser
+    {
+        #region Public Constructor
+
+        /// <summary>
+        /// Parameterless constructor so the data contract serializer and callers can create an
+        /// empty user.
+        /// </summary>
+        public WildcatUser()
+        {
+        }
+
+        #endregion // Public Constructor
+
+        #region Internal Constructor
+
+        // Creates a WildcatUser object from a json user object.
+        internal WildcatUser(IWildcatUserData userData)
+        {
+            // Copies every field once; later changes to userData are not reflected here.
+            UserRefId = userData.UserRefId;
+            EmailAddress = userData.EmailAddress;
+            DisplayName = userData.DisplayName;
+            FirstName = userData.FirstName;
+            LastName = userData.LastName;
+            UserStatus = userData.UserStatus;
+        }
+
+        #endregion // Internal Constructor
+
+        #region Public Properties
+
+        // The user’s display name - derived from users first name, last name, and email address.
+        [DataMember]
+        public string DisplayName { get; set; }
+
+        // Email address of the user.
+        [DataMember]
+        public string EmailAddress { get; set; }
+
+        // Id of the user.
+        [DataMember]
+        public string UserRefId { get; set; }
+
+        /// <summary>
+        /// The attribute placement before the comment still applies it to FirstName.
+        /// </summary>
+        [DataMember]
+        // Users first name.
+        public string FirstName { get; set; }
+
+        // Users last name.
+        [DataMember]
+        public string LastName { get; set; }
+
+        // The users status.  Possible value “ACTIVE”, “INACTIVE”, and “DELETED”
+        [DataMember]
+        public string UserStatus { get; set; }
+
+        #endregion // Public Properties
+    }
+}

@@ -1,0 +1,26 @@
+namespace Elnerex.AddInLibrary.Data
+{
+    /// <summary>
+    /// Member order fixes the underlying values 0 to 15; reordering changes their meaning. Names
+    /// give the order of parentheses or sign, symbol, number and spaces.
+    /// </summary>
+    public enum NegativeCurrencyRepresentation
+    {
+        ParenthesisSymbolNumber,
+        SignSymbolNumber,
+        SymbolSignNumber,
+        SymbolNumberSign,
+        ParenthesisNumberSymbol,
+        SignNumberSymbol,
+        NumberSignSymbol,
+        NumberSymbolSign,
+        SignNumberSpaceSymbol,
+        SignSymbolSpaceNumber,
+        NumberSpaceSymbolSign,
+        SymbolSpaceNumberSign,
+        SymbolSpaceSignNumber,
+        NumberSignSpaceSymbol,
+        ParenthesisSymbolSpaceNumber,
+        ParenthesisNumberSpaceSymbol
+    }
+}
