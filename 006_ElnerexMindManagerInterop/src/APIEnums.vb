@@ -1,10 +1,4 @@
 
-''' <summary>
-''' TypeIdentifier lets the runtime treat this enum as the same type as the host's own, matched
-''' by this GUID and full name. Both strings must stay exactly as written, or the host's values
-''' will no longer convert to it.
-''' </summary>
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmMapMarkerGroupType")> _
 Public Enum MmMapMarkerGroupType
     
     ''' <summary>
@@ -32,7 +26,6 @@ Public Enum MmMapMarkerGroupType
     mmMapMarkerGroupTypeSingleTextLabel = 10
 End Enum
 
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmNegativeCurrencyRepresentation")> _
 Public Enum MmNegativeCurrencyRepresentation
     
     mmNegativeCurrencyParenthesisSymbolNumber = 1
@@ -81,7 +74,6 @@ Public Enum MmNegativeCurrencyRepresentation
     MM_NEGATIVE_CURRENCY_REPRESENTATION_UPPER_ENUM = 16
 End Enum
 
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmPositiveCurrencyRepresentation")> _
 Public Enum MmPositiveCurrencyRepresentation
     
     mmPositiveCurrencySymbolNumber = 1
@@ -101,7 +93,6 @@ Public Enum MmPositiveCurrencyRepresentation
     MM_POSITIVE_CURRENCY_REPRESENTATION_UPPER_ENUM = 4
 End Enum
 
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmPublishViewMode")> _
 Public Enum MmPublishViewMode
     
     MmPublishViewModeNone = 0
@@ -125,7 +116,6 @@ Public Enum MmPublishViewMode
     MM_PUBLISH_VIEW_MODE_UPPER_ENUM = 5
 End Enum
 
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmRange")> _
 Public Enum MmRange
     
     mmRangeAll = 1
@@ -149,7 +139,6 @@ Public Enum MmRange
     MM_RANGE_UPPER_ENUM = 6
 End Enum
 
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmRibbonTab")> _
 Public Enum MmRibbonTab
     
     mmRibbonTabHome = 1
@@ -191,7 +180,6 @@ Public Enum MmRibbonTab
     MM_RIBBON_TAB_UPPER_ENUM = 15
 End Enum
 
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmStockIcon")> _
 Public Enum MmStockIcon
     
     ''' <summary>
@@ -348,7 +336,6 @@ Public Enum MmStockIcon
     MM_STOCK_ICON_UPPER_ENUM = 71
 End Enum
 
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmTaskPriority")> _
 Public Enum MmTaskPriority
     
     ''' <summary>
@@ -384,7 +371,6 @@ Public Enum MmTaskPriority
     MM_TASK_PRIORITY_UPPER_ENUM = 9
 End Enum
 
-<System.Runtime.InteropServices.TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmViewMode")> _
 Public Enum MmViewMode
     
     ''' <summary>

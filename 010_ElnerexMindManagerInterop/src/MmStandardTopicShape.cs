@@ -4,7 +4,6 @@ using System.Runtime.InteropServices;
 namespace Elnerex.MindManager.Interop
 {
     // Specifies available topic shapes.
-    [TypeIdentifier("1E1D4AF9-6640-49C1-A33B-8CE8B47C9785", "Elnerex.MindManager.Interop.MmStandardTopicShape")]
     public enum MmStandardTopicShape
     {
         // No standard shape and no image.
