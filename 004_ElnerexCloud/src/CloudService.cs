@@ -166,13 +166,23 @@ namespace Elnerex.Cloud
         /// <summary>
         /// On 401 renews the identity token once and, only if renewal returned 200, sends one fresh
         /// request with the new header. A request message cannot be sent twice, hence the second
-        /// CreateRequest. The same content object is reused for the retry, so it must still be
-        /// readable after the first send. The caller owns and must dispose the returned response.
+        /// CreateRequest. The retry sends a copy of the content taken before the first send, as
+        /// .NET Framework's HttpClient disposes the content once sent. The caller owns and must
+        /// dispose the returned response.
         /// </summary>
         internal async Task<HttpResponseMessage> SendAsync(
             string endPoint, HttpMethod httpMethod, HttpContent content = null, CancellationToken cancelationToken = default(CancellationToken))
         {
             HttpResponseMessage response;
+            HttpContent retryContent = null;
+            if (content != null)
+            {
+                retryContent = new ByteArrayContent(await content.ReadAsByteArrayAsync());
+                foreach (var header in content.Headers)
+                {
+                    retryContent.Headers.TryAddWithoutValidation(header.Key, header.Value);
+                }
+            }
             // Send request
             using (var request = CreateRequest(endPoint, httpMethod, content))
             {
@@ -183,7 +193,7 @@ namespace Elnerex.Cloud
                     HttpStatusCode updateIdTokenResult = await UpdateIdTokenAsync(cancelationToken);
                     if (updateIdTokenResult == HttpStatusCode.OK)
                     {
-                        using (var secondRequest = CreateRequest(endPoint, httpMethod, content))
+                        using (var secondRequest = CreateRequest(endPoint, httpMethod, retryContent))
                         {
                             response = await m_httpClient.SendAsync(secondRequest, cancelationToken);
                         }
