@@ -5,7 +5,6 @@ using System.Collections.Generic;
 using System.Windows.Forms;
 using Elnerex;
 using Elnerex.MindManager;
-using Elnerex.MindManager.ApplicationFramework;
 using Elnerex.MindManager.Interop;
 
 

@@ -1,7 +1,6 @@
 using System;
 using System.Web;
 using MMSharePointConnector.MMHelpers;
-using MMSharePointConnector.SharePointHelpers;
 using Elnerex;
 using Elnerex.MindManager;
 using Elnerex.MindManager.Interop;

@@ -1,24 +1,13 @@
 using Elnerex;
-using Elnerex.AppServices;
-using Elnerex.Core;
 using Elnerex.MindManager.Interop;
-using Elnerex.MindManager.UserDataModel.Contracts;
 using Elnerex.RemoteData;
-using MMAddInUI.Tasks.Data;
 using MMSharePointConnector.Commands;
 using MMSharePointConnector.Data;
 using MMSharePointConnector.Properties;
-using MMSharePointConnector.SQM;
-using MMSharePointConnector.SyncOperations;
-using MMSharePointConnector.SyncOperations.Context.Evaluator;
-using MMSharePointConnector.SyncOperations.Context.Origin;
 using O365Comm.Columns;
 using O365Comm.Connectors;
-using O365Comm.Connectors.Replication;
 using O365Comm.REST;
 using O365Comm.Utilities;
-using O365OA;
-using O365OA.Utilities;
 using System;
 using System.CodeDom.Compiler;
 using System.Collections.Generic;
@@ -28,7 +17,6 @@ using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Web;
-using O365Comm.Wss;
 
 namespace MMSharePointConnector
 {

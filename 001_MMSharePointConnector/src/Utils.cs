@@ -8,7 +8,6 @@ using System.Windows.Forms;
 using System.Runtime.InteropServices;
 using System.Text;
 using System.Text.RegularExpressions;
-using Mm8Browser.Properties;
 using Elnerex.MindManager;
 
 using MMSP = MMSharePointConnector.Properties ;

@@ -105,6 +105,11 @@ namespace Elnerex.Wildcat.RestClient
 
 		private bool _suspendAllRequests;
 
+		internal bool SendingSuspended
+		{
+			get { return _suspendAllRequests; }
+		}
+
 		/// <summary>
 		/// Sends the next batch of requests
 		/// </summary>

@@ -17,6 +17,16 @@ namespace Elnerex.Wildcat.RestClient
             UserType = userData.UserType;
         }
 
+        // Creates a WildcatAccountUser object from a JSON account user object of the service.
+        internal WildcatAccountUser(Newtonsoft.Json.Linq.JObject jObject)
+            : base(jObject)
+        {
+            InvitationStatus = (string)jObject["invitationStatus"];
+            AccountRole = (string)jObject["accountRole"];
+            AccountUserStatus = (string)jObject["accountUserStatus"];
+            UserType = (string)jObject["userType"];
+        }
+
         #endregion // Internal Constructor
 
         #region Public Properties

@@ -1,4 +1,5 @@
 using System.Runtime.Serialization;
+using Newtonsoft.Json.Linq;
 
 namespace Elnerex.Wildcat.RestClient
 {
@@ -18,6 +19,12 @@ namespace Elnerex.Wildcat.RestClient
             FileCount = folderData.FileCount;
             SubFolderCount = folderData.SubFolderCount;
         } 
+
+        internal WildcatFolder(JObject jObject) : base(jObject)
+        {
+            FileCount = (int?)jObject["fileCount"] ?? 0;
+            SubFolderCount = (int?)jObject["subFolderCount"] ?? 0;
+        }
         #endregion
 
         #region Public properties

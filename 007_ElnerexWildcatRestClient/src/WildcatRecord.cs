@@ -2,6 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Runtime.Serialization;
+using Elnerex.Wildcat.RestClient.Extensions;
+using Newtonsoft.Json.Linq;
 
 namespace Elnerex.Wildcat.RestClient
 {
@@ -121,6 +123,26 @@ namespace Elnerex.Wildcat.RestClient
             Permissions = jsonData.Permissions.AsReadOnly();
             Veto = jsonData.Veto.AsReadOnly();
             SoftDeleted = jsonData.SoftDeleted;
+        }
+
+        /// <summary>
+        /// Builds the record from a JSON item of the service; the dates are epoch milliseconds and
+        /// must be present.
+        /// </summary>
+        internal WildcatRecord(JObject jObject)
+        {
+            Id = (string)jObject["id"];
+            ParentId = (string)jObject["parentId"];
+            AccountRefId = (string)jObject["accountRefId"];
+            Path = (string)jObject["parentPath"];
+            Name = (string)jObject["name"];
+            CreatedBy = (string)jObject["createdBy"];
+            ModifiedBy = (string)jObject["modifiedBy"];
+            CreatedDate = jObject["createdDate"].ToDateTime();
+            ModifiedDate = jObject["modifiedDate"].ToDateTime();
+            Permissions = jObject.JTokensToList<string>("permissions").AsReadOnly();
+            Veto = jObject.JTokensToList<string>("veto").AsReadOnly();
+            SoftDeleted = (bool?)jObject["softDeleted"] ?? false;
         }
         #endregion
 

@@ -1,4 +1,5 @@
 using System.Runtime.Serialization;
+using Newtonsoft.Json.Linq;
 
 namespace Elnerex.Wildcat.RestClient
 {
@@ -30,6 +31,17 @@ namespace Elnerex.Wildcat.RestClient
             FirstName = userData.FirstName;
             LastName = userData.LastName;
             UserStatus = userData.UserStatus;
+        }
+
+        // Creates a WildcatUser object from a JSON user object of the service.
+        internal WildcatUser(JObject jObject)
+        {
+            UserRefId = (string)jObject["userRefId"];
+            EmailAddress = (string)jObject["emailAddress"];
+            DisplayName = (string)jObject["displayName"];
+            FirstName = (string)jObject["firstName"];
+            LastName = (string)jObject["lastName"];
+            UserStatus = (string)jObject["userStatus"];
         }
 
         #endregion // Internal Constructor

@@ -36,7 +36,7 @@ namespace MindManagerViewer
         public void AbortThreadIfSleeping(ViewerThreads threadEnum)
         {
             Thread thread = GetThread(threadEnum);
-            if (thread != null && thread.ThreadState == ThreadState.WaitSleepJoin)
+            if (thread != null && StateOf(thread) == ThreadState.WaitSleepJoin)
                 thread.Abort();
         }
 
@@ -50,7 +50,7 @@ namespace MindManagerViewer
         {
             Thread thread = GetThread(threadEnum);
             if (thread != null)
-                if (thread.ThreadState == ThreadState.Running || thread.ThreadState == ThreadState.WaitSleepJoin)
+                if (StateOf(thread) == ThreadState.Running || StateOf(thread) == ThreadState.WaitSleepJoin)
                     thread.Abort();
 
             thread = InitializeThread(threadEnum, target);
@@ -70,7 +70,7 @@ namespace MindManagerViewer
         {
             Thread thread = GetThread(threadEnum);
             if (thread != null)
-                if (thread.ThreadState == ThreadState.Running || thread.ThreadState == ThreadState.WaitSleepJoin)
+                if (StateOf(thread) == ThreadState.Running || StateOf(thread) == ThreadState.WaitSleepJoin)
                     thread.Join();
 
             thread = InitializeThread(threadEnum, target);
@@ -86,8 +86,16 @@ namespace MindManagerViewer
         {
             Thread thread = GetThread(threadEnum);
             if (thread != null)
-                if (thread.ThreadState == ThreadState.Running)
+                if (StateOf(thread) == ThreadState.Running)
                     thread.Join();
+        }
+
+        /// <summary>
+        /// The thread's state without the Background flag, which every worker here carries.
+        /// </summary>
+        private static ThreadState StateOf(Thread thread)
+        {
+            return thread.ThreadState & ~ThreadState.Background;
         }
 
         /// <summary>
@@ -178,7 +186,7 @@ namespace MindManagerViewer
         /// </summary>
         private void AbortThread(Thread thread, String threadName)
         {
-            if (thread != null && thread.ThreadState == ThreadState.Running)
+            if (thread != null && StateOf(thread) == ThreadState.Running)
             {
                 thread.Abort();
                 Log.Logger.Info(string.Format("{0} aborted.", threadName));

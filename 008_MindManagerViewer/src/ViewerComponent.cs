@@ -1382,7 +1382,8 @@ namespace MindManagerViewer
 
         private bool UndoCatched(HookEventArgs hookArgs, KeyBoardInfo keyBoardInfo)
         {
-            if (keyBoardInfo.vkCode == 88)
+            // 90 is the virtual-key code for Z.
+            if (keyBoardInfo.vkCode == 90)
             {
                 if (ViewerForm.IsComboSelected())
                 {
@@ -1511,7 +1512,7 @@ namespace MindManagerViewer
             // These paths are static and shared. The pane icon and the temp folder that Dispose
             // deletes both depend on them.
             AllForms.IMAGESFOLDER = Path.Combine(@_appHelper.Application.GetPath(Elnerex.MindManager.Interop.MmDirectory.mmDirectoryLocal), "Sys");
-            AllForms.TEMPFOLDER = Path.Combine(@_appHelper.Application.GetPath(Elnerex.MindManager.Interop.MmDirectory.mmDirectoryLocal), @"Temp\Viewer" + "");
+            AllForms.TEMPFOLDER = Path.Combine(@_appHelper.Application.GetPath(Elnerex.MindManager.Interop.MmDirectory.mmDirectoryLocal), "Temp", "Viewer");
             AllForms.TEMPFOLDERPOLLING = Path.Combine(AllForms.TEMPFOLDER, "Polling");
             AllForms.TEMPFOLDERNEWSAVES = Path.Combine(AllForms.TEMPFOLDER, "NewSaves");
             AllForms.ICON_BROWSER_PATH = Path.Combine(AllForms.TEMPFOLDER, "TP_Browser.png");
@@ -1692,7 +1693,7 @@ namespace MindManagerViewer
                 }
                 if (_selectedTopic != null)
                 {
-                    Utility.Release(this._activeDocument);
+                    Utility.Release(this._selectedTopic);
                 }
                 // The activated document is kept as the active document, so pSource is not
                 // released here as it is in the other handlers.
@@ -1907,7 +1908,7 @@ namespace MindManagerViewer
             // topic goes under the central topic.
             if (_selectedTopic != null)
             {
-                Utility.Release(_activeDocument);
+                Utility.Release(_selectedTopic);
             }
             _selectedTopic = _appHelper.GetSelectedTopic();
             // Nothing is added to a read-only document or when there is no active document.

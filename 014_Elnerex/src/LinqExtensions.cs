@@ -3,13 +3,13 @@ using System.Collections.Generic;
 using System.Linq;
 namespace Elnerex
 {
-    static class LinqExtensions
+    public static class LinqExtensions
     {
         /// <summary>
         /// Returns the zero-based position of the first item matching the predicate, or -1 when
         /// none matches or the sequence is empty; enumeration stops at the first match.
         /// </summary>
-        internal static int FindIndex<TItem>(this IEnumerable<TItem> items, Predicate<TItem> predicate)
+        public static int FindIndex<TItem>(this IEnumerable<TItem> items, Predicate<TItem> predicate)
         {
             int res = 0;
             int found = -1;
@@ -24,7 +24,7 @@ namespace Elnerex
             }
             return found;
         }
-        internal static int GetSequenceHashCode<TItem>(this IEnumerable<TItem> items)
+        public static int GetSequenceHashCode<TItem>(this IEnumerable<TItem> items)
         {
             // A null sequence hashes to 0 rather than throwing.
             if (items == null)
@@ -45,7 +45,7 @@ namespace Elnerex
         /// Lazy: the action runs only as the result is enumerated, once per item per enumeration,
         /// and before that item is yielded.
         /// </summary>
-        internal static IEnumerable<Item> ForEachIterable<Item>(this IEnumerable<Item> items, Action<Item> action)
+        public static IEnumerable<Item> ForEachIterable<Item>(this IEnumerable<Item> items, Action<Item> action)
         {
             foreach (Item item in items)
             {
@@ -57,7 +57,7 @@ namespace Elnerex
         /// Lazy take-while: yields items until the predicate first returns false; that item is not
         /// yielded.
         /// </summary>
-        internal static IEnumerable<Item> ForEachIterable<Item>(this IEnumerable<Item> items, Predicate<Item> function)
+        public static IEnumerable<Item> ForEachIterable<Item>(this IEnumerable<Item> items, Predicate<Item> function)
         {
             foreach (Item item in items)
             {
@@ -68,14 +68,14 @@ namespace Elnerex
                 yield return item;
             }
         }
-        internal static void ForEach<Item>(this IEnumerable<Item> items, Action<Item> action)
+        public static void ForEach<Item>(this IEnumerable<Item> items, Action<Item> action)
         {
             foreach (Item item in items)
             {
                 action(item);
             }
         }
-        internal static void ForEach<Item>(this IEnumerable<Item> items, Action<Item, int> action)
+        public static void ForEach<Item>(this IEnumerable<Item> items, Action<Item, int> action)
         {
             int index = 0;
             foreach (Item item in items)
@@ -86,7 +86,7 @@ namespace Elnerex
         /// <summary>
         /// Stops at the first false and returns false; an empty sequence returns true.
         /// </summary>
-        internal static bool ForEach<Item>(this IEnumerable<Item> items, Predicate<Item> function)
+        public static bool ForEach<Item>(this IEnumerable<Item> items, Predicate<Item> function)
         {
             bool res = true;
             foreach (Item item in items)
@@ -102,7 +102,7 @@ namespace Elnerex
         /// <summary>
         /// Same as the predicate overload, but also passes the zero-based index of each item.
         /// </summary>
-        internal static bool ForEach<Item>(this IEnumerable<Item> items, Func<Item, int, bool> function)
+        public static bool ForEach<Item>(this IEnumerable<Item> items, Func<Item, int, bool> function)
         {
             bool res = true;
             int index = 0;

@@ -6,9 +6,9 @@ namespace Elnerex
     /// Runs init immediately on construction and cleanup on the first Dispose only; later Dispose
     /// calls do nothing. Either action may be null.
     /// </summary>
-    sealed class RAIIGuard : IDisposable
+    public sealed class RAIIGuard : IDisposable
     {
-        internal RAIIGuard(Action init, Action cleanup)
+        public RAIIGuard(Action init, Action cleanup)
         {
             // Cleanup is stored before init runs, but if init throws, the constructor fails and
             // Dispose is never reached, so cleanup does not run.
@@ -51,15 +51,15 @@ namespace Elnerex
     /// Unlike the non-generic guard, init must not be null, and each Dispose call invokes cleanup
     /// again with the current Resource.
     /// </summary>
-    sealed class RAIIGuard<T> : IDisposable
+    public sealed class RAIIGuard<T> : IDisposable
     {
-        internal RAIIGuard(Func<T> init, Action<T> cleanup)
+        public RAIIGuard(Func<T> init, Action<T> cleanup)
         {
             Cleanup = cleanup;
             Resource = init();
         }
 
-        internal T Resource { get; set; }
+        public T Resource { get; set; }
 
         private Action<T> Cleanup { get; set; }
 

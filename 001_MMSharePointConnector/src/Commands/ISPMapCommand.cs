@@ -1,7 +1,6 @@
 using System;
 using System.Windows.Forms;
 
-using MindManager.IPC;
 using Elnerex.MindManager.Interop;
 using MMSharePointConnector.Data; 
 

@@ -3,7 +3,6 @@ using MMSharePointConnector.Data;
 using O365 = O365Comm.Connectors;
 using System;
 using System.Linq;
-using Elnerex.MindManager.Utilities;
 
 namespace MMSharePointConnector.Commands
 {

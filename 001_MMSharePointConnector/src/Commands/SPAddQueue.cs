@@ -1,6 +1,5 @@
 using Elnerex.MindManager.Interop;
 using MMSharePointConnector.Data;
-using MMSharePointConnector.Mapping;
 using MMSharePointConnector.MMHelpers;
 using MMSharePointConnector.Properties;
 using System;

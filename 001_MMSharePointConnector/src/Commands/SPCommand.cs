@@ -5,21 +5,14 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using O365Comm.Connectors;
-using MMSharePointConnector.Authentication;
-using MMSharePointConnector.Configuration;
-using MMSharePointConnector.CredentialStorage;
 using MMSharePointConnector.Data;
 using MMSharePointConnector.ErrorsAndReporting;
 using MMSharePointConnector.MMHelpers;
 using MMSharePointConnector.Properties;
-using MMSharePointConnector.SharePointAPI;
 using BaseConnector = O365Comm.Connectors.BaseConnector;
 
 namespace MMSharePointConnector.Commands
 {
-    public delegate void ExecutionStartedEventHandler(SPCommand command);
-    public delegate void ExecutionFinishedEventHandler(SPCommand command);
-
     public abstract class SPCommand : ISPCommand, IDisposable
     {
         private const int c_waitTaskTimeMs = 1000;

@@ -7,8 +7,8 @@ using System.Threading.Tasks;
 using System.Collections.Generic;
 using Elnerex;
 using Elnerex.MindManager.Interop;
+using Task = System.Threading.Tasks.Task;
 using MMSharePointConnector.Utilities;
-using MMSharePointConnector.Views;
 
 namespace MMSharePointConnector.Commands
 {

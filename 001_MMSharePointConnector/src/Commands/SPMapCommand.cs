@@ -1,5 +1,4 @@
 using Elnerex.MindManager.Interop;
-using Elnerex.MindManager.Interop.SlickAddins;
 using MMSharePointConnector.MMHelpers;
 
 namespace MMSharePointConnector.Commands

@@ -1,6 +1,5 @@
 using Elnerex;
 using Elnerex.MindManager.Interop;
-using Elnerex.MindTask.Utilities;
 using MMSharePointConnector.Data;
 using MMSharePointConnector.MMHelpers;
 using O365Comm.Connectors;

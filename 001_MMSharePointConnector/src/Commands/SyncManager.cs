@@ -1,8 +1,6 @@
 using Elnerex;
 using Elnerex.MindManager.Interop;
-using MMHelpers;
 using MMSharePointConnector.MMHelpers;
-using MMUtils;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;

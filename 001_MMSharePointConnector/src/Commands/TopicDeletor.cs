@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using MM = Elnerex.MindManager.Interop;
 using O365Comm.Connectors;
-using MMSharePointConnector.ApplicationUtilities;
 using System.Threading.Tasks;
 using MMSharePointConnector.Data;
 using MMSharePointConnector.Properties;

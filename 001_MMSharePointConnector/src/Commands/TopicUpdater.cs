@@ -5,7 +5,6 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using MMSharePointConnector.Data;
-using TwssTasks;
 using O365 = O365Comm.Connectors;
 using Elnerex;
 using System.IO;

@@ -2,10 +2,8 @@ using System;
 using System.Collections.Generic;
 using O365Comm.Utilities;
 using MMSharePointConnector;
-using MMSharePointConnector.BackgroundInit.Publish;
-using MMSharePointConnector.Connector.Dynamic;
 using O365Comm.Connectors;
-using O365Comm.Connectors.List;
+using static O365Comm.Connectors.List;
 
 namespace MMSharePointConnector.Data
 {

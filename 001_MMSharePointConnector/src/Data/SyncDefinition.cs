@@ -9,15 +9,11 @@ using Newtonsoft.Json;
 using O365Comm.Connectors;
 
 using MindManagerMap = Elnerex.MindManager.Interop.Map;
-using MMSharePointConnector.Data.Converters;
 using MMSharePointConnector.MMHelpers;
 using MMSharePointConnector.SiteConnections;
-using O365Comm.Connectors.List;
-using Workloads.Exceptions;
-using Workloads.Web;
+using static O365Comm.Connectors.List;
 using Newtonsoft.Json.Converters;
 using System.Xml.Serialization;
-using O365Comm.Connectors.Helpers;
 using System.Xml;
 using System.Text;
 using Elnerex.IO.Utilities;

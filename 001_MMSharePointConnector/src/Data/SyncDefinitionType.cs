@@ -1,5 +1,3 @@
-using MMSharePointConnector.AddinPersistence.SummaryDataStructures;
-using Elnerex.Framework;
 using MMSharePointConnector.Utilities;
 using O365Comm.Connectors;
 

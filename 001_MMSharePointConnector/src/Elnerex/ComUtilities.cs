@@ -6,10 +6,6 @@ using Elnerex.MindManager.Interop;
 using MMSharePointConnector.Data;
 using O365Comm.Connectors;
 using Newtonsoft.Json;
-using MMSharePointConnector.AddinPersistence.SummaryDataStructures;
-using MMAddIn.Misc;
-using MMSharePointConnector.AddinUI.Dialogs;
-using MMSharePointConnector.Data.Filters;
 using System.Windows;
 using Microsoft.Win32;
 

@@ -1,7 +1,6 @@
 using Elnerex;
 using Elnerex.MindManager.Interop;
 using MMSharePointConnector.Data;
-using MMSharePointConnector.ObjectTypes;
 using O365Comm.Connectors;
 using System.Collections.Generic;
 using List = O365Comm.Connectors.List;

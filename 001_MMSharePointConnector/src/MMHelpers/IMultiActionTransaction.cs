@@ -1,4 +1,3 @@
-using MindManager.IPC;
 using Elnerex.MindManager.Interop;
 
 namespace MMSharePointConnector.MMHelpers

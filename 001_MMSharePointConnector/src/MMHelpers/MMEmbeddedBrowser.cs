@@ -1,6 +1,5 @@
 using Elnerex;
 using Elnerex.MindManager.Interop;
-using Mm8Browser;
 using System;
 using System.Collections.Generic;
 using System.Drawing;

@@ -10,7 +10,6 @@ using MMSharePointConnector.SiteConnections;
 using System.IO;
 using MMSharePointConnector.Properties;
 using System.Collections.Generic;
-using O365Comm.MmWebServices;
 using static MMSharePointConnector.CommandErrors;
 using Grouping;
 

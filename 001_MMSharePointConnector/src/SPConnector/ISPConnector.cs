@@ -1,5 +1,4 @@
 using MMSharePointConnector.Data;
-using MMSharePointConnector.Data.Filters;
 using MMSharePointConnector.SiteConnections;
 using O365Comm.Connectors;
 using System.Collections;

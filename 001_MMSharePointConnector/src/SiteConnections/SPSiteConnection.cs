@@ -10,8 +10,9 @@ using MMSharePointConnector.Commands;
 using MMSharePointConnector.Properties;
 using Elnerex;
 using Elnerex.MindManager.Interop;
+using Task = System.Threading.Tasks.Task;
 using O365Comm.Connectors;
-using SPUtils = MMSharePointConnector.Commands.SPUtils;
+using SPUtils = MMSharePointConnector.SPUtils;
 
 namespace MMSharePointConnector.SiteConnections
 {

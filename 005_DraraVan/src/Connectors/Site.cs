@@ -281,6 +281,7 @@ namespace DraraVan.Connectors
                 {
                     internalTestConnection(op);
                 }
+                return (Logger.ExitingMethod(true));
             }
 
             if (BaseConnector.GetCookieContainer(mUri) != null)
@@ -1478,9 +1479,15 @@ namespace DraraVan.Connectors
         {
             try
             {
-                // The lookup result is written to the console only. mMembers stays as cleared by
-                // GetMembers.
-                Console.WriteLine(e.Result.OuterXml);
+                // Each <User Email Login DisplayName SiteUser/> that names a login becomes a member.
+                foreach (XmlNode u in e.Result)
+                {
+                    Member m = new Member(mActivityReporter, this, u);
+                    if (m.Success)
+                    {
+                        mMembers.Add(m);
+                    }
+                }
             }
             catch (Exception ex)
             {

@@ -12,6 +12,8 @@ namespace DraraVan.Utilities
     private static string sFilenameLogger = "doDraraVan.log";
     private static string sFilename = null;
     private static object _syncLock = new object();
+    // the system's own separator, so that the folders are made on every system
+    private static readonly string sSeparator = Path.DirectorySeparatorChar.ToString();
 
     /// <summary>
     /// Builds the log path one folder at a time, creating each missing level, and ends with the
@@ -20,21 +22,21 @@ namespace DraraVan.Utilities
     private static void ensureFilename()
     {
       sFilename = Environment.GetFolderPath(SpecialFolder.LocalApplicationData);
-      if (!sFilename.EndsWith(@"\"))
-        sFilename += @"\";
-      sFilename += @"Elnerex\";
+      if (!sFilename.EndsWith(sSeparator))
+        sFilename += sSeparator;
+      sFilename += @"Elnerex" + sSeparator;
       if (!Directory.Exists(sFilename))
         Directory.CreateDirectory(sFilename);
-      sFilename += @"DalnoRix" + @"\";
+      sFilename += @"DalnoRix" + sSeparator;
       if (!Directory.Exists(sFilename))
         Directory.CreateDirectory(sFilename);
-      sFilename += @"18\";
+      sFilename += @"18" + sSeparator;
       if (!Directory.Exists(sFilename))
         Directory.CreateDirectory(sFilename);
-      sFilename += @"DalnoRix Explorer for SharePoint" + @"\";
+      sFilename += @"DalnoRix Explorer for SharePoint" + sSeparator;
       if (!Directory.Exists(sFilename))
         Directory.CreateDirectory(sFilename);
-      sFilename += @"logs" + @"\";
+      sFilename += @"logs" + sSeparator;
       if (!Directory.Exists(sFilename))
         Directory.CreateDirectory(sFilename);
       sFilename += @"DraraVan.log";

@@ -40,26 +40,17 @@ namespace Elnerex.Wildcat.RestClient.Wildcat
 
         protected override HttpContent CreateContent()
         {
+            // The JSON serializer escapes backslashes and quotes itself.
             return HttpContentUtilities.CreateJsonContent(new
             {
-                userId = ConvertSpecialCharacters(_userId),
-                password = ConvertSpecialCharacters(_password)
+                userId = _userId,
+                password = _password
             });
         }
 
         internal override object ConvertResults(JObject jObject)
         {
             return new WildcatConnectResponseData(jObject);
-        }
-
-        /// <summary>
-        /// Doubles each backslash and then escapes each double quote, so a\"b becomes a\\\"b.
-        /// Backslashes go first, otherwise the backslashes added for quotes would be doubled as
-        /// well.
-        /// </summary>
-        private static string ConvertSpecialCharacters(string inputString)
-        {
-            return inputString.Replace("\\", "\\\\").Replace("\"", "\\\"");
         }
     }
 

@@ -16,9 +16,8 @@ namespace Elnerex.Wildcat.RestClient.Wildcat
             : base(callbacks)
         {
             _fileId = fileId;
-            // Escapes backslashes and quotes in the same order as the connect request. A null
-            // description throws here, when the request is created.
-            _description = description.Replace("\\", "\\\\").Replace("\"", "\\\"");
+            // Sent as given: the JSON serializer escapes backslashes and quotes itself.
+            _description = description;
         }
 
         internal override string Url
@@ -57,8 +56,7 @@ namespace Elnerex.Wildcat.RestClient.Wildcat
         {
             _fileId = fileId;
             _versionId = versionId;
-            // Uses the same escaping as above, and a null description likewise throws here.
-            _description = description.Replace("\\", "\\\\").Replace("\"", "\\\"");
+            _description = description;
         }
 
         internal override string Url

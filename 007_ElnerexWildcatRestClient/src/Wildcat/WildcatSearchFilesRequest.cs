@@ -1,3 +1,4 @@
+using System;
 using System.Net.Http;
 using Elnerex.Wildcat.RestClient.Extensions;
 using Elnerex.Wildcat.RestClient.Framework;
@@ -19,15 +20,16 @@ namespace Elnerex.Wildcat.RestClient.Wildcat
         }
 
         /// <summary>
-        /// Account and query are sent as query-string items, so the builder must encode them.
+        /// Account and query are sent as query-string items; the builder joins them as they are, so
+        /// they are encoded here.
         /// </summary>
         internal override string Url
         {
             get
             {
                 var url = new UrlQueryBuilder(_basePath);
-                url.AppendQueryItem("accountRefId", _accountRefId);
-                url.AppendQueryItem("query", _query);
+                url.AppendQueryItem("accountRefId", Uri.EscapeDataString(_accountRefId));
+                url.AppendQueryItem("query", Uri.EscapeDataString(_query));
                 return url.Url;
             }
         }

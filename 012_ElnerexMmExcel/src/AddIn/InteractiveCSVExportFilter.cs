@@ -3,7 +3,7 @@ using System;
 using Elnerex.MindManager.Interop;
 using Elnerex.MmExcel.Core;
 using Elnerex.MmExcel.Core.Commands;
-using Elnerex.MmExcel.Excel;
+using Elnerex.IO.Grid;
 using Elnerex.MmExcel.Properties;
 using Elnerex.MmExcel.UI;
 
@@ -11,7 +11,7 @@ namespace Elnerex.MmExcel.AddIn
 {
     class InteractiveCSVExportFilter: InteractiveBase
     {
-        private const ExportFormat c_format = ExportFormat.CSV;
+        private const WriteFormat c_format = WriteFormat.CSV;
         ExportFilter m_exportFilter;
 
         // *****************************************************
@@ -48,7 +48,7 @@ namespace Elnerex.MmExcel.AddIn
                     Logger = AddIn.Logger,
                     TempCollection = AddIn.TempCollection
                 })
-                using (IGridWriter writer = WriterFactory.BuildWriter(ExportFormat.CSV, filePath, AddIn.Logger))
+                using (IGridWriter writer = WriterFactory.BuildWriter(WriteFormat.CSV, filePath, AddIn.Logger))
                 {
                     GridExportCommand cmd =
                         new GridExportCommand(mapController, writer, settings, false)

@@ -3,7 +3,7 @@ using System;
 using Elnerex.MindManager.Interop;
 using Elnerex.MmExcel.Core;
 using Elnerex.MmExcel.Core.Commands;
-using Elnerex.MmExcel.Excel;
+using Elnerex.IO.Grid;
 using Elnerex.MmExcel.Properties;
 using Elnerex.MmExcel.UI;
 
@@ -11,7 +11,7 @@ namespace Elnerex.MmExcel.AddIn
 {
     class InteractiveExcelExportFilter : InteractiveBase
     {
-        private const ExportFormat c_format = ExportFormat.Excel;
+        private const WriteFormat c_format = WriteFormat.Excel;
         ExportFilter m_exportFilter;
 
         // *****************************************************
@@ -50,7 +50,7 @@ namespace Elnerex.MmExcel.AddIn
                     TempCollection = AddIn.TempCollection
                 })
                 using (IGridWriter writer = 
-                    WriterFactory.BuildWriter(ExportFormat.Excel, filePath, AddIn.Logger))
+                    WriterFactory.BuildWriter(WriteFormat.Excel, filePath, AddIn.Logger))
                 {
                     GridExportCommand cmd = 
                         new GridExportCommand(mapController, writer, settings, false)

@@ -3,7 +3,6 @@ using System.Threading.Tasks;
 using System.Windows.Input;
 using Elnerex.UI.WPF;
 using Elnerex.UI.WPF.ViewModels;
-using Elnerex.MindManager.Interop.MmAddIn;
 using MMSharePointConnector.Commands;
 
 namespace MMSharePointConnector.UI_Components.View_Models

@@ -1,7 +1,4 @@
-using MMSharePointConnector.AddinUI.Helpers;
-using MMSharePointConnector.Data.Filters;
 using O365Comm.Columns;
-using O365Comm.Utilities.LookupProviders;
 using System.Runtime.Serialization;
 
 namespace MMSharePointConnector.UI_Components.View_Models

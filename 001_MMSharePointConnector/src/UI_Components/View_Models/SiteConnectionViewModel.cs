@@ -13,7 +13,6 @@ namespace MMSharePointConnector.UI_Components.View_Models
     using System.Threading.Tasks;
     using MMSharePointConnector.Properties;
     using MMSharePointConnector.SiteConnections;
-    using O365Comm.Services;
     using Elnerex;
     using System.Windows.Forms;
     using MMSharePointConnector.SPConnector;

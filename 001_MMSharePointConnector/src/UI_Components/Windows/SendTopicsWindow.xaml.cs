@@ -15,7 +15,7 @@ using Elnerex.UI.WPF.ViewModels;
 
 using O365Comm.Utilities;
 using MMSharePointConnector.Properties;
-using O365Comm.Connectors.List;
+using static O365Comm.Connectors.List;
 using MMSharePointConnector.UI_Components.Controls;
 
 namespace MMSharePointConnector.UI_Components.Windows

@@ -119,8 +119,8 @@ namespace Elnerex.UI.WPF.Commands
                 // raii guard to let IsExecuting be reset in any case
 
                 using (var g = new RAIIGuard(
-                    action_init: () => { m_executeCount++; },
-                    action_release: () => { m_executeCount--; }))
+                    () => { m_executeCount++; },
+                    () => { m_executeCount--; }))
                 {
                     m_execute(parameter);
                 }

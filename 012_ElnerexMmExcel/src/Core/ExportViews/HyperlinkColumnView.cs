@@ -6,8 +6,7 @@ using Elnerex.AddInLibrary;
 using Elnerex.AddInLibrary.Data;
 using Elnerex.AddInLibrary.Extensions;
 using Elnerex.IO.Grid;
-using Grid = Elnerex.IO.Grid.Grid;
-using Elnerex.IO.Utils;
+using Elnerex.IO.Utilities;
 
 namespace Elnerex.MmExcel.Core.ExportViews
 {

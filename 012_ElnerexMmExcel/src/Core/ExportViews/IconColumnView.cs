@@ -5,7 +5,6 @@ using System.Linq;
 using Elnerex.AddInLibrary;
 using Elnerex.AddInLibrary.Data;
 using Elnerex.IO.Grid;
-using Grid = Elnerex.IO.Grid.Grid;
 
 namespace Elnerex.MmExcel.Core.ExportViews
 {

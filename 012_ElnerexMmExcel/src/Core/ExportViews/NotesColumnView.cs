@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.Linq;
 using Elnerex.AddInLibrary;
 using Elnerex.IO.Grid;
-using Grid = Elnerex.IO.Grid.Grid;
 
 namespace Elnerex.MmExcel.Core.ExportViews
 {

@@ -1,9 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using Elnerex.AddInLibrary;
 using Elnerex.AddInLibrary.Data;
 using Elnerex.IO.Grid;
-using Grid = Elnerex.IO.Grid.Grid;
 
 namespace Elnerex.MmExcel.Core.ExportViews
 {

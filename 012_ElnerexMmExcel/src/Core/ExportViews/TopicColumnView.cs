@@ -2,6 +2,7 @@ using System.Linq;
 
 using Elnerex.AddInLibrary;
 using Elnerex.AddInLibrary.Data;
+using Elnerex.AddInLibrary.Extensions;
 using Elnerex.IO.Grid;
 
 using Elnerex.MmExcel.Properties;

@@ -2,6 +2,7 @@ using Elnerex.AddInLibrary.Data;
 using Elnerex.MindManager.Interop;
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 namespace Elnerex.AddInLibrary.Controllers
 {
@@ -9,7 +10,7 @@ namespace Elnerex.AddInLibrary.Controllers
     /// Owns the COM marker group and releases it on Dispose; Group and Markers read the live object
     /// on each access, so use them only before disposing.
     /// </summary>
-    class GroupReader : IGroupReader, IDisposable
+    class GroupReader : IGroupReader, IGroupWriter, IDisposable
     {
         MapMarkerGroup m_group;
         internal GroupReader(MapMarkerGroup group)
@@ -27,6 +28,23 @@ namespace Elnerex.AddInLibrary.Controllers
         #endregion
         public MarkersGroup Group { get { return GetGroup(); } }
         public IEnumerable<Marker> Markers { get { return GetMarkers(); } }
+
+        /// <summary>
+        /// Adds a marker of a custom icon made from the image (the same image gives the same icon).
+        /// </summary>
+        public IconMarker AddIconMarker(Stream image, string name)
+        {
+            var icon = MindManager.Interop.Icon.Custom(CustomIcon.Signature(image), name ?? string.Empty);
+            MapMarker marker = m_group.AddIconMarker(icon, name ?? string.Empty);
+            try
+            {
+                return CreateMarker(marker) as IconMarker;
+            }
+            finally
+            {
+                ComUtilities.Release(marker);
+            }
+        }
 
         protected virtual void Dispose(bool disposing)
         {

@@ -8,7 +8,9 @@ namespace Elnerex.AddInLibrary.Data
         Left = 0,
         Center = 1,
         Right = 2,
-        Justify = 3
+        Justify = 3,
+        // The grid writer's (Elnerex.IO) name for the same alignment.
+        Justified = Justify
     }
 
     public enum VerticalTextAlignment
@@ -16,6 +18,9 @@ namespace Elnerex.AddInLibrary.Data
         Top = 0,
         Center = 1,
         Bottom = 2,
-        Justify = 3
+        Justify = 3,
+        // The grid writer's (Elnerex.IO) names for the same alignments.
+        Middle = Center,
+        Justified = Justify
     }
 }

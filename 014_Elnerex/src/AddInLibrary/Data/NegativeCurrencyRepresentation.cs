@@ -21,6 +21,24 @@ namespace Elnerex.AddInLibrary.Data
         SymbolSpaceSignNumber,
         NumberSignSpaceSymbol,
         ParenthesisSymbolSpaceNumber,
-        ParenthesisNumberSpaceSymbol
+        ParenthesisNumberSpaceSymbol,
+
+        // The same layouts under the names the spreadsheet number-format code uses.
+        SymbolBeforeValueInBrackets = ParenthesisSymbolNumber,
+        MinusBeforeSymbolBeforeValue = SignSymbolNumber,
+        SymbolBeforeValueWithMinusAfterValue = SymbolSignNumber,
+        SymbolBeforeValueWithMinus = SymbolNumberSign,
+        MinusBeforeValueInBracketsAfterValue = ParenthesisNumberSymbol,
+        MinusBeforeValueWithSymbolAfterValue = SignNumberSymbol,
+        MinusBeforeSymbolAfterValue = NumberSignSymbol,
+        SymbolAfterValueWithMinus = NumberSymbolSign,
+        MinusBeforeValueWithSymbolWithSpaceAfter = SignNumberSpaceSymbol,
+        MinusBeforeSymbolWithSpaceAfterValue = SignSymbolSpaceNumber,
+        SymbolAfterwardWithSpaceAndMinus = NumberSpaceSymbolSign,
+        SymbolAfterValueWithSpaceAndMinus = SymbolSpaceNumberSign,
+        SymbolAndMinusAfterValueWithSpace = SymbolSpaceSignNumber,
+        MinusBeforeSymbolWithSpaceBeforeValue = NumberSignSpaceSymbol,
+        SymbolBeforeValueInBracketsWithSpaceAfter = ParenthesisSymbolSpaceNumber,
+        SymbolBeforeValueInBracketsWithSpaceBefore = ParenthesisNumberSpaceSymbol
     }
 }

@@ -8,6 +8,12 @@ namespace Elnerex.AddInLibrary.Data
         SymbolNumber,
         NumberSymbol,
         SymbolSpaceNumber,
-        NumberSpaceSymbol
+        NumberSpaceSymbol,
+
+        // The same layouts under the names the spreadsheet number-format code uses.
+        SymbolBeforeValue = SymbolNumber,
+        SymbolAfterValue = NumberSymbol,
+        SymbolBeforeValueWithSpace = SymbolSpaceNumber,
+        SymbolAfterValueWithSpace = NumberSpaceSymbol
     }
 }
