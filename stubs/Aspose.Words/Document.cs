@@ -20,7 +20,7 @@ namespace Aspose.Words
         public Encoding Encoding { get; set; }
     }
 
-    public class Document
+    public partial class Document
     {
         /// <summary>
         /// Loads the document; HTML (LoadFormat.Html, or Auto on HTML content) is read here.

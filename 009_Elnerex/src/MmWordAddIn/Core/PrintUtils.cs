@@ -35,9 +35,9 @@ namespace Elnerex.MmWordAddIn.Core
             {
                 if (options.MeasurementUnits == MeasurementUnits.Metric)
                 {
-                    return new PaperSize {RawKind = (int) PaperKind.Letter};
+                    return new PaperSize {RawKind = (int) PaperKind.A4};
                 }
-                return new PaperSize {RawKind = (int) PaperKind.A4};
+                return new PaperSize {RawKind = (int) PaperKind.Letter};
             }
             return new PaperSize
                        {
