@@ -1,4 +1,5 @@
 using System.Reflection;
+using System.Runtime.CompilerServices;
 
 [assembly: AssemblyTitle("MM Excel CSV impex")]
 [assembly: AssemblyCompany("Northwind Software")]
@@ -8,3 +9,5 @@ using System.Reflection;
 [assembly: AssemblyVersion("22.2.300.0")]
 [assembly: AssemblyFileVersion("22.2.300.0")]
 [assembly: AssemblyInformationalVersion("22.2.300.0")]
+
+[assembly: InternalsVisibleTo("ElnerexMmExcel.Tests")]

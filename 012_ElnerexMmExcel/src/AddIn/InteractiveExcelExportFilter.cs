@@ -1,8 +1,10 @@
 using System;
 
 using Elnerex.MindManager.Interop;
+using Application = Elnerex.MindManager.Interop.Application;
 using Elnerex.MmExcel.Core;
 using Elnerex.MmExcel.Core.Commands;
+using Elnerex.AddInLibrary.Controllers;
 using Elnerex.IO.Grid;
 using Elnerex.MmExcel.Properties;
 using Elnerex.MmExcel.UI;
@@ -13,6 +15,20 @@ namespace Elnerex.MmExcel.AddIn
     {
         private const WriteFormat c_format = WriteFormat.Excel;
         ExportFilter m_exportFilter;
+
+        internal InteractiveExcelExportFilter(Application application)
+            : base(application)
+        {
+            m_exportFilter = new ExportFilter(application, c_format);
+            m_exportFilter.Export += OnExport;
+        }
+
+        public override void Dispose()
+        {
+            m_exportFilter.Export -= OnExport;
+            m_exportFilter.Dispose();
+            base.Dispose();
+        }
 
         // *****************************************************
         // Private Methods

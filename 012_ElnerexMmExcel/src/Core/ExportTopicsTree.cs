@@ -48,6 +48,22 @@ namespace Elnerex.MmExcel.Core
             return tree;
         }
 
+        /// <summary>
+        /// The given topics, each with its subtopics and callouts.
+        /// </summary>
+        internal static ExportTopicsTree BuildFromTopics(IEnumerable<ITopicReader> topics, ExportSettings settings)
+        {
+            var tree = new ExportTopicsTree();
+            foreach (var topic in topics)
+            {
+                using (topic)
+                {
+                    tree.Roots.Add(BuildNode(topic, null, settings));
+                }
+            }
+            return tree;
+        }
+
         private static IEnumerable<Node> Flatten(Node node)
         {
             return new[] { node }.Concat(node.SubNodes.SelectMany(Flatten));

@@ -117,10 +117,10 @@ namespace Elnerex.MmExcel.Core
         public class NoteColumn : DataColumn
         {
             /// <summary>
-            /// Always NotesText. It is written out but never read back.
+            /// Always PlainText. It is written out but never read back.
             /// </summary>
             [JsonConverter(typeof(StringEnumConverter))]
-            public NoteContentType ContentType { get { return NoteContentType.NotesText; } }
+            public NoteContentType ContentType { get { return NoteContentType.PlainText; } }
 
             [JsonConverter(typeof(StringEnumConverter))]
             public override ImportColumnType Type { get { return ImportColumnType.Note; } }

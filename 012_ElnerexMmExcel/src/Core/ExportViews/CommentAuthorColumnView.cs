@@ -50,7 +50,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     if(comment != null)
                     {
                         var author = comment.Author;
-                        isSuccess = m_writer.SetCellTextValue(row.Key, commentColumnIndex, author, true);
+                        isSuccess = m_writer.SetCellTextValue(row.Key, commentColumnIndex, author);
                         // Stops at the first failed write, so later rows stay unwritten and false
                         // is returned.
                         if(!isSuccess) { break; }

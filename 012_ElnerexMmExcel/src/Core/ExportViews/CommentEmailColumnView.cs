@@ -40,7 +40,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                 var comment = topic?.Data.Comments.ElementAtOrDefault(commentId);
                 if (comment != null)
                 {
-                    isSuccess = m_writer.SetCellTextValue(row.Key, commentColumnIndex, comment.Email, true);
+                    isSuccess = m_writer.SetCellTextValue(row.Key, commentColumnIndex, comment.Email);
                     if (!isSuccess) { break; }
                 }
             }

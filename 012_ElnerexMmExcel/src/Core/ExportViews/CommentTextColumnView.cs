@@ -49,7 +49,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     {
                         var commentText = comment.Text;
                         // Wrapping is applied only after the text write succeeds.
-                        isSuccess = m_writer.SetCellTextValue(row.Key, commentColumnIndex, commentText, true) && m_writer.SetCellTextWrapped(row.Key, commentColumnIndex, true);
+                        isSuccess = m_writer.SetCellTextValue(row.Key, commentColumnIndex, commentText) && m_writer.SetCellTextWrapped(row.Key, commentColumnIndex, true);
                         if(!isSuccess) { break; }
                     }
                 }

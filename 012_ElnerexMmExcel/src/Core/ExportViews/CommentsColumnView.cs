@@ -42,7 +42,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                         var commentsText = FormatPlainComments(topic.Data.Comments);
                         // The wrap flag is set only if the text write succeeded, because &&
                         // short-circuits.
-                        isSuccess = m_writer.SetCellTextValue(mapping.Key, commentColIndex, commentsText, true) && m_writer.SetCellTextWrapped(mapping.Key, commentColIndex, true);
+                        isSuccess = m_writer.SetCellTextValue(mapping.Key, commentColIndex, commentsText) && m_writer.SetCellTextWrapped(mapping.Key, commentColIndex, true);
                         if(!isSuccess) { break; }
                     }
                 }

@@ -73,14 +73,14 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     // Start and due dates share one view class and differ only by the DateType
                     // passed in; duration and effort below are split the same way.
                     res = new TaskDateColumnView(column, reader, writer, settings,
-                        column.Type == ExportColumnType.TaskStartDate ? TaskDateColumnView.DateType.Start : TaskDateColumnView.DateType.Due);
+                        column.Type == ExportColumnType.TaskStartDate ? TaskDateColumnView.DateType.StartDate : TaskDateColumnView.DateType.DueDate);
                     break;
                 case ExportColumnType.TaskDuration:
                 case ExportColumnType.TaskEffort:
                     res = new TaskDurationColumnView(column, reader, writer, settings,
                         column.Type == ExportColumnType.TaskDuration
-                            ? TaskDurationColumnView.DateType.TaskDuration
-                            : TaskDurationColumnView.DateType.Efforts);
+                            ? TaskDurationColumnView.DateType.Duration
+                            : TaskDurationColumnView.DateType.Effort);
                     break;
                 case ExportColumnType.TaskMilestone:
                     res = new TaskMilestoneColumnView(column, reader, writer, settings);

@@ -62,13 +62,13 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     if(m_writer.SupportsLinks)
                     {
                         // Cell refers a link: use name as text and address as hyperlink
-                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkName, true) 
+                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkName) 
                             && m_writer.SetCellHyperlinkValue(gridRowIndex, gridColumnIndex, linkUrl);
                     }
                     else
                     {
                         // Cell doesn't support links: set whole link to text, let user handle it
-                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkUrl, true);
+                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkUrl);
                     }
                 }
                 else
@@ -84,7 +84,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                         // mj-map address.
                         if(m_column.Parent.FindTopicColumn(linkTargetTopicId, out targetColumn, out targetGridRowIndex, out targetGridColumnIndex))
                         {
-                            ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkName, true) 
+                            ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkName) 
                                 && m_writer.SetCellHyperlinkToCellValue(gridRowIndex, gridColumnIndex, targetGridRowIndex, 
                                     targetGridColumnIndex, null);
                         }
@@ -92,13 +92,13 @@ namespace Elnerex.MmExcel.Core.ExportViews
                         else if(string.IsNullOrEmpty(linkAddress))
                         {
                             // Self-linking (to the exported map): use name as text and no link, because self-link is pointless
-                            ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkName, true);
+                            ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkName);
                         }
                         else 
                         {
                             // A link to an external map topic: use name as text and map + topic as hyperlink
                             linkUrl = BuildMjMapLink(linkAddress, linkTargetTopicId);
-                            ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkName, true) 
+                            ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkName) 
                                 && m_writer.SetCellHyperlinkValue(gridRowIndex, gridColumnIndex, linkUrl);
                         }
                     }
@@ -106,7 +106,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     {
                         // Cell doesn't support links: set whole link to text, let user handle it
                         linkUrl = BuildMjMapLink(linkAddress, linkTargetTopicId);
-                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkUrl, true);
+                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, linkUrl);
                     }
                 }
 

@@ -64,7 +64,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                 string text = JoinIconNames(icons);
                 // Text is written first so the cell keeps the names even when an image stream is
                 // missing.
-                ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, text, true);
+                ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, text);
                 if(ok && writeImage)
                 {
                     // Show each icon as image; they're written continuously one by one horizontally

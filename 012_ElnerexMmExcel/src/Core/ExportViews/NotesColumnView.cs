@@ -62,7 +62,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                         // Set cell value to topic's name value, and a link to the note sheet
                         string val = string.Format(global::Elnerex.MmExcel.Properties.Resources.NoteSheet_Format, node.Data.Text);
                         // The link goes to cell 0,0 of the note sheet named by anchorName.
-                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, val, true) 
+                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, val) 
                             && m_writer.SetCellHyperlinkToCellValue(gridRowIndex, gridColumnIndex, 0, 0, anchorName);
                     }
                     else
@@ -80,7 +80,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     string text = note.PlainText;
                     // An empty plain-text note leaves the cell blank.
                     if (!string.IsNullOrEmpty(text))
-                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, text, true) && m_writer.SetCellTextWrapped(gridRowIndex, gridColumnIndex, true);
+                        ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, text) && m_writer.SetCellTextWrapped(gridRowIndex, gridColumnIndex, true);
                 }
 
                 if(!ok)

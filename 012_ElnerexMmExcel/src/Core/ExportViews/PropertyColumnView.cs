@@ -3,7 +3,6 @@ using System.Drawing;
 using System.Linq;
 
 using Elnerex.AddInLibrary.Data;
-using Elnerex.Data;
 using Elnerex.IO.Grid;
 using Elnerex.MmExcel.Properties;
 
@@ -98,7 +97,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                                 case PropertyFormat.Text:
                                     {
                                         var realValue = property.DisplayValue;
-                                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue, true);
+                                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue);
                                         break;
                                     }
                                 case PropertyFormat.MultiLineText:
@@ -106,7 +105,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                                         // A raw string value is written as is, keeping its line
                                         // breaks. Other value types use the display text.
                                         var realValue = ((property.Value is string) ? property.Value.ToString() : property.DisplayValue);
-                                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue, true);
+                                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue);
                                         break;
                                     }
                                 case PropertyFormat.Path:
@@ -117,12 +116,12 @@ namespace Elnerex.MmExcel.Core.ExportViews
                                         // text alone.
                                         if (m_writer.SupportsLinks)
                                         {
-                                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue, true)
+                                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue)
                                                 && m_writer.SetCellHyperlinkValue(rowIndex, columnIndex, realValue);
                                         }
                                         else
                                         {
-                                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue, true);
+                                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue);
                                         }
                                         break;
                                     }
@@ -169,7 +168,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                                         // so the hex text stays readable on the filled background.
                                         var textColor = GraphicsUtils.GetContrastBW(backgroundColor);
                                         var realValue = GetColorHexTitle(backgroundColor);
-                                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue, true);
+                                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue);
                                         // Cell colouring only happens for the graphic
                                         // representation, on writers that support colours, and
                                         // only after the text write succeeded.
@@ -201,7 +200,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                                         else
                                         {
                                             var realValue = property.DisplayValue;
-                                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue, true);
+                                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue);
                                         }
                                         break;
                                     }
@@ -231,7 +230,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                                 case PropertyFormat.List:
                                     {
                                         var realValue = property.DisplayValue;
-                                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue, true);
+                                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue);
                                         break;
                                     }
                                 default: break;
@@ -241,7 +240,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                             || ex is OverflowException || ex is InvalidCastException)
                         {
                             var realValue = property.DisplayValue;
-                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue, true);
+                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, realValue);
                         }
                         // The first failed write stops the whole column, and false is returned to
                         // the caller.

@@ -81,13 +81,13 @@ namespace Elnerex.MmExcel.Core.ExportViews
                             out column, out rowIndex2, out columnIndex2))
                         {
                             // Update Excel cell hyperlink for the relation info
-                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, relationInfo, true)
+                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, relationInfo)
                                 && m_writer.SetCellHyperlinkToCellValue(rowIndex, columnIndex, rowIndex2, columnIndex2, null);
                         }
                         else
                         {
                             // Update Excel cell text info for the relation info
-                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, relationInfo, true);
+                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, relationInfo);
                         }
 
                         if (!success)

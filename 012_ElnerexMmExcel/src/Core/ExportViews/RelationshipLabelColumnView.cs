@@ -74,7 +74,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     {
                         var data = relationship.Name;
 
-                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, data, true);
+                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, data);
                         if (!success)
                         {
                             break;

@@ -74,7 +74,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                         {
                             var data = Resources.RelationshipType_Bidirectional;
 
-                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, data, true);
+                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, data);
                         }
                         else
                         {
@@ -87,7 +87,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                                                     : relationship.Connection2Type) ? Resources.RelationshipType_Input
                                                     : Resources.RelationshipType_Output;
 
-                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, data, true);
+                            success = m_writer.SetCellTextValue(rowIndex, columnIndex, data);
                         }
 
                         if (!success)

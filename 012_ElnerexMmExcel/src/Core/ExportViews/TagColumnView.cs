@@ -85,7 +85,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     {
                         var data = JoinTags(tags);
 
-                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, data, true);
+                        success = m_writer.SetCellTextValue(rowIndex, columnIndex, data);
 
                         if (!success)
                         {

@@ -1,6 +1,5 @@
 using Elnerex.AddInLibrary;
 using Elnerex.AddInLibrary.Data;
-using Elnerex.Data;
 using Elnerex.IO.Grid;
 using System;
 using System.Collections.Generic;

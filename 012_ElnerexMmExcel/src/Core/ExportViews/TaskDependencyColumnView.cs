@@ -60,13 +60,13 @@ namespace Elnerex.MmExcel.Core.ExportViews
                 // otherwise only its text is written.
                 if(m_column.Parent.FindTopicColumn(dependTargetTopicId, out targetColumn, out targetGridRowIndex, out targetGridColumnIndex))
                 {
-                    ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, dependTargetTopicText, true) 
+                    ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, dependTargetTopicText) 
                         && m_writer.SetCellHyperlinkToCellValue(gridRowIndex, gridColumnIndex, targetGridRowIndex, 
                             targetGridColumnIndex, null);
                 }            
                 else
                 {
-                    ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, dependTargetTopicText, true);
+                    ok = m_writer.SetCellTextValue(gridRowIndex, gridColumnIndex, dependTargetTopicText);
                 }
 
                 if(!ok)

@@ -60,7 +60,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                         // including a dependency that names neither side as this node, gives
                         // Predecessor.
                         var value = (node.Data.Id == dependency.Object1Id) ? Properties.Resources.DependencyDirection_Successor : Properties.Resources.DependencyDirection_Predecessor;
-                        success = m_writer.SetCellTextValue(rowIndex, colIndex, value, true);
+                        success = m_writer.SetCellTextValue(rowIndex, colIndex, value);
                         if (!success) break;
                     }
                 }

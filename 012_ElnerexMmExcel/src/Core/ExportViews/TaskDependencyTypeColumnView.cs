@@ -58,7 +58,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                         // An unknown type maps to an empty string, and that empty text is still
                         // written to the cell.
                         var value = GetTaskDependencyTypeTitle(dependency.Type);
-                        success = m_writer.SetCellTextValue(rowIndex, colIndex, value, true);
+                        success = m_writer.SetCellTextValue(rowIndex, colIndex, value);
                         if (!success) break;
                     }
                 }

@@ -43,7 +43,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
                     {
                         // The resource name is written as text even if it is null or empty.
                         var value = resource.Name;
-                        success = m_writer.SetCellTextValue(rowIndex, colIndex, value, true);
+                        success = m_writer.SetCellTextValue(rowIndex, colIndex, value);
                         if (!success) break;
                     }
                 }

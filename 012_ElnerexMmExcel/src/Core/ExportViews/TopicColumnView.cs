@@ -68,7 +68,7 @@ namespace Elnerex.MmExcel.Core.ExportViews
           #region 1. Row Styles - styles to whole row.
 
           //Apply styles to whole row.
-          res = m_writer.SetCellTextValue(rowIndex, colIndex, text, true);
+          res = m_writer.SetCellTextValue(rowIndex, colIndex, text);
 
           #endregion.
 

@@ -1,6 +1,5 @@
 using Elnerex.AddInLibrary;
 using Elnerex.AddInLibrary.Data;
-using Elnerex.MmExcel.Extensions;
 using System.Collections.Generic;
 using System.Linq;
 

@@ -1,5 +1,5 @@
 using Elnerex.MmExcel.Core;
-using Elnerex.MmExcel.Core.ImportLayout;
+using static Elnerex.MmExcel.Core.ImportLayout;
 using Elnerex.UI;
 using System;
 using System.Linq;

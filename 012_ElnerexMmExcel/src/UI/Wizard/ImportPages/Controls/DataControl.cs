@@ -4,9 +4,7 @@ using System.ComponentModel;
 using System.Linq;
 using System.Windows.Forms;
 using Elnerex.IO.Grid;
-using Elnerex.MmExcel.Common;
 using Elnerex.MmExcel.Core;
-using Elnerex.MmExcel.Extensions;
 
 namespace Elnerex.MmExcel.UI.Wizard.ImportPages.Controls {
 

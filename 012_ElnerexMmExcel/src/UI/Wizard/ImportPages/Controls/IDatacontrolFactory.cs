@@ -1,4 +1,4 @@
-using Elnerex.MmExcel.Core.ImportLayout;
+using static Elnerex.MmExcel.Core.ImportLayout;
 
 namespace Elnerex.MmExcel.UI.Wizard.ImportPages.Controls
 {

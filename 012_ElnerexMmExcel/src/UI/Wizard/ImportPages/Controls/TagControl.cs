@@ -1,5 +1,5 @@
 using Elnerex.MmExcel.Core;
-using Elnerex.MmExcel.Core.ImportLayout;
+using static Elnerex.MmExcel.Core.ImportLayout;
 using Elnerex.MmExcel.Properties;
 using Elnerex.UI;
 using System;
@@ -138,7 +138,7 @@ namespace Elnerex.MmExcel.UI.Wizard.ImportPages.Controls
             {
                 Items = AccessibleColumns,
             };
-            m_columnComboBox.CueBanner = Settings.Layout.Orientation == LayoutOrientation.Vertical
+            m_columnComboBox.CueBanner = Settings.Layout.Orientation == GridOrientation.Vertical
                                              ? Resources.TagControl_VerticalSourceCue
                                              : Resources.TagControl_HorizontalSourceCue;
         }
@@ -151,7 +151,7 @@ namespace Elnerex.MmExcel.UI.Wizard.ImportPages.Controls
             bool success = CurrentDataColumn != null;
             if (!success)
             {
-                var errorMessage = Settings.Layout.Orientation == LayoutOrientation.Vertical ? Resources.Error_InvalidColumnName : Resources.Error_InvalidRowName;
+                var errorMessage = Settings.Layout.Orientation == GridOrientation.Vertical ? Resources.Error_InvalidColumnName : Resources.Error_InvalidRowName;
                 m_columnComboBox.Select();
                 m_columnComboBox.ShowBallonTooltip(string.Empty, errorMessage);
             }

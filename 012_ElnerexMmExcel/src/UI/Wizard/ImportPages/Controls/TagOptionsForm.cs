@@ -1,5 +1,5 @@
 using Elnerex.AddInLibrary.Data;
-using Elnerex.MmExcel.Core.ImportLayout;
+using static Elnerex.MmExcel.Core.ImportLayout;
 using Elnerex.MmExcel.Properties;
 using Elnerex.UI;
 using System;
