@@ -52,6 +52,87 @@ namespace Elnerex
             }
             return nulls == 0 && counts.Values.All(c => c == 0);
         }
+
+        /// <summary>
+        /// True when both hold the same items: in the same order when orderMatter, else in any
+        /// order (see UnorderedEquals). Two nulls are equal; a null and a sequence are not.
+        /// </summary>
+        public static bool Equals<T>(IEnumerable<T> first, IEnumerable<T> second,
+            IEqualityComparer<T> comparer = null, bool orderMatter = true)
+        {
+            if (!orderMatter)
+                return first.UnorderedEquals(second, comparer);
+            if (ReferenceEquals(first, second))
+                return true;
+            if (first == null || second == null)
+                return false;
+            return first.SequenceEqual(second, comparer ?? EqualityComparer<T>.Default);
+        }
+
+        /// <summary>
+        /// A hash that does not depend on the order of the items, so sequences that are
+        /// UnorderedEquals hash the same. A null sequence gives 0.
+        /// </summary>
+        public static int GetHashCode<T>(IEnumerable<T> items, IEqualityComparer<T> comparer)
+        {
+            if (items == null)
+                return 0;
+            comparer = comparer ?? EqualityComparer<T>.Default;
+            unchecked
+            {
+                int hash = 0;
+                foreach (var item in items)
+                    hash += item == null ? 0 : comparer.GetHashCode(item);
+                return hash;
+            }
+        }
+    }
+
+    /// <summary>
+    /// Compares sequences as a whole, with the settings given: the item comparer, whether order
+    /// counts, and whether a null sequence equals an empty one.
+    /// </summary>
+    public class EnumerableEqualityComparer<T> : IEqualityComparer<IEnumerable<T>>
+    {
+        public IEqualityComparer<T> ItemComparer { get; set; }
+        public bool UnorderedEquality { get; set; }
+        public bool CountNullAsEmptyCollection { get; set; }
+
+        public bool Equals(IEnumerable<T> x, IEnumerable<T> y)
+        {
+            if (CountNullAsEmptyCollection)
+            {
+                x = x ?? Enumerable.Empty<T>();
+                y = y ?? Enumerable.Empty<T>();
+            }
+            return EnumerableEqualityUtilities.Equals(x, y, ItemComparer, !UnorderedEquality);
+        }
+
+        public int GetHashCode(IEnumerable<T> obj)
+        {
+            return UnorderedEquality
+                ? EnumerableEqualityUtilities.GetHashCode(obj, ItemComparer)
+                : obj?.Aggregate(17, (hash, item) => unchecked(hash * 31 + (item == null ? 0 : (ItemComparer ?? EqualityComparer<T>.Default).GetHashCode(item)))) ?? 0;
+        }
+    }
+
+    public static class DictionaryEqualityUtilities
+    {
+        /// <summary>
+        /// True when both hold the same keys with equal values (a null comparer means the values'
+        /// own Equals). Two nulls are equal; a null and a dictionary are not.
+        /// </summary>
+        public static bool Equals<TKey, TValue>(IDictionary<TKey, TValue> first, IDictionary<TKey, TValue> second,
+            IEqualityComparer<TValue> comparer)
+        {
+            if (ReferenceEquals(first, second))
+                return true;
+            if (first == null || second == null || first.Count != second.Count)
+                return false;
+            comparer = comparer ?? EqualityComparer<TValue>.Default;
+            TValue value;
+            return first.All(pair => second.TryGetValue(pair.Key, out value) && comparer.Equals(pair.Value, value));
+        }
     }
 
     public static class HashUtilities

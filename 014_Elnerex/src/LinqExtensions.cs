@@ -5,6 +5,24 @@ namespace Elnerex
 {
     public static class LinqExtensions
     {
+        /// <summary>True when two items of the sequence are equal by the comparer (null: their own Equals).</summary>
+        public static bool HasDuplicates<TItem>(this IEnumerable<TItem> items, IEqualityComparer<TItem> comparer = null)
+        {
+            var seen = new HashSet<TItem>(comparer ?? EqualityComparer<TItem>.Default);
+            return items.Any(item => !seen.Add(item));
+        }
+
+        /// <summary>
+        /// The list's items of type TItem (others are skipped); a null list gives an empty
+        /// sequence when nullAsEmpty, else null.
+        /// </summary>
+        public static IEnumerable<TItem> ToGenericCollection<TItem>(this System.Collections.IList list, bool nullAsEmpty)
+        {
+            if (list == null)
+                return nullAsEmpty ? Enumerable.Empty<TItem>() : null;
+            return list.OfType<TItem>().ToList();
+        }
+
         /// <summary>
         /// Returns the zero-based position of the first item matching the predicate, or -1 when
         /// none matches or the sequence is empty; enumeration stops at the first match.

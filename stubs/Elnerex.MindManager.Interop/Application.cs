@@ -58,6 +58,11 @@ namespace Elnerex.MindManager.Interop
         public NotificationsDialog NotificationsDialog { get; } = new NotificationsDialog();
         public HostUtilities Utilities { get; } = new HostUtilities();
         public RemotePlacesManager RemotePlacesManager { get; } = new RemotePlacesManager();
+        public BusinessTypeRegistry BusinessTypeRegistry { get; } = new BusinessTypeRegistry();
+        public ControlStripTypeRegistry ControlStripTypeRegistry { get; } = new ControlStripTypeRegistry();
+        public CustomResourcesManager CustomResourcesManager { get; } = new CustomResourcesManager();
+        public OptionPanes OptionPanes { get; } = new OptionPanes();
+        public HostOptions Options { get; } = new HostOptions();
 
         /// <summary>The host's install folder (GetPath(mmDirectoryApplication)), ending with a separator.</summary>
         public string ApplicationFolder { get; set; }

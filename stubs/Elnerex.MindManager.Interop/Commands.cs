@@ -199,16 +199,19 @@ namespace Elnerex.MindManager.Interop
 
         internal RibbonTabs()
         {
-            foreach (MmRibbonTab tab in Enum.GetValues(typeof(MmRibbonTab)))
+            // By name: the enum's bound members alias Home and Design, so their values name no tab of their own.
+            foreach (string name in Enum.GetNames(typeof(MmRibbonTab)))
             {
-                string name = tab.ToString();
                 if (name.StartsWith("mmRibbonTab")) Items.Add(new RibbonTab(name, name.Substring("mmRibbonTab".Length)));
             }
         }
 
         public int Count { get { return Items.Count; } }
         /// <summary>One of the host's own tabs.</summary>
-        public RibbonTab this[MmRibbonTab tab] { get { return Find(tab.ToString()); } }
+        public RibbonTab this[MmRibbonTab tab]
+        {
+            get { return Items.FirstOrDefault(t => t.Uri.StartsWith("mmRibbonTab") && (MmRibbonTab)Enum.Parse(typeof(MmRibbonTab), t.Uri) == tab); }
+        }
 
         /// <summary>Adds an add-in's own tab, or answers the tab already there with that URI.</summary>
         public RibbonTab Add(string uri, string caption)

@@ -63,6 +63,8 @@ namespace Elnerex.MindManager.Interop
         public MapMarkerGroups MapMarkerGroups { get; }
         public Calendar Calendar { get; } = new Calendar();
         public DocumentProperties Properties { get; } = new DocumentProperties();
+        /// <summary>Whether the map shows task costs (a map setting, saved with it).</summary>
+        public bool TaskCostsVisible { get; set; }
         public ExternalDocument ExternalDocument { get; } = new ExternalDocument();
         public DocumentWindow Window { get; }
         public bool IsBrowsable { get { return true; } }
@@ -241,11 +243,11 @@ namespace Elnerex.MindManager.Interop
     {
         private readonly Document _document;
         internal Transaction(Document document, string caption) { _document = document; UndoCaption = caption; }
-        public string UndoCaption { get; }
+        public string UndoCaption { get; set; }
         public bool IsExecuting { get; private set; }
-        public bool IsUndoable { get; private set; }
+        public bool IsUndoable { get; set; }
         public void Begin() { IsExecuting = true; }
-        public void End() { IsExecuting = false; IsUndoable = true; _document.IsModified = true; }
+        public void End() { IsExecuting = false; _document.IsModified = true; }
     }
 
     public class Calendar

@@ -45,6 +45,7 @@ namespace Elnerex.MindManager.Interop
         {
             w.WriteStartElement("ap", "Map", Namespace);
             w.WriteAttributeString("Guid", document.Guid);
+            if (document.TaskCostsVisible) w.WriteAttributeString("TaskCostsVisible", "true");
             w.WriteStartElement("DocumentGroup", Namespace);
             w.WriteAttributeString("Name", document.Name);
             WriteAttributes(w, document.AttributeStore);
@@ -75,7 +76,16 @@ namespace Elnerex.MindManager.Interop
             w.WriteStartElement("Text", Namespace);
             w.WriteAttributeString("PlainText", topic.Text);
             w.WriteEndElement();
-            if (!topic.Notes.IsEmpty) w.WriteElementString("Notes", Namespace, topic.Notes.Text);
+            WriteLook(w, topic);
+            if (!topic.Notes.IsEmpty)
+            {
+                // The plain text is the element's text; a rich note keeps its XHTML, and its images, too.
+                w.WriteStartElement("Notes", Namespace);
+                if (!topic.Notes.IsPlainText) w.WriteAttributeString("XHTML", topic.Notes.TextXHTML);
+                w.WriteString(topic.Notes.Text);
+                foreach (var image in topic.Notes.Images) WriteItem(w, "Image", "Name", image.Key, "Data", Convert.ToBase64String(image.Value));
+                w.WriteEndElement();
+            }
             Task task = topic.Task;
             if (!task.IsEmpty)
             {
@@ -85,10 +95,12 @@ namespace Elnerex.MindManager.Interop
                 if (task.HasStartDate) w.WriteAttributeString("StartDate", task.StartDate.ToString("o", Invariant));
                 if (task.HasDueDate) w.WriteAttributeString("DueDate", task.DueDate.ToString("o", Invariant));
                 if (task.Resources.Length > 0) w.WriteAttributeString("Resources", task.Resources);
+                if (task.Duration > 0) w.WriteAttributeString("Duration", task.Duration.ToString("R", Invariant));
                 w.WriteEndElement();
             }
             foreach (TextLabel label in topic.TextLabels.Items) WriteItem(w, "TextLabel", "Name", label.Name, "GroupId", label.GroupId);
-            foreach (Hyperlink link in topic.Hyperlinks.Items) WriteItem(w, "Hyperlink", "Address", link.Address, "Arguments", link.Arguments);
+            foreach (Hyperlink link in topic.Hyperlinks.Items) WriteItem(w, "Hyperlink", "Address", link.Address, "Arguments", link.Arguments, "Bookmark", link.Bookmark);
+            foreach (Comment c in topic.Comments.Items) WriteItem(w, "Comment", "Author", c.Author, "Email", c.Email, "Date", c.Date.ToString("o", Invariant), "Text", c.Text);
             foreach (Attachment attachment in topic.Attachments.Items) WriteItem(w, "Attachment", "Path", attachment.SourcePath, "Name", attachment.FileName);
             foreach (Icon icon in topic.Icons)
             {
@@ -100,11 +112,25 @@ namespace Elnerex.MindManager.Interop
                 WriteItem(w, "Property", "Name", p.CustomPropertyName, "Value", Convert.ToString(p.Value, Invariant) ?? string.Empty,
                     "Format", p.CustomPropertyFormat.FormatType.ToString());
             }
+            foreach (Formula f in topic.Formulas.Items) WriteItem(w, "Formula", "Text", f.Text);
             WriteAttributes(w, topic.AttributeStore);
             if (topic.HasBoundary) w.WriteElementString("Boundary", Namespace, string.Empty);
             WriteTopics(w, "Callouts", topic.CalloutList);
             WriteTopics(w, "SubTopics", topic.SubTopicList);
             if (topic.IsCentralTopic) WriteTopics(w, "FloatingTopics", topic.Document.FloatingTopicList);
+            w.WriteEndElement();
+        }
+
+        private static void WriteLook(XmlWriter w, Topic topic)
+        {
+            if (topic.FillColor.IsAutomatic && topic.LineColor.IsAutomatic && topic.TextColor.IsAutomatic && topic.Shape == 0 && !topic.NumberSubTopics) return;
+            w.WriteStartElement("Look", Namespace);
+            foreach (var color in new[] { ("Fill", topic.FillColor), ("Line", topic.LineColor), ("TextColor", topic.TextColor) })
+            {
+                if (!color.Item2.IsAutomatic) w.WriteAttributeString(color.Item1, color.Item2.Value.ToString("X8", Invariant));
+            }
+            if (topic.Shape != 0) w.WriteAttributeString("Shape", topic.Shape.ToString());
+            if (topic.NumberSubTopics) w.WriteAttributeString("NumberSubTopics", "true");
             w.WriteEndElement();
         }
 
@@ -143,6 +169,7 @@ namespace Elnerex.MindManager.Interop
             XmlElement map = (XmlElement)xml.SelectSingleNode("/ap:Map", ns);
             if (map == null) throw new InvalidDataException("Not a map file: " + fileName);
             document.Guid = map.GetAttribute("Guid");
+            document.TaskCostsVisible = map.GetAttribute("TaskCostsVisible") == "true";
             ReadAttributes(map.SelectSingleNode("ap:DocumentGroup", ns), ns, document.AttributeStore);
             XmlElement central = (XmlElement)map.SelectSingleNode("ap:OneTopic/ap:Topic", ns);
             ReadTopic(central, ns, document.CentralTopic);
@@ -167,8 +194,22 @@ namespace Elnerex.MindManager.Interop
         {
             if (e.HasAttribute("OId")) topic.Guid = e.GetAttribute("OId");
             topic.Text = ((XmlElement)e.SelectSingleNode("ap:Text", ns))?.GetAttribute("PlainText") ?? string.Empty;
-            XmlNode notes = e.SelectSingleNode("ap:Notes", ns);
-            if (notes != null) topic.Notes.Text = notes.InnerText;
+            XmlElement look = (XmlElement)e.SelectSingleNode("ap:Look", ns);
+            if (look != null)
+            {
+                if (look.HasAttribute("Fill")) topic.FillColor.Value = int.Parse(look.GetAttribute("Fill"), NumberStyles.HexNumber, Invariant);
+                if (look.HasAttribute("Line")) topic.LineColor.Value = int.Parse(look.GetAttribute("Line"), NumberStyles.HexNumber, Invariant);
+                if (look.HasAttribute("TextColor")) topic.TextColor.Value = int.Parse(look.GetAttribute("TextColor"), NumberStyles.HexNumber, Invariant);
+                if (look.HasAttribute("Shape")) topic.Shape = (MmTopicShape)Enum.Parse(typeof(MmTopicShape), look.GetAttribute("Shape"));
+                topic.NumberSubTopics = look.GetAttribute("NumberSubTopics") == "true";
+            }
+            XmlElement notes = (XmlElement)e.SelectSingleNode("ap:Notes", ns);
+            if (notes != null)
+            {
+                foreach (XmlElement i in notes.SelectNodes("ap:Image", ns)) topic.Notes.Images[i.GetAttribute("Name")] = Convert.FromBase64String(i.GetAttribute("Data"));
+                if (notes.HasAttribute("XHTML")) topic.Notes.TextXHTML = notes.GetAttribute("XHTML");
+                else topic.Notes.Text = notes.InnerText;
+            }
             XmlElement task = (XmlElement)e.SelectSingleNode("ap:Task", ns);
             if (task != null)
             {
@@ -177,9 +218,19 @@ namespace Elnerex.MindManager.Interop
                 if (task.HasAttribute("StartDate")) topic.Task.StartDate = DateTime.Parse(task.GetAttribute("StartDate"), Invariant, DateTimeStyles.RoundtripKind);
                 if (task.HasAttribute("DueDate")) topic.Task.DueDate = DateTime.Parse(task.GetAttribute("DueDate"), Invariant, DateTimeStyles.RoundtripKind);
                 topic.Task.Resources = task.GetAttribute("Resources");
+                if (task.HasAttribute("Duration")) topic.Task.Duration = double.Parse(task.GetAttribute("Duration"), Invariant);
             }
             foreach (XmlElement l in e.SelectNodes("ap:TextLabel", ns)) topic.TextLabels.AddTextLabelFromGroup(l.GetAttribute("Name"), l.GetAttribute("GroupId"));
-            foreach (XmlElement h in e.SelectNodes("ap:Hyperlink", ns)) topic.Hyperlinks.AddHyperlink(h.GetAttribute("Address")).Arguments = h.GetAttribute("Arguments");
+            foreach (XmlElement h in e.SelectNodes("ap:Hyperlink", ns))
+            {
+                Hyperlink link = topic.Hyperlinks.AddHyperlink(h.GetAttribute("Address"));
+                link.Arguments = h.GetAttribute("Arguments");
+                link.Bookmark = h.GetAttribute("Bookmark");
+            }
+            foreach (XmlElement c in e.SelectNodes("ap:Comment", ns))
+            {
+                topic.Comments.Add(c.GetAttribute("Author"), c.GetAttribute("Email"), DateTime.Parse(c.GetAttribute("Date"), Invariant, DateTimeStyles.RoundtripKind), c.GetAttribute("Text"));
+            }
             foreach (XmlElement a in e.SelectNodes("ap:Attachment", ns)) topic.Attachments.Add(a.GetAttribute("Path"));
             foreach (XmlElement i in e.SelectNodes("ap:Icon", ns))
             {
@@ -191,6 +242,7 @@ namespace Elnerex.MindManager.Interop
                 MmCustomPropertyFormatType format = (MmCustomPropertyFormatType)Enum.Parse(typeof(MmCustomPropertyFormatType), p.GetAttribute("Format"));
                 topic.DataContainer.CustomProperties.CustomPropertyCollection.AddCustomProperty(p.GetAttribute("Name"), p.GetAttribute("Name"), format).Value = p.GetAttribute("Value");
             }
+            foreach (XmlElement f in e.SelectNodes("ap:Formula", ns)) topic.Formulas.Add(f.GetAttribute("Text"));
             ReadAttributes(e, ns, topic.AttributeStore);
             if (e.SelectSingleNode("ap:Boundary", ns) != null) topic.CreateBoundary();
             foreach (XmlElement c in e.SelectNodes("ap:Callouts/ap:Topic", ns)) ReadTopic(c, ns, topic.AddCalloutTopic(string.Empty));

@@ -15,6 +15,8 @@ namespace Elnerex.MindManager.Interop
         public MmStockIcon StockIcon { get; }
         public string CustomIconSignature { get; } = string.Empty;
         public string Name { get; }
+        /// <summary>The picture the host shows for the icon (PNG).</summary>
+        public byte[] Image { get { return MarkerImages.Draw(Type == MmIconType.mmStockIcon ? StockIcon.ToString() : CustomIconSignature); } }
 
         public static Icon Stock(MmStockIcon stockIcon) { return new Icon(stockIcon); }
         public static Icon Custom(string signature, string name) { return new Icon(signature, name); }
@@ -28,6 +30,7 @@ namespace Elnerex.MindManager.Interop
         public MmStockIcon StockIcon { get { return _icon.StockIcon; } }
         public string CustomIconSignature { get { return _icon.CustomIconSignature; } }
         public string Name { get { return _icon.Name; } }
+        public byte[] Image { get { return _icon.Image; } }
     }
 
     public class MapMarkerPriority
@@ -50,6 +53,11 @@ namespace Elnerex.MindManager.Interop
         public MapMarkerIcon Icon { get; internal set; }
         public MapMarkerPriority Priority { get; internal set; }
         public MapMarkerPercentage Percentage { get; internal set; }
+        /// <summary>The marker's picture (PNG): its icon's, or the priority's or progress's; null for a text label.</summary>
+        public byte[] Image
+        {
+            get { return Icon != null ? Icon.Image : Priority != null || Percentage != null ? MarkerImages.Draw(Label) : null; }
+        }
     }
 
     public class MapMarkerGroup : IMapMarkerGroup

@@ -81,7 +81,7 @@ namespace Elnerex.MindManager.Interop
         public MmFloatingTopicGrowthDirection FloatingTopicGrowthDirection { get; set; }
     }
 
-    public class Topic : DocumentObject, ITopic
+    public partial class Topic : DocumentObject, ITopic
     {
         internal readonly List<Topic> SubTopicList = new List<Topic>();
         internal readonly List<Topic> CalloutList = new List<Topic>();
@@ -130,11 +130,17 @@ namespace Elnerex.MindManager.Interop
         public DataContainer DataContainer { get; }
         /// <summary>Icon markers set on the topic.</summary>
         public List<Icon> Icons { get; }
-        public BusinessTopic BusinessTopic { get; internal set; }
+        private BusinessTopic _businessTopic;
+        /// <summary>Every topic has one; a regular topic's has no business type URI.</summary>
+        public BusinessTopic BusinessTopic
+        {
+            get { return _businessTopic ?? (_businessTopic = new BusinessTopic(this, string.Empty)); }
+            internal set { _businessTopic = value; }
+        }
         /// <summary>The topic's formulas (auto-calculated properties).</summary>
         public Formulas Formulas { get; } = new Formulas();
         public Comments Comments { get; } = new Comments();
-        public Boundary Boundary { get; private set; }
+        public Boundary Boundary { get; internal set; }
         public bool HasBoundary { get { return Boundary != null; } }
 
         public Relationships UnfilteredRelationships
@@ -230,48 +236,9 @@ namespace Elnerex.MindManager.Interop
         internal void CopyTo(Topic target)
         {
             target.Text = Text;
-            if (_notes != null) target.Notes.Text = _notes.Text;
+            if (_notes != null) target.Notes.TextXHTML = _notes.TextXHTML;
             foreach (Topic sub in SubTopicList) sub.CopyTo(target.AddSubTopic(sub.Text));
         }
-    }
-
-    public class Notes
-    {
-        private string _text = string.Empty;
-
-        public string Text { get { return _text; } set { _text = value ?? string.Empty; } }
-        public string TextXHTML
-        {
-            get { return "<html xmlns=\"http://www.w3.org/1999/xhtml\"><body><p>" + System.Security.SecurityElement.Escape(_text) + "</p></body></html>"; }
-            set
-            {
-                // The stand-in keeps notes as plain text: the markup is dropped.
-                Text = System.Text.RegularExpressions.Regex.Replace(value ?? string.Empty, "<[^>]*>", string.Empty);
-            }
-        }
-        public bool IsEmpty { get { return _text.Length == 0; } }
-        public bool ReadOnly { get; set; }
-        public int CursorPosition { get; set; }
-        public string SelectedText { get { return _text.Substring(_selStart, _selEnd - _selStart); } }
-        private int _selStart, _selEnd;
-
-        public void SetSelection(int start, int end)
-        {
-            _selStart = Math.Max(0, Math.Min(start, _text.Length));
-            _selEnd = Math.Max(_selStart, Math.Min(end, _text.Length));
-        }
-
-        public int Find(string text, int start)
-        {
-            return _text.IndexOf(text, Math.Min(start, _text.Length), StringComparison.Ordinal);
-        }
-
-        public void InsertImageHyperlink(string uri, string file, string tooltip)
-        {
-            Text = _text.Insert(Math.Min(CursorPosition, _text.Length), "[" + file + "](" + uri + ")");
-        }
-
-        public void Commit() { }
     }
 
     public class Task
@@ -296,8 +263,9 @@ namespace Elnerex.MindManager.Interop
         public bool MilestoneReadOnly { get; set; }
         public bool ResourcesReadOnly { get; set; }
         public bool IsPriorityLockedByConditionalFormatting { get { return false; } }
+        public bool IsCompleteLockedByConditionalFormatting { get { return false; } }
         public bool IsResourceRemovingLockedByConditionalFormatting(string resource) { return false; }
-        internal bool IsEmpty { get { return Complete < 0 && !HasStartDate && !HasDueDate && Priority == 0 && Resources.Length == 0; } }
+        internal bool IsEmpty { get { return Complete < 0 && !HasStartDate && !HasDueDate && Priority == 0 && Resources.Length == 0 && Duration == 0; } }
     }
 
     /// <summary>A comment on a topic.</summary>
@@ -601,6 +569,14 @@ namespace Elnerex.MindManager.Interop
         public bool HasSummaryTopic { get { return SummaryTopic != null; } }
         public Topic CreateSummaryTopic(string text) { return SummaryTopic = new Topic(Document, null, text); }
 
+        /// <summary>Removes the boundary (and its relationships) from its topic.</summary>
+        public void Delete()
+        {
+            Topic.Boundary = null;
+            Document.RelationshipList.RemoveAll(r => r.ConnectedObject1 == this || r.ConnectedObject2 == this);
+            Deleted = true;
+        }
+
         public Relationships UnfilteredRelationships
         {
             get { return new Relationships(Document.RelationshipList.Where(r => r.ConnectedObject1 == this || r.ConnectedObject2 == this)); }
@@ -611,6 +587,13 @@ namespace Elnerex.MindManager.Interop
     {
         internal BackgroundObject(Document document) : base(document) { }
         public override MmDocumentObjectType Type { get { return MmDocumentObjectType.mmDocumentObjectTypeBackgroundObject; } }
+
+        public void Delete()
+        {
+            Document.UnfilteredBackgroundObjects.Items.Remove(this);
+            Document.RelationshipList.RemoveAll(r => r.ConnectedObject1 == this || r.ConnectedObject2 == this);
+            Deleted = true;
+        }
 
         public Relationships UnfilteredRelationships
         {

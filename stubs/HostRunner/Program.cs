@@ -5,6 +5,9 @@
 //                  [--dialog-file PATH | --dialog-cancel] [--click CAPTION] [--save MAP] [--print]
 //                  [--open-link N | --open-attachment N] (of the first selected topic) [--open-url URL]
 //                  [--pane-button NAME] (clicks a button, by name or text, in an add-in's task pane)
+//                  [--accept-dialogs] (from then on an add-in's modal form is answered with its AcceptButton,
+//                  pressed again while the form stays open, e.g. a wizard's Next then Finish; at most
+//                  MaxAccepts presses a click, then the form is closed as without the option)
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -17,6 +20,9 @@ using Forms = System.Windows.Forms;
 
 internal static class Program
 {
+    private const int MaxAccepts = 10;
+    private static bool s_acceptDialogs;
+
     [STAThread]
     private static int Main(string[] args)
     {
@@ -41,6 +47,18 @@ internal static class Program
             Console.WriteLine("[file dialog] " + dialog.Title + " (" + string.Join(", ", dialog.Filters.Cast<FileDialogFilter>().Select(f => f.Description))
                 + ") -> " + (answer ?? "cancelled"));
             return answer;
+        };
+
+        // An add-in's options page: the host shows it in its options dialog; the runner prints the lists it shows, and confirms.
+        app.OptionPanes.ShowHandler = pane =>
+        {
+            Forms.Control window = Forms.Control.FromHandle(new IntPtr(pane.hWnd));
+            Func<Forms.Control, IEnumerable<Forms.Control>> all = null;
+            all = c => c.Controls.Cast<Forms.Control>().SelectMany(child => new[] { child }.Concat(all(child)));
+            IEnumerable<string> rows = window == null ? Enumerable.Empty<string>() : all(window).OfType<Forms.ListView>()
+                .SelectMany(v => v.Items.Cast<Forms.ListViewItem>()).Select(i => string.Join(" | ", i.SubItems.Cast<Forms.ListViewItem.ListViewSubItem>().Select(si => si.Text)));
+            Console.WriteLine("[option pane] " + pane.Caption + ": " + string.Join("; ", rows));
+            return true;
         };
 
         IDTExtensibility2 addIn = null;
@@ -86,6 +104,7 @@ internal static class Program
                 case "--open-attachment":
                 case "--open-url": OpenLink(app, args[i], args[++i]); break;
                 case "--pane-button": ClickPaneButton(app, args[++i]); break;
+                case "--accept-dialogs": s_acceptDialogs = true; break;
                 default: throw new ArgumentException("Unknown argument: " + args[i]);
             }
         }
@@ -132,10 +151,20 @@ internal static class Program
         using (Forms.Timer watcher = new Forms.Timer { Interval = 200 })
         {
             // The add-in's own message boxes are printed and answered, so a run needs nobody at the display.
+            int accepts = 0;
             watcher.Tick += (s, e) =>
             {
                 foreach (Forms.Form form in Forms.Application.OpenForms.Cast<Forms.Form>().Where(f => f.Modal).ToList())
                 {
+                    Forms.IButtonControl accept = form.AcceptButton;
+                    if (s_acceptDialogs && accept != null && accepts < MaxAccepts)
+                    {
+                        accepts++;
+                        bool messageBox = form.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic) != null;
+                        Console.WriteLine("[dialog] " + form.Text + (messageBox ? ": " + ModalText(form) : string.Empty) + " -> " + ((Forms.Control)accept).Text);
+                        accept.PerformClick();
+                        continue;
+                    }
                     Console.WriteLine("[message box] " + form.Text + ": " + ModalText(form));
                     form.Close();
                 }

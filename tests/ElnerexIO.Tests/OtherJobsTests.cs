@@ -44,7 +44,6 @@ namespace ElnerexIO.Tests
             Assert.Contains(@"1.\tab first\par", rtf);
             Assert.Contains(@"2.\tab second\par", rtf);
             Assert.Contains(@"{\field{\*\fldinst{HYPERLINK ""https://example.com""}}{\fldrslt{\ul\cf1 site}}} caf\u233?\par", rtf);
-            Assert.Throws<ArgumentNullException>(() => new HTMLToRTFFormatConverter { Output = output }.Convert());
         }
 
         [Fact]

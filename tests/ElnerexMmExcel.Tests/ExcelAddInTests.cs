@@ -65,8 +65,14 @@ namespace ElnerexMmExcel.Tests
                 Assert.True(sheet.HasCellHyperlinkValue(2, titles.IndexOf("Link")));
                 Assert.True(sheet.HasCellHyperlinkValue(2, titles.IndexOf("Relationship")));
                 Assert.True(sheet.HasCellBackgroundColor(0, 0));
+                Assert.Equal(0xFF336699u, (uint)sheet.GetCellBackgroundColor(2, 1).ToArgb());
+                // The HTML note has a sheet of its own; the plain one stays in its cell.
                 Assert.Equal(2, book.Sheets.Count());
+                Assert.Equal("Plain note", sheet.GetCellValeAsString(3, titles.IndexOf("Notes")));
             }
+            // The priority, progress and icon columns show the host's marker pictures.
+            using (var workbook = new ClosedXML.Excel.XLWorkbook(path))
+                Assert.Equal(3, workbook.Worksheet(1).Pictures.Count);
             Assert.Contains("\"Header\"", doc[MapSettingsSerializer.c_serializationNamespaceUri].GetAttributeValue("Settings"));
         }
 
@@ -80,7 +86,7 @@ namespace ElnerexMmExcel.Tests
             Assert.StartsWith("\"Level 0\"", lines[0]);
             Assert.Contains("\"Comments\"", lines[0]);
             Assert.Contains("\"50%\"", lines[2]);
-            Assert.Contains("\"Plain note\"", lines[2]);
+            Assert.Contains("\"Rich note\"", lines[2]);
             Assert.Contains("\"Design\"", lines[2]);
         }
 
@@ -214,7 +220,9 @@ namespace ElnerexMmExcel.Tests
             Topic design = doc.CentralTopic.AddSubTopic("Design");
             Topic build = doc.CentralTopic.AddSubTopic("Build");
             build.AddSubTopic("Code");
-            design.Notes.Text = "Plain note";
+            design.Notes.TextXHTML = "<html><body><p>Rich <b>note</b></p></body></html>";
+            design.FillColor.Value = unchecked((int)0xFF336699);
+            build.Notes.Text = "Plain note";
             design.Task.Priority = MmTaskPriority.mmTaskPriority1;
             design.Task.Complete = 50;
             design.Task.StartDate = new DateTime(2024, 1, 2);

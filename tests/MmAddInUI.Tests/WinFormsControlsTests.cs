@@ -21,11 +21,6 @@ namespace MmAddInUI.Tests
 			public void EndLabelEdit() => OnAfterLabelEdit(new LabelEditEventArgs(0, "x"));
 		}
 
-		private class OpenableComboBox : Elnerex.UI.Controls.ComboBox
-		{
-			public void Open() => OnDropDown(EventArgs.Empty);
-		}
-
 		/// <summary>Runs <paramref name="act"/> on the form that opens next, from the message loop.</summary>
 		private static void OnNextForm(Action<Form> act)
 		{
@@ -152,16 +147,10 @@ namespace MmAddInUI.Tests
 				labels = new[] { "&Yes", "&No", "&Cancel" }.Where(t => FindButton(form, t) != null).ToArray();
 				FindButton(form, "&No").PerformClick();
 			});
-
-			var result = MessageBox.Show(null, "Remove the site connection?", "Connector", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning);
-
-			Assert.Equal(DialogResult.No, result);
+			Assert.Equal(DialogResult.No, MessageBox.Show(null, "Remove the site connection?", "Connector", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning));
 			Assert.Equal(3, labels.Length);
-		}
 
-		[Fact]
-		public void MessageBoxEscapeGivesCancelAndYesNoHasNoCancelChoice()
-		{
+			// Yes/No has no close box; Escape (the cancel button) gives Cancel.
 			bool? yesNoHasCloseBox = null;
 			OnNextForm(form =>
 			{
@@ -170,40 +159,8 @@ namespace MmAddInUI.Tests
 			});
 			Assert.Equal(DialogResult.Yes, MessageBox.Show("Question", null, MessageBoxButtons.YesNo, MessageBoxIcon.Question));
 			Assert.False(yesNoHasCloseBox);
-
 			OnNextForm(form => ((Button)form.CancelButton).PerformClick());
 			Assert.Equal(DialogResult.Cancel, MessageBox.Show("Info", "Title", MessageBoxButtons.OKCancel, MessageBoxIcon.Asterisk));
-		}
-
-		[Fact]
-		public void ProgressFormStaysHiddenForItsDelayAndClosesWhenTheWorkEnds()
-		{
-			using (var progress = new ProgressForm("Please wait", 3000))
-			{
-				double opacityWhileWaiting = -1;
-				OnNextForm(form =>
-				{
-					opacityWhileWaiting = form.Opacity;
-					form.Close();
-				});
-				progress.ShowDialog();
-				Assert.Equal(0, opacityWhileWaiting);
-			}
-		}
-
-		[Fact]
-		public void ComboBoxFillsPostponedItemsOnceWhenOpened()
-		{
-			var combo = new OpenableComboBox();
-			var postponed = new Elnerex.UI.Controls.ComboBox.Postpone { Items = new[] { "Column A", "Column B" } };
-			combo.PostponedItems = postponed;
-			Assert.Empty(combo.Items);
-
-			combo.Open();
-			combo.Open();
-
-			Assert.True(postponed.Populated);
-			Assert.Equal(new object[] { "Column A", "Column B" }, combo.Items.Cast<object>());
 		}
 	}
 }

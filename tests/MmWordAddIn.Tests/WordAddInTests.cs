@@ -48,8 +48,11 @@ namespace MmWordAddIn.Tests
             Directory.Delete(_dir, true);
         }
 
-        /// <summary>Clicks a command, answering its file dialog (null: cancel) and closing message boxes.</summary>
-        private void Click(string caption, string dialogAnswer)
+        /// <summary>
+        /// Clicks a command, answering its file dialog (null: cancel), closing message boxes, and
+        /// accepting (OK) its other dialogs when asked to.
+        /// </summary>
+        private void Click(string caption, string dialogAnswer, bool acceptDialogs = false)
         {
             _app.FileDialogHandler = dialog => dialogAnswer;
             using (var watcher = new Timer { Interval = 100 })
@@ -58,7 +61,13 @@ namespace MmWordAddIn.Tests
                 {
                     foreach (Form form in System.Windows.Forms.Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
                     {
-                        _messages.Add(Convert.ToString(form.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)?.GetValue(form)));
+                        var text = form.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic);
+                        if (acceptDialogs && text == null && form.AcceptButton != null)
+                        {
+                            form.AcceptButton.PerformClick();
+                            continue;
+                        }
+                        _messages.Add(Convert.ToString(text?.GetValue(form)));
                         form.Close();
                     }
                 };
@@ -135,20 +144,23 @@ namespace MmWordAddIn.Tests
             Assert.Contains("<a href=\"https://example.com/spec\">the spec</a>", noteHtml);
         }
 
-        private class Units : IApplicationOptions
-        {
-            internal Units(MeasurementUnits units) { MeasurementUnits = units; }
-            public MeasurementUnits MeasurementUnits { get; }
-            public void Dispose() { }
-        }
+        private const string PrintNamespace = "http://schemas.elnerex.com/MindManager/MmWord/2020/Print";
 
         [Fact]
-        public void PrintNotesAndOutline_DrawTheMapOnPages_PaperFollowsUnits()
+        public void PrintNotes_FromItsCommand_NeedsAPrinter_ThePrintersDrawTheMapOnPages()
         {
             Document plan = _app.Documents.Add("Plan");
             Topic travel = plan.CentralTopic.AddSubTopic("Travel");
             travel.Notes.Text = "Book early";
             travel.AddSubTopic("Hotel");
+
+            // A map with no kept paper takes the printer's paper of the default kind: this machine has no
+            // printer, so the command ends in its error message and keeps nothing in the map.
+            Click("Print Notes", null, acceptDialogs: true);
+            Assert.Contains("printer", Assert.Single(_messages), StringComparison.OrdinalIgnoreCase);
+            Assert.False(plan.HasAttributesNamespace(PrintNamespace));
+
+            // What the printers draw on a page.
             using (IMapReader map = _addIn.Application.ActiveMap)
             using (var notes = new SimplePrintExecutor(_addIn, new PrintCommand(map, true, new PrintNotesCommand())))
             using (var outline = new OutlinePrintExecutor(_addIn, map))
@@ -157,7 +169,6 @@ namespace MmWordAddIn.Tests
             {
                 Assert.Equal(new[] { "Travel", "Book early" }, notes.GetItems().Select(item => item.Text));
                 Assert.Equal(new[] { "Plan:0", "Travel:1", "Hotel:2" }, outline.GetItems().Select(item => item.Text + ":" + item.Level));
-
                 graphics.Clear(Color.White);
                 Assert.False(notes.PrintPage(graphics, new Rectangle(10, 10, 380, 180)));
                 Assert.Contains(Enumerable.Range(0, 400 * 40), i => page.GetPixel(i % 400, i / 400).GetBrightness() < 0.5f);
@@ -165,27 +176,31 @@ namespace MmWordAddIn.Tests
                 Assert.Equal(3, Enumerable.Range(1, 5).First(pages => !outline.PrintPage(graphics, new Rectangle(0, 0, 400, 5))));
             }
 
-            Assert.Equal(PaperKind.A4, PrintUtils.GetPaperSize(new PrintSettings(), new Units(MeasurementUnits.Metric)).Kind);
-            Assert.Equal(PaperKind.Letter, PrintUtils.GetPaperSize(new PrintSettings(), new Units(MeasurementUnits.Imperial)).Kind);
+            // The default paper follows the host's measurement units.
+            Assert.Equal(PaperKind.A4, PrintUtils.GetPaperSize(new PrintSettings(), _addIn.Application.ApplicationOptions).Kind);
+            _app.Options.MeasurementUnits = MmMeasurementUnits.mmMeasurementUnitsImperial;
+            Assert.Equal(PaperKind.Letter, PrintUtils.GetPaperSize(new PrintSettings(), _addIn.Application.ApplicationOptions).Kind);
         }
 
         [Fact]
-        public void MapSettings_AreKeptInTheMapsAttributes()
+        public void PrintOutline_ReadsThePrintSettingsKeptInTheMap_AndStoresThemBack()
         {
-            _app.Documents.Add("Plan");
+            Document plan = _app.Documents.Add("Plan");
             using (IMapReader map = _addIn.Application.ActiveMap)
             {
                 var settings = new PrintSettings();
-                settings.PrinterSettings.PrinterName = "Office";
                 settings.PrinterSettings.CopiesInfo.CopiesCount = 3;
                 settings.PageSetup.PaperSize = new Size(827, 1169);
                 using (var serializer = new MapSettingsSerializer(map))
                     serializer.Serialize(settings);
+                plan[PrintNamespace].DeleteAttribute("Version");
 
-                using (IAttributes attributes = map.FindAttributes("http://schemas.elnerex.com/MindManager/MmWord/2020/Print"))
-                    Assert.Equal(new[] { "JSON", "1" }, new[] { attributes.GetValue("Format"), attributes.GetValue("Version") });
+                Click("Print Outline", null, acceptDialogs: true);
+
+                // The dialog showed the kept choice, which the command stored again (with its version).
+                Assert.Equal("1", plan[PrintNamespace].GetAttributeValue("Version"));
                 PrintSettings read = new MapSettingsSerializer(map).DeserializePrintSettings();
-                Assert.Equal("Office 3 {Width=827, Height=1169}", $"{read.PrinterSettings.PrinterName} {read.PrinterSettings.CopiesInfo.CopiesCount} {read.PageSetup.PaperSize}");
+                Assert.Equal("3 {Width=827, Height=1169}", $"{read.PrinterSettings.CopiesInfo.CopiesCount} {read.PageSetup.PaperSize}");
                 Assert.Null(map.FindAttributes("http://schemas.elnerex.com/MindManager/MmWord/2020/Export"));
             }
         }

@@ -14,6 +14,10 @@ namespace Elnerex.UI.WPF
 	{
 		event EventHandler Closed;
 
+		event EventHandler Idle;
+
+		event EventHandler Ready;
+
 		ImageSource Icon { get; set; }
 
 		Dispatcher Dispatcher { get; }

@@ -19,6 +19,12 @@ namespace Elnerex.UI.WPF.ViewModels
 			PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
 		}
 
+		/// <summary>Raises PropertyChanged as it is, for another sender (a change passed on from a child model).</summary>
+		protected void FirePropertyChangedEvent(object sender, PropertyChangedEventArgs e)
+		{
+			PropertyChanged?.Invoke(sender, e);
+		}
+
 		public void NotifyPropertyChanged(params string[] propertyNames)
 		{
 			foreach (var propertyName in propertyNames)

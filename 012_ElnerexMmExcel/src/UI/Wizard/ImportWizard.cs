@@ -200,6 +200,8 @@ namespace Elnerex.MmExcel.UI.Wizard
             m_nextButton.Enabled = page == m_sourcePage;
             m_finishButton.Enabled = page == m_dataPage;
             m_presetButton.Enabled = page == m_dataPage;
+            // Enter goes on: Next on the source page, Finish on the data page.
+            AcceptButton = page == m_sourcePage ? m_nextButton : m_finishButton;
         }
 
         private void OnOptionsChanged(object sender, EventArgs e)

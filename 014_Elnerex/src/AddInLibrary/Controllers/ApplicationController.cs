@@ -2,7 +2,6 @@ using Elnerex.AddInLibrary.Data;
 using Elnerex.MindManager.Interop;
 using System;
 using System.Collections.Generic;
-using System.Globalization;
 using System.Linq;
 using IWin32Window = System.Windows.Forms.IWin32Window;
 
@@ -39,7 +38,7 @@ namespace Elnerex.AddInLibrary.Controllers
             return CreateMap(document, true);
         }
 
-        public IApplicationOptions ApplicationOptions => new Options();
+        public IApplicationOptions ApplicationOptions => new Options(m_application.Options);
 
         public IWin32Window MainWindow => new HostWindow(new IntPtr(m_application.hWnd));
 
@@ -58,11 +57,14 @@ namespace Elnerex.AddInLibrary.Controllers
             new MapController(document, ownDocument) { Logger = Logger, TempCollection = TempCollection };
 
         /// <summary>
-        /// The host measures in the units of the user's region.
+        /// The host's options: the units it measures in.
         /// </summary>
         private class Options : IApplicationOptions
         {
-            public MeasurementUnits MeasurementUnits => RegionInfo.CurrentRegion.IsMetric ? MeasurementUnits.Metric : MeasurementUnits.Imperial;
+            private readonly HostOptions m_options;
+            internal Options(HostOptions options) { m_options = options; }
+            public MeasurementUnits MeasurementUnits =>
+                m_options.MeasurementUnits == MmMeasurementUnits.mmMeasurementUnitsImperial ? MeasurementUnits.Imperial : MeasurementUnits.Metric;
             public void Dispose() { }
         }
 

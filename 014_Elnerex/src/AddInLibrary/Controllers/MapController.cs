@@ -48,10 +48,7 @@ namespace Elnerex.AddInLibrary.Controllers
             string.IsNullOrEmpty(m_document.Properties.CurrentHyperlinkBase) ? m_document.FullName : m_document.Properties.CurrentHyperlinkBase;
         public bool Editable => m_document.IsEditable;
         public bool Flowchart => m_document.IsFlowchart;
-        /// <summary>
-        /// The stand-in's tasks hold no costs, so the map shows none.
-        /// </summary>
-        public bool TasksCostsVisible => false;
+        public bool TasksCostsVisible => m_document.TaskCostsVisible;
 
         public IEnumerable<string> IconsGroupsIds => MmUtils.GetMapMarkerIconsGroupsIds(m_document);
         public IEnumerable<string> TagsGroupsIds => MmUtils.GetMapMarkerTagsGroupsIds(m_document);
@@ -73,12 +70,22 @@ namespace Elnerex.AddInLibrary.Controllers
         public IGroupReader GetProgressGroup() => CreateGroupReader(MmUtils.GetMapMarkerProgressGroup(m_document));
 
         /// <summary>
-        /// The stand-in keeps no icon images, so there is no image to give (null).
+        /// The host's picture of a marker (PNG), or null when the group or topic has no such marker.
         /// </summary>
-        public Stream GetGroupIconImage(string groupId, string iconSignature) => null;
-        public Stream GetTopicIconImage(string topicId, string iconSignature) => null;
-        public Stream GetProgressIconImage(int progress) => null;
-        public Stream GetPriorityIconImage(Priority priority) => null;
+        public Stream GetGroupIconImage(string groupId, string iconSignature) =>
+            MarkerImage(MmUtils.GetMapMarkerIconsGroup(m_document, groupId), m => m.Icon != null && MmUtils.GetIconUniversalSignature(m) == iconSignature);
+
+        public Stream GetTopicIconImage(string topicId, string iconSignature)
+        {
+            Topic topic = string.IsNullOrEmpty(topicId) ? null : m_document.FindByGuid(topicId) as Topic;
+            return ImageStream(topic?.Icons.FirstOrDefault(i => MmUtils.GetIconUniversalSignature(i) == iconSignature)?.Image);
+        }
+
+        public Stream GetProgressIconImage(int progress) =>
+            MarkerImage(MmUtils.GetMapMarkerProgressGroup(m_document), m => m.Percentage?.Percentage == progress);
+
+        public Stream GetPriorityIconImage(Priority priority) =>
+            MarkerImage(MmUtils.GetMapMarkerPrioritiesGroup(m_document), m => m.Priority?.Priority == MmUtils.ToPriority(priority));
 
         /// <summary>
         /// The topic, relationship, boundary or background object of that id, or null.
@@ -215,6 +222,20 @@ namespace Elnerex.AddInLibrary.Controllers
         }
 
         private static GroupReader CreateGroupReader(MapMarkerGroup group) => group == null ? null : new GroupReader(group);
+
+        private static Stream MarkerImage(MapMarkerGroup group, Func<MapMarker, bool> match)
+        {
+            try
+            {
+                return ImageStream(group?.Cast<MapMarker>().FirstOrDefault(match)?.Image);
+            }
+            finally
+            {
+                ComUtilities.Release(group);
+            }
+        }
+
+        private static Stream ImageStream(byte[] image) => image == null ? null : new MemoryStream(image);
 
         #endregion
     }

@@ -70,10 +70,11 @@ namespace Elnerex.AddInLibrary.Controllers
         public MapObjectType MapObjectType => MapObjectType.Boundary;
         public ITopicReader ParentTopic => m_boundary.Topic == null ? null : new TopicController(m_boundary.Topic, m_map);
 
-        /// <summary>
-        /// The stand-in's boundaries are removed with their topic only.
-        /// </summary>
-        public bool Delete() => false;
+        public bool Delete()
+        {
+            m_boundary.Delete();
+            return true;
+        }
 
         public void Dispose()
         {
@@ -98,7 +99,12 @@ namespace Elnerex.AddInLibrary.Controllers
         /// A background object has no text; its id names it.
         /// </summary>
         public string Name => m_background.Guid;
-        public bool Delete() => false;
+
+        public bool Delete()
+        {
+            m_background.Delete();
+            return true;
+        }
 
         public void Dispose()
         {

@@ -5,6 +5,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Net;
 using System.Text;
 using System.Text.RegularExpressions;
 
@@ -62,10 +63,7 @@ namespace Elnerex.AddInLibrary.Controllers
             set { m_topic.Text = value ?? string.Empty; }
         }
 
-        /// <summary>
-        /// The host's topic numbering is not kept in the map, so there is no prefix.
-        /// </summary>
-        public string NumberingPrefix => string.Empty;
+        public string NumberingPrefix => m_topic.NumberingPrefix;
 
         public TopicType Type
         {
@@ -125,9 +123,12 @@ namespace Elnerex.AddInLibrary.Controllers
             set { WriteTask(value); }
         }
 
+        /// <summary>
+        /// The note as HTML, or as plain text when it holds nothing but text.
+        /// </summary>
         public TopicData.NoteInfo Note
         {
-            get { return GetNote(FormattedTextType.Html); }
+            get { return GetNote(m_topic.Notes.IsPlainText ? FormattedTextType.Txt : FormattedTextType.Html); }
             set { SetNotes(value); }
         }
 
@@ -137,11 +138,11 @@ namespace Elnerex.AddInLibrary.Controllers
         }
 
         /// <summary>
-        /// The stand-in's topics carry no colours of their own: each reads as the map's default.
+        /// A colour the topic does not set (automatic) reads as the map's default.
         /// </summary>
-        public ColorWithDefault FillColor => new ColorWithDefault { IsDefault = true };
-        public ColorWithDefault LineColor => new ColorWithDefault { IsDefault = true };
-        public ColorWithDefault TextColor => new ColorWithDefault { IsDefault = true };
+        public ColorWithDefault FillColor => ReadColor(m_topic.FillColor);
+        public ColorWithDefault LineColor => ReadColor(m_topic.LineColor);
+        public ColorWithDefault TextColor => ReadColor(m_topic.TextColor);
 
         public FontWithDefault Font => new FontWithDefault
         {
@@ -150,7 +151,10 @@ namespace Elnerex.AddInLibrary.Controllers
             IsDefault = !m_topic.Font.Bold && !m_topic.Font.Italic
         };
 
-        public bool NoBorderShape => false;
+        /// <summary>
+        /// A topic without a shape, or only a line under its text, has no border.
+        /// </summary>
+        public bool NoBorderShape => m_topic.Shape == MmTopicShape.mmTopicShapeNone || m_topic.Shape == MmTopicShape.mmTopicShapeLine;
 
         public ITopicReader ParentTopic => Wrap(ParentOf(m_topic));
 
@@ -372,7 +376,8 @@ namespace Elnerex.AddInLibrary.Controllers
         }
 
         /// <summary>
-        /// Null clears the note; an HTML note is set from its file when FormattedTextPath is given.
+        /// Null clears the note; an HTML note is set from its file when FormattedTextPath is given
+        /// (its images' relative addresses then lead to the files beside it).
         /// </summary>
         public bool SetNotes(TopicData.NoteInfo note)
         {
@@ -387,7 +392,8 @@ namespace Elnerex.AddInLibrary.Controllers
             {
                 notes.TextXHTML = string.IsNullOrEmpty(note.FormattedTextPath)
                     ? note.FormattedText
-                    : File.ReadAllText(note.FormattedTextPath, Encoding.UTF8);
+                    : RewriteImageSources(File.ReadAllText(note.FormattedTextPath, Encoding.UTF8),
+                        source => IsRelative(source) ? Path.Combine(Path.GetDirectoryName(Path.GetFullPath(note.FormattedTextPath)), source) : null);
             }
             else
             {
@@ -400,23 +406,40 @@ namespace Elnerex.AddInLibrary.Controllers
         public bool SetNotes(IEnumerable<TopicData.NoteInfo> notes) => SetNotes(notes?.FirstOrDefault());
 
         /// <summary>
-        /// The note holds text: the fragment's text is appended as a new paragraph.
+        /// The fragment goes to the end of the note (the host reads the RTF).
         /// </summary>
         public bool AppendRtf(string rtf)
         {
             Notes notes = m_topic.Notes;
             if (notes.ReadOnly || rtf == null)
                 return false;
-            string text = RtfToText(rtf);
-            notes.Text = notes.IsEmpty ? text : notes.Text + Environment.NewLine + text;
+            notes.CursorPosition = notes.Text.Length;
+            notes.InsertRTF(rtf);
             notes.Commit();
             return true;
         }
 
         /// <summary>
-        /// The stand-in's notes keep no markup, so no image of the note refers to a file.
+        /// Each image of the note that refers to a local file is kept in the note itself.
         /// </summary>
-        public bool InternalizeImages() => !m_topic.Notes.ReadOnly;
+        public bool InternalizeImages()
+        {
+            Notes notes = m_topic.Notes;
+            if (notes.ReadOnly)
+                return false;
+            string html = notes.TextXHTML;
+            string internalized = RewriteImageSources(html, source =>
+            {
+                string path = LocalPath(source);
+                return path != null && File.Exists(path) ? notes.AddImage(path) : null;
+            });
+            if (internalized != html)
+            {
+                notes.TextXHTML = internalized;
+                notes.Commit();
+            }
+            return true;
+        }
 
         #endregion
 
@@ -442,6 +465,9 @@ namespace Elnerex.AddInLibrary.Controllers
         #region Implementation
 
         private static Topic ParentOf(Topic topic) => topic.ParentTopic ?? topic.CalloutParent;
+
+        private static ColorWithDefault ReadColor(ObjectColor color) =>
+            new ColorWithDefault { IsDefault = color.IsAutomatic, Color = color.IsAutomatic ? System.Drawing.Color.Empty : System.Drawing.Color.FromArgb(color.Value) };
 
         private TopicController Wrap(Topic topic) => topic == null ? null : new TopicController(topic, m_map);
 
@@ -616,63 +642,31 @@ namespace Elnerex.AddInLibrary.Controllers
             };
         }
 
-        /// <summary>
-        /// The text of an RTF fragment: groups of destinations ({\*...}, font and colour tables)
-        /// are dropped, \par and \line become line breaks, \'hh and \uN become their characters.
-        /// </summary>
-        internal static string RtfToText(string rtf)
-        {
-            var text = new StringBuilder();
-            var skipStack = new Stack<bool>();
-            bool skip = false;
-            // \'hh characters are in the fragment's ANSI code page (\ansicpgN), Windows-1252 unless named.
-            Match codePage = Regex.Match(rtf, @"\\ansicpg(\d+)");
-            Encoding ansi = Encoding.GetEncoding(codePage.Success ? int.Parse(codePage.Groups[1].Value, CultureInfo.InvariantCulture) : 1252);
-            for (int i = 0; i < rtf.Length; ++i)
-            {
-                char c = rtf[i];
-                if (c == '{')
-                {
-                    skipStack.Push(skip);
-                    skip = skip || s_rtfDestination.Match(rtf, i + 1).Success;
-                }
-                else if (c == '}')
-                {
-                    skip = skipStack.Count > 0 && skipStack.Pop();
-                }
-                else if (c == '\\')
-                {
-                    Match word = s_rtfControl.Match(rtf, i + 1);
-                    i += word.Length;
-                    if (skip)
-                        continue;
-                    string name = word.Groups[1].Value;
-                    if (word.Groups[3].Success)
-                        text.Append(ansi.GetString(new[] { Convert.ToByte(word.Groups[3].Value, 16) }));
-                    else if (word.Groups[4].Success)
-                        text.Append(word.Groups[4].Value);
-                    else if (name == "par" || name == "line")
-                        text.Append(Environment.NewLine);
-                    else if (name == "tab")
-                        text.Append('\t');
-                    else if (name == "u" && word.Groups[2].Success)
-                    {
-                        text.Append((char)int.Parse(word.Groups[2].Value, CultureInfo.InvariantCulture));
-                        // The character that stands in for it in readers without Unicode.
-                        if (i + 1 < rtf.Length && rtf[i + 1] != '\\' && rtf[i + 1] != '{' && rtf[i + 1] != '}')
-                            ++i;
-                    }
-                }
-                else if (!skip && c != '\r' && c != '\n')
-                {
-                    text.Append(c);
-                }
-            }
-            return text.ToString().Trim();
-        }
+        private static readonly Regex s_imageSource = new Regex(@"(<img\b[^>]*?\bsrc\s*=\s*)(""[^""]*""|'[^']*')", RegexOptions.IgnoreCase);
 
-        private static readonly Regex s_rtfDestination = new Regex(@"\G\\(\*|fonttbl|colortbl|stylesheet|info|pict)");
-        private static readonly Regex s_rtfControl = new Regex(@"\G(?:([a-z]+)(-?\d+)? ?|'([0-9a-fA-F]{2})|(.))", RegexOptions.Singleline);
+        /// <summary>
+        /// Each image address of the HTML that the map gives a new address for (not null) gets it.
+        /// </summary>
+        private static string RewriteImageSources(string html, Func<string, string> map) =>
+            s_imageSource.Replace(html, m =>
+            {
+                string source = WebUtility.HtmlDecode(m.Groups[2].Value.Substring(1, m.Groups[2].Value.Length - 2));
+                string mapped = map(source);
+                return mapped == null ? m.Value : m.Groups[1].Value + "\"" + WebUtility.HtmlEncode(mapped) + "\"";
+            });
+
+        private static bool IsRelative(string source) =>
+            source.Length > 0 && !Uri.TryCreate(source, UriKind.Absolute, out _) && !Path.IsPathRooted(source);
+
+        /// <summary>
+        /// The file an image address leads to on this machine (a path or a file: URI), or null.
+        /// </summary>
+        private static string LocalPath(string source)
+        {
+            if (Uri.TryCreate(source, UriKind.Absolute, out Uri uri))
+                return uri.IsFile ? uri.LocalPath : null;
+            return Path.IsPathRooted(source) ? source : null;
+        }
 
         #endregion
     }
