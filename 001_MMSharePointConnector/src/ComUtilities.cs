@@ -1,9 +1,11 @@
 using System;
 using System.Runtime.InteropServices;
+using MMSharePointConnector;
 
-namespace MMSharePointConnector
+namespace Elnerex
 {
-    public static class ComUtilities
+    // One class with src/Elnerex/ComUtilities.cs (MMSharePointConnector.ComUtilities hid it).
+    public static partial class ComUtilities
     {
         /// <summary>
         /// Releases the supplied com object.  
@@ -12,7 +14,7 @@ namespace MMSharePointConnector
         /// </summary>
         /// <param name="reference">Reference to the com object.</param>
         /// <returns>The count of remaining references to the object</returns>
-        public static int Release(object reference)
+        public static int Release(this object reference)
         {
             int count = 0;
             try

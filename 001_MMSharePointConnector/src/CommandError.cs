@@ -32,7 +32,7 @@ namespace MMSharePointConnector
 		/// Used when the failing operation is not known; both operation and code default to
 		/// Unknown.
 		/// </summary>
-		public CommandError(string errorDetails, Data.SharePointContext spContext, object[] errorData)
+		public CommandError(string errorDetails, Data.SharePointContext spContext, object[] errorData = null)
 		{
 			this._operation = CommandErrors.SPOperation.Unknown;
 			this._errorCode = CommandErrors.ErrorCode.Unknown;
@@ -145,7 +145,9 @@ namespace MMSharePointConnector
 			DeleteTopics,
 			RefreshMapPart,
 			UpdateMapPartTopics,
-			UpdateMapPartListTopics
+			UpdateMapPartListTopics,
+			SyncOptins,
+			UpdateOptins
 		}
 
 		private int _maxErrorCount = 100;

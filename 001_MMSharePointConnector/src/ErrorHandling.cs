@@ -49,7 +49,7 @@ namespace MMSharePointConnector
         /// </summary>
         /// <param name="ex">The Exception</param>.
         /// <param name="message">The Message text</param>.
-        internal static void HandleException(Exception ex, string message, bool displayMessage)
+        internal static void HandleException(Exception ex, string message, bool displayMessage = true)
         {
             // The error is always logged; only the message box is optional.
             if (displayMessage)

@@ -426,7 +426,7 @@ namespace MMSharePointConnector
 
         public const string BlankStrReplacement = "_x0020_";
 
-        static internal List<MMSharePointConnector.MMHelpers.CustomPropertyInfo> GetCustomPropertiesInfo(MM8.Topic aTopic, bool bidirectionalPropertiesOnly, bool spPropertiesOnly = true)
+        static internal List<MMSharePointConnector.MMHelpers.CustomPropertyInfo> GetCustomPropertiesInfo(MM8.Topic aTopic, bool bidirectionalPropertiesOnly = false, bool spPropertiesOnly = true)
         {
             var propInfoList = new List<MMSharePointConnector.MMHelpers.CustomPropertyInfo>();
 

@@ -222,6 +222,24 @@ namespace MMSharePointConnector
         private MM8.MmDocumentEventFlags _eventType;
         private MM8.IEventEvents_FireEventHandler _fireEventHandler;
  
+        /// <summary>
+        /// Registers the host event for the document event type, before and/or after it happens, and
+        /// hands it to the handler while the event is enabled.
+        /// </summary>
+        public MMEvent(MM8.MmDocumentEventFlags eventType, bool onBefore, bool onAfter, Object pSource, MMEventHandler handlerMethod)
+        {
+            _eventType = eventType;
+            Enabled = true;
+            MM8.MmEventTime time = (onBefore ? MM8.MmEventTime.mmEventTimeBefore : 0) | (onAfter ? MM8.MmEventTime.mmEventTimeAfter : 0);
+            _event = MMAppContext.Instance.MMApp.Events.Add(eventType, time, pSource);
+            _fireEventHandler = (int eventFlag, MM8.MmEventTime eventTime, object source, ref object extra) =>
+            {
+                if (Enabled)
+                    handlerMethod(eventFlag, eventTime, source, ref extra);
+            };
+            ((MM8.IEventEvents_Event)_event).Fire += _fireEventHandler;
+        }
+
         public MM8.MmDocumentEventFlags EventType
         {
             get { return _eventType; }
@@ -237,10 +255,10 @@ namespace MMSharePointConnector
             {
                 if(_event != null)
                 {
-                    ComAwareEventInfo eventMonitor = new ComAwareEventInfo(typeof(MM8.IEventEvents_Event), "Fire");
                     // The handler is detached before the COM object is released, so the event
                     // cannot fire into a released object.
-                    eventMonitor.RemoveEventHandler(_event, _fireEventHandler);
+                    ((MM8.IEventEvents_Event)_event).Fire -= _fireEventHandler;
+                    _event.Delete();
                     Elnerex.ComUtilities.Release(_event);
 
                     _event = null;

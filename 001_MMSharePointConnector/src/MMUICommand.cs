@@ -116,6 +116,33 @@ namespace MMSharePointConnector
         private CommandScope _cmdScope;
         private bool _useAllSelectedToDetermineState;
 
+        /// <summary>
+        /// Creates the host command (caption, tooltip, images), hooks its Click, UpdateState and
+        /// UpdateCommand events, and puts it into the given controls (and dynamic menu).
+        /// </summary>
+        public MMUICommand(string internalCommandName, string commandName, string toolTipShort, string toolTipLong,
+                           string accelerator, CommandScope scope, commandCallback callback, Controls ctrls,
+                           MmDynamicMenu dynamicMenu)
+        {
+            _internalCommandName = internalCommandName;
+            _commandName = commandName;
+            _cmdScope = scope;
+
+            _mmCommand = MMAppContext.Instance.MMApp.Commands.Add(SPConnectorAddIn.AddInProgId, internalCommandName);
+            _mmCommand.Caption = commandName;
+            _mmCommand.ToolTip = Utils.IsBlank(toolTipLong) ? toolTipShort : toolTipLong;
+
+            ICommandEvents_Event evt = (ICommandEvents_Event)_mmCommand;
+            m_Click = new ICommandEvents_ClickEventHandler(callback);
+            evt.Click += m_Click;
+            m_UpdateState = new ICommandEvents_UpdateStateEventHandler(cmd_UpdateState);
+            evt.UpdateState += m_UpdateState;
+            m_UpdateCommand = new ICommandEvents_UpdateCommandEventHandler(_mmCommand_UpdateCommand);
+            evt.UpdateCommand += m_UpdateCommand;
+
+            addToUI(ctrls, MMUtils.GetCmdImagePath(commandName, false), MMUtils.GetCmdImagePath(commandName, true), dynamicMenu);
+        }
+
         public bool UseAllSelectedToDetermineState
         {
             get { return _useAllSelectedToDetermineState; }

@@ -13,6 +13,9 @@ using Elnerex;
 using O365Comm.Columns;
 using O365Comm.Utilities;
 using System.Drawing;
+using Icon = System.Drawing.Icon;
+using OSImages = DraraVan.Utilities.OSImages;
+using View = O365Comm.Connectors.View;
 using Elnerex.RemoteData;
 using MMSharePointConnector.MMHelpers;
 using System.Linq;
@@ -223,7 +226,7 @@ namespace MMSharePointConnector
             String fileName = String.Empty;
             switch (mapPartType)
             {
-                case SyncDefinitionType.SharePointDocument:
+                case SyncDefinitionType.SharePointDocuments:
                 case SyncDefinitionType.SharePointList:
                     fileName = "ListGroupings.xml";
                     break;
@@ -240,7 +243,7 @@ namespace MMSharePointConnector
         /// The extension argument is not used; the image file is always named "folder" inside the
         /// file type images directory.
         /// </summary>
-        public static string GetFolderImagePath(string extension, bool createIfNecessary)
+        public static string GetFolderImagePath(string extension, bool createIfNecessary = true)
         {
             string imagePath = GetPath(SPAIDirectory.FileTypeImages, createIfNecessary);
             imagePath = Path.Combine(imagePath, "folder");
@@ -262,7 +265,7 @@ namespace MMSharePointConnector
             return imagePath;
         }
 
-        public static string GetFileTypeImagePath(string extension, bool createIfNecessary)
+        public static string GetFileTypeImagePath(string extension, bool createIfNecessary = true)
         {
             // Strip off any leading periods.
             extension = extension.TrimStart('.');
@@ -1577,7 +1580,7 @@ namespace MMSharePointConnector
 
                                 sendTopicsCmd.ExecutionFinished -= sendFinishedHandler;
 
-                                EmjFeedbackAction action = sendTopicsCmd.Success ? EmjFeedbackAction.SendSucceded : EmjFeedbackAction.SendFailed;
+                                EmjFeedbackAction action = sendTopicsCmd.Success ? EmjFeedbackAction.SendToSucceded : EmjFeedbackAction.SendToFailed;
 
                                 // The map may be closed by the time sending finishes, so the event
                                 // is sent only while the document is still valid.
@@ -1643,6 +1646,17 @@ namespace MMSharePointConnector
             return connectionList.ToString();
 
        }
+
+        /// <summary>
+        /// Shows the definition's site connections in the map part's SPSiteConnections property
+        /// (and its name as the title), in one undoable map transaction.
+        /// </summary>
+        public static void SetSiteConnectionsProperty(SyncDefinition syncDef, Topic topic)
+        {
+            var setter = new SyncSetter(topic, syncDef);
+            TransactionManager.Instance.PerformTransaction(GetMapIdentifierFromTopic(topic), setter.Execute,
+                Properties.Resources.UndoCaption_StoreSharePointSettings, true);
+        }
 
         /// <summary>
         /// Holds a topic and its definition so the site connection property can be applied later

@@ -223,7 +223,7 @@ namespace MMSharePointConnector
                     command.ExecutionFinished -= syncFinishedHandler;
                     EmjFeedbackAction action = !command.Success
                         ? EmjFeedbackAction.QueryFailed
-                        : (isNewQuery ? EmjFeedbackAction.QueryExecuted : EmjFeedbackAction.QueryRefreshed);
+                        : (isNewQuery ? EmjFeedbackAction.QuerySucceded : EmjFeedbackAction.QueryRefreshed);
                     // Only a new query passes its sync definition to feedback; refreshes send
                     // null.
                     SyncDefinition syncDef = isNewQuery ? (sender as MapPartSynchronizer)?.RefreshContext?.SyncDef : null;
@@ -300,6 +300,71 @@ namespace MMSharePointConnector
             {
                 ComUtilities.Release(custPropsDefinition);
                 custPropsDefinition = null;
+            }
+        }
+
+        #endregion
+
+        #region Connection
+
+        /// <summary>
+        /// Registers the map part business type with its site connections property and variations,
+        /// and hooks its events: a map part topic added to a map, and the host's refresh of one.
+        /// </summary>
+        public void Connect(Application app)
+        {
+            _busTypeRegistry = app.BusinessTypeRegistry;
+            registerSPAIBusinessType();
+            if (_spaiConnectorBizType == null)
+                return;
+            addCustomProperties();
+            _waitingVariation = createVariation(MMUtils.SPMapPartVariation.Waiting, Resources.VariationToolTip_Waiting);
+            _busyVariation = createVariation(MMUtils.SPMapPartVariation.Busy, Resources.VariationToolTip_Busy);
+            _cancelVariation = createVariation(MMUtils.SPMapPartVariation.Cancel, Resources.VariationToolTip_Cancelled);
+            _errorVariation = createVariation(MMUtils.SPMapPartVariation.Error, Resources.VariationToolTip_Error);
+            var events = (IBusinessTypeEvents_Event)_spaiConnectorBizType;
+            events.BusinessTopicAdded += _spConnectorType_BusinessTopicAdded;
+            events.Refresh += SPConnectorTypeRefresh;
+        }
+
+        public void Disconnect(Application app)
+        {
+            try
+            {
+                if (_spaiConnectorBizType != null)
+                {
+                    var events = (IBusinessTypeEvents_Event)_spaiConnectorBizType;
+                    events.BusinessTopicAdded -= _spConnectorType_BusinessTopicAdded;
+                    events.Refresh -= SPConnectorTypeRefresh;
+                    removeAllVariations();
+                    unregisterBusinessType(app);
+                }
+            }
+            finally
+            {
+                ComUtilities.Release(_waitingVariation);
+                ComUtilities.Release(_busyVariation);
+                ComUtilities.Release(_cancelVariation);
+                ComUtilities.Release(_errorVariation);
+                _waitingVariation = _busyVariation = _cancelVariation = _errorVariation = null;
+                ComUtilities.Release(_spaiConnectorBizType);
+                _spaiConnectorBizType = null;
+                _busTypeRegistry = null;
+            }
+        }
+
+        /// <summary>
+        /// Asks for the query of a new map part (lists or document libraries) and creates the map
+        /// part topic with it in one undoable map transaction; the new part then refreshes.
+        /// </summary>
+        public void CreateMapPart(Document doc, UI_Components.View_Models.QueryFilterType filterType)
+        {
+            SyncDefinition syncDef = MMUtils.CreateQuery(filterType);
+            if (syncDef != null)
+            {
+                var create = new SPAICreate(syncDef, true);
+                TransactionManager.Instance.PerformTransaction(MMUtils.GetMapIdentifier(doc), create.Execute,
+                    Resources.SharePointMapPart, true);
             }
         }
 

@@ -64,6 +64,26 @@ namespace MMSharePointConnector
 		}
 
 		/// <summary>
+		/// Registers the business type of synchronized topics with its variations and hooks the host's
+		/// refresh of such a topic.
+		/// </summary>
+		/// <param name="app">Elnerex Application object</param>
+		public void Connect(Application app)
+		{
+			_busTypeRegistry = app.BusinessTypeRegistry;
+			registerSPAIBusinessType();
+			if (_spaiLinkedBizType == null)
+				return;
+			addCustomProperties();
+			_waitingVariation = AddVariation(MMUtils.SPMapPartVariation.Waiting, MMSharePointConnector.Properties.Resources.VariationToolTip_Waiting);
+			_busyVariation = AddVariation(MMUtils.SPMapPartVariation.Busy, MMSharePointConnector.Properties.Resources.VariationToolTip_Busy);
+			_cancelVariation = AddVariation(MMUtils.SPMapPartVariation.Cancel, MMSharePointConnector.Properties.Resources.VariationToolTip_Cancelled);
+			_errorVariation = AddVariation(MMUtils.SPMapPartVariation.Error, MMSharePointConnector.Properties.Resources.VariationResultToolTip_Error);
+			_deletedVariation = AddVariation(MMUtils.SPMapPartVariation.Deleted, MMSharePointConnector.Properties.Resources.VariationToolTip_Deleted);
+			((IBusinessTypeEvents_Event)_spaiLinkedBizType).Refresh += _spResultType_Refresh;
+		}
+
+		/// <summary>
 		/// Unregisters the business type.
 		/// </summary>
 		/// <param name="app">Elnerex Application object</param>

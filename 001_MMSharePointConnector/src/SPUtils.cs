@@ -7,6 +7,8 @@ using MMSharePointConnector.Properties;
 using O365Comm.Columns;
 using O365Comm.Connectors;
 using O365Comm.REST;
+using REST = O365Comm.REST;
+using Attachments = O365Comm.Columns.Attachments;
 using O365Comm.Utilities;
 using System;
 using System.CodeDom.Compiler;
@@ -475,7 +477,7 @@ namespace MMSharePointConnector
 		/// holds a comma (or, with requireSemiColon, any part does), each part ends in ';' and
 		/// parts are joined with a space. For example "1;#Ann" gives "1, Ann".
 		/// </summary>
-		public static string StripSPID(string spVal, bool requireSemiColon)
+		public static string StripSPID(string spVal, bool requireSemiColon = false)
 		{
 	
 			string result = string.Empty;

@@ -1499,7 +1499,7 @@ namespace MMSharePointConnector.Commands
             {
                 case MmCustomPropertyFormatType.mmCustomPropertyFormatTypeBoolean:
                     bool newBoolValue = ConvertBoolSPtoMM(SPFieldVal);
-                    if (isnew || custProp.Value != newBoolValue)
+                    if (isnew || !Equals(custProp.Value, newBoolValue))
                         custProp.Value = newBoolValue;
                     break;
 
@@ -1508,7 +1508,7 @@ namespace MMSharePointConnector.Commands
                 case MmCustomPropertyFormatType.mmCustomPropertyFormatTypeReal:
                     // Text that cannot be parsed becomes -1 through the default passed here.
                     double newDblValue = Number.SPNumberToDouble(SPFieldVal, -1);
-                    if (isnew || custProp.Value != newDblValue)
+                    if (isnew || !Equals(custProp.Value, newDblValue))
                         custProp.Value = newDblValue;
                     break;
 
@@ -1521,7 +1521,7 @@ namespace MMSharePointConnector.Commands
 
                 case MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger:
                     int newIntValue = ConvertIntSPtoMM(SPFieldVal);
-                    if (isnew || custProp.Value != newIntValue)
+                    if (isnew || !Equals(custProp.Value, newIntValue))
                         custProp.Value = newIntValue;
                     break;
 

@@ -613,7 +613,7 @@ namespace MMSharePointConnector.Commands
             _fullReporterKey = NestedActivityReporter.AppendKey(_parentReporterKeyPath, _reporterKey);
         }
 
-        protected virtual void handleError(string details, SharePointContext spContext, bool stopExecution, bool isFatal)
+        protected virtual void handleError(string details, SharePointContext spContext, bool stopExecution = true, bool isFatal = false)
         {
             handleError(CommandErrors.SPOperation.Unknown, CommandErrors.ErrorCode.Unknown, details, spContext, null,
                         stopExecution, isFatal);
@@ -636,12 +636,12 @@ namespace MMSharePointConnector.Commands
             handleError(_operation, CommandErrors.ErrorCode.Unknown, details, _spContext, errorData, stopExecution, isFatal);
         }
 
-        protected virtual void handleError(CommandErrors.ErrorCode error, string details, object[] errorData, bool stopExecution, bool isFatal)
+        protected virtual void handleError(CommandErrors.ErrorCode error, string details, object[] errorData = null, bool stopExecution = true, bool isFatal = false)
         {
             handleError(_operation, error, details, _spContext, errorData, stopExecution, isFatal);
         }
 
-        protected virtual void handleError(CommandErrors.SPOperation operation, CommandErrors.ErrorCode error, string details, SharePointContext spContext, object[] errorData, bool stopExecution, bool isFatal)
+        protected virtual void handleError(CommandErrors.SPOperation operation, CommandErrors.ErrorCode error, string details, SharePointContext spContext = null, object[] errorData = null, bool stopExecution = true, bool isFatal = false)
         {
             // The context is cloned so later changes to _spContext, such as the item set by
             // handleItemError, do not alter errors already recorded.

@@ -1,4 +1,5 @@
 using O365 = O365Comm.Connectors;
+using MMSharePointConnector.Data;
 using System;
 
 namespace MMSharePointConnector.Commands

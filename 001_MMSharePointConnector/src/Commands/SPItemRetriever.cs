@@ -1,5 +1,4 @@
 using MMSharePointConnector.Data;
-using MMSharePointConnector.Mapping;
 using System.Collections.Generic;
 using SP = O365Comm.Connectors;
 

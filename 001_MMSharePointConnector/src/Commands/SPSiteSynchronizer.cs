@@ -627,6 +627,43 @@ namespace MMSharePointConnector.Commands
       }
     }
 
+    /// <summary>
+    /// Queues a synchronizer for the list (and view: an empty id means the list without a view).
+    /// Its key is the list id, so that a successful list is recorded by id; a second view of the
+    /// same list gets the view id added.
+    /// </summary>
+    private void addListToCommandQueue(List spList, string viewGuid)
+    {
+      string sitePath = NestedActivityReporter.AppendKey(_parentReporterKeyPath, _reporterKey);
+      var listSync = new SPListSynchronizer(spList, _refreshContext, sitePath, ref _errors) { ViewId = viewGuid };
+      listSync.Key = ContainsKey(spList.ID) ? spList.ID + "|" + viewGuid : spList.ID;
+      addToCommandQueue(listSync);
+    }
+
+    /// <summary>
+    /// After the connection test: reads the site (CommandExecutionAsync) when it connected; a failed
+    /// test has already recorded its error, so the synchronizer just ends.
+    /// </summary>
+    private void OnSpConnectorExecutionFinished(object sender)
+    {
+      try
+      {
+        SPConnectorCommand spConnector = (SPConnectorCommand)sender;
+        spConnector.ExecutionFinished -= OnSpConnectorExecutionFinished;
+        if (spConnector.Cancelled)
+          endExecution(CommandResult.Cancelled);
+        else if (!spConnector.Success)
+          endExecution(CommandResult.Failed);
+        else
+          StartAsyncExecution();
+      }
+      catch (Exception ex)
+      {
+        Logging.LogException(ex);
+        endExecution(CommandResult.Failed);
+      }
+    }
+
     #endregion
   }
 }

@@ -167,7 +167,7 @@ namespace MMSharePointConnector.Commands
 			{
 				// Cancellation takes priority over failure; an OperationCanceledException from any
 				// nested sync ends as Cancelled, not Failure.
-				this.endExecution(cancelled ? CommandResult.Cancelled : success ? CommandResult.Success : CommandResult.Failure);
+				this.endExecution(cancelled ? CommandResult.Cancelled : success ? CommandResult.Successful : CommandResult.Failed);
 			}
 
 		}
@@ -440,9 +440,9 @@ namespace MMSharePointConnector.Commands
 					_metrics = new Metrics();
 					success = TopicUpdater.UpdateTopicFromSP(itemTopic, _spList, spItem, spFolderPath, _fieldMapping,
 						_spaiMapPart.Guid, _spContext, reportMessage, handleItemError, true, ref _errors);
-					// A partial update still keeps the topic but marks it with the Partial
+					// A partial update still keeps the topic but marks it with the Error
 					// variation instead of removing it.
-					TopicVariation.SetVariation(itemTopic, success ? MMUtils.SPMapPartVariation.Complete : MMUtils.SPMapPartVariation.Partial);
+					TopicVariation.SetVariation(itemTopic, success ? MMUtils.SPMapPartVariation.Normal : MMUtils.SPMapPartVariation.Error);
 					_metrics.reportElapsed("UpdateTopicFromSP");
 				}
 

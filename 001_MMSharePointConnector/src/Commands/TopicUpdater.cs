@@ -364,6 +364,12 @@ namespace MMSharePointConnector.Commands
             }
         }
 
+        /// <summary>Writes the SharePoint item into the topic in one undoable map transaction.</summary>
+        private bool TransactionPerformUpdate()
+        {
+            return PerformMapTransaction(performUpdate, Properties.Resources.UndoCaption_RefreshList);
+        }
+
         private void setBusyVariation(Document doc)
         {
             MMHelpers.TopicVariation.SetVariation(_itemTopic, MMUtils.SPMapPartVariation.Busy, Properties.Resources.ActivityText_RefreshLinkedText);

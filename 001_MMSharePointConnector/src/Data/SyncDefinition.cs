@@ -274,6 +274,21 @@ namespace MMSharePointConnector.Data
 
         #region Helpers
 
+        /// <summary>
+        /// Stores the definition with the map part topic: in its own undoable map transaction, or
+        /// directly when the caller already runs one (useTransaction false).
+        /// </summary>
+        public static bool StoreWithTopic(Topic aTopic, SyncDefinition syncDef, bool useTransaction = true)
+        {
+            if (!useTransaction)
+                return SyncDefStorage.StoreSyncDef(aTopic, syncDef);
+
+            var storage = new SyncDefStorage(aTopic, syncDef);
+            TransactionManager.Instance.PerformTransaction(MMUtils.GetMapIdentifierFromTopic(aTopic), storage.Execute,
+                Resources.UndoCaption_StoreSharePointSettings, true);
+            return storage.StoreResult;
+        }
+
         //
         // Read general sync def info, site connections info and field mappings
         //

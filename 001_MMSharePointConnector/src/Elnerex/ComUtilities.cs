@@ -11,23 +11,8 @@ using Microsoft.Win32;
 
 namespace Elnerex
 {
-    internal static class ComUtilities
+    public static partial class ComUtilities
     {
-        /// <summary>
-        /// Returns the remaining runtime callable wrapper count, or 0 when the reference is null or
-        /// not a COM object.
-        /// </summary>
-        internal static int Release(object reference)
-        {
-            int refsLeft = 0; 
-
-            if (reference != null && reference.GetType().IsCOMObject)
-                refsLeft = Marshal.ReleaseComObject(reference);
-
-
-            return refsLeft; 
-        }
-
         /// <summary>
         /// Returns only the selected topics that have no selected ancestor, so a selected subtree
         /// is handled once through its root.
@@ -79,7 +64,7 @@ namespace Elnerex
             return bHasAncestor; 
         }
 
-        internal static ComObjectWrapper<T> CreateComObjectWrapper<T>(T rawObject) 
+        internal static ComObjectWrapper<T> CreateComObjectWrapper<T>(this T rawObject) 
             where T : class
         {
             return new ComObjectWrapper<T>(rawObject); 

@@ -24,7 +24,7 @@ namespace MMSharePointConnector.MMHelpers
                 // Only query events carry a label, built from the sync definition's object types;
                 // the other events send an empty label.
                 if(action == EmjFeedbackAction.QueryFailed
-                    || action == EmjFeedbackAction.QueryDistributed
+                    || action == EmjFeedbackAction.QueryRefreshed
                     || action == EmjFeedbackAction.QuerySucceded)
                 {
                     feedbackLabel = GetFeedbackLabel(syncDef);

@@ -11,7 +11,6 @@ using System.IO;
 using MMSharePointConnector.Properties;
 using System.Collections.Generic;
 using static MMSharePointConnector.CommandErrors;
-using Grouping;
 
 namespace MMSharePointConnector.MMHelpers
 {
@@ -244,7 +243,7 @@ namespace MMSharePointConnector.MMHelpers
                 // Every SPAI attribute is stored under the single SpaiAttrNameSpace namespace,
                 // keyed by the enum member's name. Renaming a TopicAttrs member orphans values
                 // already saved in maps.
-                using (var topicAttrs = ComUtilities.CreateComObjectWrapper(aTopic[MMHelpers.MMUtils.SpaiAttrNameSpace]))
+                using (var topicAttrs = ComUtilities.CreateComObjectWrapper(aTopic[MMUtils.SpaiAttrNameSpace]))
                     MMUtils.SetMMAttrVal(topicAttrs.Item, AttrName, AttrVal);                
             }
         }
@@ -660,7 +659,7 @@ namespace MMSharePointConnector.MMHelpers
 
                     //Need to check for the casting to be valid.
                     //Otherwise, we get a COM Exception
-                    if (topicTask.Item.Priority != TaskPriority.TaskPriorityUndefined
+                    if (topicTask.Item.Priority != MmTaskPriority.mmTaskPriorityNone
                         && MMCustomProperties.DoesTopicCustPropExist(aTopic, strCustProp))
                     {
                         int mmPriority = MMUtils.GetPriorityIndex(topicTask.Item.Priority);

@@ -1,3 +1,4 @@
+using Elnerex;
 using System;
 using Elnerex.MindManager.Interop;
 

@@ -4,6 +4,7 @@ using System.Linq;
 using MMSharePointConnector.Data;
 using Elnerex.MindManager.Interop;
 using O365Comm.Columns;
+using Elnerex.RemoteData;
 
 namespace MMSharePointConnector.MMHelpers
 {

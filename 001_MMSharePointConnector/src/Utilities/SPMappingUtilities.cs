@@ -12,6 +12,25 @@ namespace MMSharePointConnector.Utilities
 {
     internal static class SPMappingUtilities
     {
+        /// <summary>Internal names of SharePoint's stock columns.</summary>
+        internal static class InternalName_Enum
+        {
+            internal const string Attachments = "Attachments";
+            internal const string Categories = "Categories";
+            internal const string DocIcon = "DocIcon";
+            internal const string DueDate = "DueDate";
+            internal const string EndDate = "EndDate";
+            internal const string EventDate = "EventDate";
+            internal const string LinkTitle = "LinkTitle";
+            internal const string LinkTitleNoMenu = "LinkTitleNoMenu";
+            internal const string PercentComplete = "PercentComplete";
+            internal const string Predecessors = "Predecessors";
+            internal const string Priority = "Priority";
+            internal const string StartDate = "StartDate";
+            internal const string URL = "URL";
+            internal const string fAllDayEvent = "fAllDayEvent";
+        }
+
         internal static SPFieldMapping GetSPFieldMapping(BaseColumn column, List spList, bool allowExclusiveTopicField = true)
         {
             var mapping = new SPFieldMapping
@@ -246,7 +265,6 @@ namespace MMSharePointConnector.Utilities
                     yield return TopicField.Hyperlink;
                     break;
 
-                case Number _:
                 case LookupColumn _:
                     yield return TopicField.Number;
                     yield return TopicField.NumberNotes;

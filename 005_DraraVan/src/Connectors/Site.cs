@@ -1731,21 +1731,25 @@ namespace DraraVan.Connectors
                     {
                         // The board is keyed by the sub-site Uri string, and Dictionary.Add throws
                         // on a duplicate key. Each key is removed when that sub-site reports
-                        // completion, and an empty board means the whole level is done.
+                        // completion, and an empty board means the whole level is done. The whole
+                        // board is laid before any child starts, so it cannot run empty early.
                         mSubSiteBoard.Add(site.Uri.ToString(), site);
                         // Subscribe before starting the child's request, so a completion raised
                         // during GetSubSites is not missed.
                         site.GetSubSiteCompleted += _getSubSiteCompletedHandler;
                         site.GetSubSitesCompleted += _getSubSitesCompletedHandler;
+                    }
+                    foreach (Site site in mSubSites)
+                    {
                         // The depth passed down shrinks by one per level. With limit 2, children
                         // get 1 and grandchildren get 0, so they stop. A limit below 1 becomes -1,
                         // which never reaches 0 and walks the whole tree.
                         if (!site.GetSubSites(mGetSubSitesIsRecursive, (mGetSubSitesRecursiveLimit < 1) ? -1 : mGetSubSitesRecursiveLimit - 1))
                         {
                             // A false return means the child started no request and will never
-                            // raise GetSubSitesCompleted. It is taken off the board here so the
-                            // parent does not wait on it.
-                            mSubSiteBoard.Remove(site.Uri.ToString());
+                            // raise GetSubSitesCompleted. It is taken off the board as if it had
+                            // completed, so the last one ends this level too.
+                            callback_GetSubSitesCompleted(site);
                         }
                     }
                 }

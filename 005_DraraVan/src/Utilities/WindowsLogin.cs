@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Security.Cryptography;
 using System.Text;
+using System.Threading;
 using System.Windows.Forms;
 
 namespace DraraVan.Utilities
@@ -78,6 +79,21 @@ namespace DraraVan.Utilities
       if (!AlwaysDisplay && GetCredentials() == DialogResult.None)
         return DialogResult.OK;
 
+      // The dialog may be shown from the thread of a service answer; making a window gives that thread a
+      // window message context, which is taken away again so that later answers are not sent to it.
+      SynchronizationContext context = SynchronizationContext.Current;
+      try
+      {
+        return showDialog(owner);
+      }
+      finally
+      {
+        SynchronizationContext.SetSynchronizationContext(context);
+      }
+    }
+
+    private DialogResult showDialog(IWin32Window owner)
+    {
       using (Form form = new Form())
       {
         form.Text = Caption;

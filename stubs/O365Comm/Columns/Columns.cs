@@ -121,8 +121,8 @@ namespace O365Comm.Columns
 
     public class Choice : BaseColumn
     {
-        public IList<string> Choices { get { return Data.Choices ?? new List<string>(); } }
-        public bool AllowFillIn { get { return Data.FillIn; } }
+        public List<string> Choices { get { return Data.Choices; } set { Data.Choices = value; } }
+        public bool AllowFillIn { get { return Data.FillIn; } set { Data.FillIn = value; } }
         public bool AllowMultiValue { get { return Data.Type == "MultiChoice" || Data.Multi; } }
     }
 
@@ -193,7 +193,7 @@ namespace O365Comm.Columns
     public class PersonOrGroup : BaseColumn
     {
         public bool SupportsMultipleAssignments { get { return Data.Type == "UserMulti" || Data.Multi; } }
-        public bool AllowGroupSelection { get { return Data.AllowGroups; } }
+        public bool AllowGroupSelection { get { return Data.AllowGroups; } set { Data.AllowGroups = value; } }
 
         public static bool IsValidColumnType(string type)
         {
@@ -218,14 +218,16 @@ namespace O365Comm.Columns
     /// <summary>A column as a view sees it: whether the view shows it and whether the service returns it.</summary>
     public class FieldSwitch
     {
-        public FieldSwitch(string spName, bool inView, bool fromService)
+        public FieldSwitch(string spName, string displayName, bool inView, bool fromService)
         {
             SPName = spName;
+            DisplayName = displayName;
             InView = inView;
             FromService = fromService;
         }
 
         public string SPName { get; }
+        public string DisplayName { get; }
         public bool InView { get; set; }
         public bool FromService { get; }
     }

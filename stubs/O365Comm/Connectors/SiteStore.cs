@@ -35,7 +35,7 @@ namespace O365Comm.Connectors
         public bool ReadOnly { get; set; }
         public bool Hidden { get; set; }
         public bool Required { get; set; }
-        public List<string> Choices { get; set; }
+        public List<string> Choices { get; set; } = new List<string>();
         public bool FillIn { get; set; }
         public bool Multi { get; set; }
         public int Decimals { get; set; } = -1;

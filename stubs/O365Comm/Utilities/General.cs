@@ -47,5 +47,11 @@ namespace O365Comm.Utilities
             string[] parts = value.Contains(";#") ? value.Split(new[] { ";#" }, StringSplitOptions.None) : value.Split(';');
             return parts.Select(p => p.Trim()).Where(p => p.Length > 0).ToArray();
         }
+    
+        /// <summary>Two SharePoint ids (GUIDs with or without braces, or numbers) name the same object.</summary>
+        internal static bool SameId(string a, string b)
+        {
+            return string.Equals(a?.Trim('{', '}'), b?.Trim('{', '}'), StringComparison.OrdinalIgnoreCase);
+        }
     }
 }

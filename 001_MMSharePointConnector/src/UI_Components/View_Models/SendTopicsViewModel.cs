@@ -531,7 +531,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
 
                             // Get semantically correct mapping type based on actual field type
                             var defaultMapping = SPMappingUtilities.GetDefaultMappingType(
-                                spField, spList, isTaskList: true);
+                                spField, spList, allowExclusiveTopicField: true);
                             
                             var fieldMapping = new FieldMappingItemViewModel
                             {
@@ -692,7 +692,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
             {
                 // Stored connections start as dummy entries. OnSiteConnectionPropertyChanged
                 // refuses to map a dummy until it has been logged in.
-                var siteConnectionVM = new SiteConnectionViewModel(connection, SPConnector, dummyConnection: true);
+                var siteConnectionVM = new SiteConnectionViewModel(connection, SPConnector, allowUseDummyConnection: true);
                 
                 sites.Add(siteConnectionVM);
             }
@@ -718,7 +718,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
                     SPSiteConnectionByUrlEqualityComparer.Instance.Equals(connection, sc.SiteConnection));
                 
                 // Use existing ViewModel if available, otherwise create new
-                var site = existingSite ?? new SiteConnectionViewModel(connection, SPConnector, dummyConnection: true);
+                var site = existingSite ?? new SiteConnectionViewModel(connection, SPConnector, allowUseDummyConnection: true);
                 newSiteConnections.Add(site);
             }
             
@@ -1000,7 +1000,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
         bool CanAddNewSiteCommand(object obj)
         {
             // An empty site part is allowed in the URL, so a bare host address passes.
-            return SPSiteConnections.IsValidUrl(obj as string, allowEmptySite: true);
+            return SPSiteConnections.IsValidUrl(obj as string, silent: true);
         }
 
         //--------------------
@@ -1037,7 +1037,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
                     }
                 }
 
-                var authenticated = await DialogService?.LoginAsync(scvm, promptForUpdate: true, existingNames: this.SiteConnections.Select(sc => sc.DisplayName), m_cancellationSource.Token);
+                var authenticated = await DialogService?.LoginAsync(scvm, assignName: true, existingNames: this.SiteConnections.Select(sc => sc.DisplayName), m_cancellationSource.Token);
                 if (!authenticated)
                 {
 	                // Ask user if they want to list as a planner site even though they are unable to verify it.
@@ -1123,7 +1123,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
                     }
                 }
 
-                var authenticated = await DialogService?.LoginAsync(scvm, promptForUpdate: true, existingNames: this.SiteConnections.Select(sc => sc.DisplayName), m_cancellationSource.Token);
+                var authenticated = await DialogService?.LoginAsync(scvm, assignName: true, existingNames: this.SiteConnections.Select(sc => sc.DisplayName), m_cancellationSource.Token);
                 if (!authenticated)
                 {
 	                // Ask user if they want to list as a planner site even though they are unable to verify it.
@@ -1336,7 +1336,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
                     {
                         // Get semantically correct mapping based on actual field type
                         resetMapping = SPMappingUtilities.GetDefaultMappingType(
-                            spField, spList, isTaskList: true);
+                            spField, spList, allowExclusiveTopicField: true);
                         Logging.Log($"Reset: Field '{fieldMapping.SharePointFieldName}' → '{Converters.TopicFieldConverter.Convert(resetMapping)}'");
                     }
                     else

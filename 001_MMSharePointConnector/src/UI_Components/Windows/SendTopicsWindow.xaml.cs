@@ -17,6 +17,7 @@ using O365Comm.Utilities;
 using MMSharePointConnector.Properties;
 using static O365Comm.Connectors.List;
 using MMSharePointConnector.UI_Components.Controls;
+using Win32Window = DraraVan.Utilities.Win32Window;
 
 namespace MMSharePointConnector.UI_Components.Windows
 {
