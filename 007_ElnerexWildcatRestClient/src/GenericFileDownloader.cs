@@ -29,7 +29,7 @@ namespace Elnerex.Wildcat.RestClient
                 {
                     // Throws on a non-success status before anything is written to tempPath.
                     responseMessage.EnsureSuccessStatusCode();
-                    await responseMessage.Content.ReadAsFileAsync(tempPath);
+                    await responseMessage.Content.ReadAsFileAsync(tempPath, true);
                     
                     // convert svg files to png
                     if (downloadUrl.Contains(".svg") | forceSvgConvert)

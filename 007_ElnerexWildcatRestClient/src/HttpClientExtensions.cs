@@ -1,5 +1,6 @@
 using System;
 using System.Net.Http;
+using System.Threading;
 using System.Threading.Tasks;
 
 namespace Elnerex.Wildcat.RestClient
@@ -47,6 +48,34 @@ namespace Elnerex.Wildcat.RestClient
             preAction(request);
 
             return httpClient.SendAsync(request);
+        }
+
+        public static Task<HttpResponseMessage> GetAsync(this HttpClient httpClient, Uri uri, Action<HttpRequestMessage> preAction, CancellationToken cancellationToken)
+        {
+            HttpRequestMessage request = new HttpRequestMessage(HttpMethod.Get, uri);
+            preAction(request);
+            return httpClient.SendAsync(request, cancellationToken);
+        }
+
+        public static Task<HttpResponseMessage> PostAsync(this HttpClient httpClient, Uri uri, HttpContent content, Action<HttpRequestMessage> preAction, CancellationToken cancellationToken)
+        {
+            HttpRequestMessage request = new HttpRequestMessage(HttpMethod.Post, uri) { Content = content };
+            preAction(request);
+            return httpClient.SendAsync(request, cancellationToken);
+        }
+
+        public static Task<HttpResponseMessage> PutAsync(this HttpClient httpClient, Uri uri, HttpContent content, Action<HttpRequestMessage> preAction, CancellationToken cancellationToken)
+        {
+            HttpRequestMessage request = new HttpRequestMessage(HttpMethod.Put, uri) { Content = content };
+            preAction(request);
+            return httpClient.SendAsync(request, cancellationToken);
+        }
+
+        public static Task<HttpResponseMessage> DeleteAsync(this HttpClient httpClient, Uri uri, Action<HttpRequestMessage> preAction, CancellationToken cancellationToken)
+        {
+            HttpRequestMessage request = new HttpRequestMessage(HttpMethod.Delete, uri);
+            preAction(request);
+            return httpClient.SendAsync(request, cancellationToken);
         }
      
         #endregion

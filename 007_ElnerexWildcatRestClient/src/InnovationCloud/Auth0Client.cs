@@ -8,8 +8,6 @@ namespace Elnerex.Wildcat.RestClient.InnovationCloud
 {
     public class Auth0Client
     {
-        private const string AUTH0_DOMAIN = "auth-tenant.example";
-
         public Auth0Client()
         {
          
@@ -22,7 +20,8 @@ namespace Elnerex.Wildcat.RestClient.InnovationCloud
         public Task<JObject> GetUserInfo(string accessToken)
         {
             HttpClient client = new HttpClient();
-            string url = string.Format("https://{0}/userinfo?access_token={1}", AUTH0_DOMAIN, accessToken);
+            // The sign-in provider's address comes from the settings (Auth0Url).
+            string url = string.Format("{0}/userinfo?access_token={1}", Properties.Settings.Default.Auth0Url.TrimEnd('/'), accessToken);
 
             Task<Task<JObject>> task = client.GetAsync(url).ContinueWith(userInfoTask =>
             {

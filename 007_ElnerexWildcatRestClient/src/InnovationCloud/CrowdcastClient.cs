@@ -5,6 +5,8 @@ using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Threading.Tasks;
 using JWT;
+using JWT.Algorithms;
+using JWT.Serializers;
 using Elnerex.IO.Log;
 using Newtonsoft.Json.Linq;
 
@@ -100,8 +102,8 @@ namespace Elnerex.Wildcat.RestClient.InnovationCloud
             {"userEid", userEid}
             };
 
-            var key = JsonWebToken.Base64UrlDecode("YOUR_JWT_SIGNING_KEY");
-            var token = JsonWebToken.Encode(payload, key, JwtHashAlgorithm.HS256);
+            var key = new JwtBase64UrlEncoder().Decode("YOUR_JWT_SIGNING_KEY");
+            var token = new JwtEncoder(new HMACSHA256Algorithm(), new JsonNetSerializer(), new JwtBase64UrlEncoder()).Encode(payload, key);
 
             return token;
         }

@@ -43,10 +43,11 @@ namespace Elnerex.Wildcat.RestClient.InnovationCloud
     }
 
     /// <summary>
-    /// Internal, so only this assembly can read or replace the refresh token.
+    /// Internal, so only this assembly can read or replace the tokens.
     /// </summary>
     internal interface IDesktopServerClientInternal
     {
         string RefreshToken { get; set; }
+        string IdToken { get; set; }
     }
 }

@@ -24,7 +24,7 @@ namespace Elnerex.Wildcat.RestClient.InnovationCloud
             var authInfo = string.Format("{0}:{1}", "YOUR_INTERCOM_APP_ID", "YOUR_INTERCOM_API_KEY");
             authInfo = Convert.ToBase64String(Encoding.ASCII.GetBytes(authInfo));
             _intercomClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Basic", authInfo);
-            _intercomClient.BaseAddress = new Uri("https://api.intercom.io/");
+            _intercomClient.BaseAddress = new Uri(Properties.Settings.Default.IntercomUrl);
             _intercomClient.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
         }
 
@@ -96,6 +96,8 @@ namespace Elnerex.Wildcat.RestClient.InnovationCloud
 
                 jsonObject["metadata"] = metadataJson;
             }
+
+            Post("events", jsonObject, nameof(SendEvent));
         }
 
         public void SetUserCustomData(string userId, Dictionary<string, string> customData)
@@ -111,6 +113,27 @@ namespace Elnerex.Wildcat.RestClient.InnovationCloud
             }
 
             jsonObject["custom_attributes"] = metadataJson;
+
+            Post("users", jsonObject, nameof(SetUserCustomData));
+        }
+
+        /// <summary>
+        /// Sends the body without waiting for the answer; a failure is only logged.
+        /// </summary>
+        private Task Post(string path, JObject body, string caller)
+        {
+            var content = new StringContent(body.ToString(), Encoding.UTF8, "application/json");
+            return _intercomClient.PostAsync(path, content).ContinueWith(postTask =>
+            {
+                try
+                {
+                    postTask.Result.EnsureSuccessStatusCode();
+                }
+                catch (Exception ex)
+                {
+                    ClientLogManager.LogExceptionAsError(ex, "REST", $"{nameof(IntercomClient)}.{caller}");
+                }
+            });
         }
 
         private Task<JToken> MakeTask(JToken token)

@@ -2142,6 +2142,132 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
+        ///   Looks up a localized string similar to Comments.
+        /// </summary>
+        internal static string JiraTopicComments {
+            get {
+                return ResourceManager.GetString("JiraTopicComments", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Due Date.
+        /// </summary>
+        internal static string JiraTopicDueDate {
+            get {
+                return ResourceManager.GetString("JiraTopicDueDate", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Hyperlink.
+        /// </summary>
+        internal static string JiraTopicHyperlink {
+            get {
+                return ResourceManager.GetString("JiraTopicHyperlink", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Icon.
+        /// </summary>
+        internal static string JiraTopicIcon {
+            get {
+                return ResourceManager.GetString("JiraTopicIcon", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Notes.
+        /// </summary>
+        internal static string JiraTopicNotes {
+            get {
+                return ResourceManager.GetString("JiraTopicNotes", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Priority.
+        /// </summary>
+        internal static string JiraTopicPriority {
+            get {
+                return ResourceManager.GetString("JiraTopicPriority", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Date Property.
+        /// </summary>
+        internal static string JiraTopicPropertyDate {
+            get {
+                return ResourceManager.GetString("JiraTopicPropertyDate", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Date &amp; Time Property.
+        /// </summary>
+        internal static string JiraTopicPropertyDateTime {
+            get {
+                return ResourceManager.GetString("JiraTopicPropertyDateTime", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Number Property.
+        /// </summary>
+        internal static string JiraTopicPropertyNumber {
+            get {
+                return ResourceManager.GetString("JiraTopicPropertyNumber", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Text Property.
+        /// </summary>
+        internal static string JiraTopicPropertyText {
+            get {
+                return ResourceManager.GetString("JiraTopicPropertyText", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Resource.
+        /// </summary>
+        internal static string JiraTopicResource {
+            get {
+                return ResourceManager.GetString("JiraTopicResource", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Start Date.
+        /// </summary>
+        internal static string JiraTopicStartDate {
+            get {
+                return ResourceManager.GetString("JiraTopicStartDate", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Tag.
+        /// </summary>
+        internal static string JiraTopicTag {
+            get {
+                return ResourceManager.GetString("JiraTopicTag", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Topic Text.
+        /// </summary>
+        internal static string JiraTopicText {
+            get {
+                return ResourceManager.GetString("JiraTopicText", resourceCulture);
+            }
+        }
+        
+        /// <summary>
         ///   Looks up a localized string similar to Users.
         /// </summary>
         internal static string JiraUserLabel {

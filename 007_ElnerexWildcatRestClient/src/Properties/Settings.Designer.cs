@@ -40,5 +40,19 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         public string Elnerex_Wildcat_RestClient_SharePointCopy_Copy {
             get => ((string)(this["Elnerex_Wildcat_RestClient_SharePointCopy_Copy"]));
         }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("https://auth-tenant.example")]
+        public string Auth0Url {
+            get => ((string)(this["Auth0Url"]));
+        }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("https://api.intercom.io/")]
+        public string IntercomUrl {
+            get => ((string)(this["IntercomUrl"]));
+        }
     }
 }

@@ -10,6 +10,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
         [EnumMember(Value = "cloud")]
         Cloud,
         [EnumMember(Value = "onPremises")]
-        OnPremises
+        OnPremises,
+        [EnumMember(Value = "sendTo")]
+        SendTo,
+        [EnumMember(Value = "onRoad")]
+        OnRoad
     }
 }

@@ -442,7 +442,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                         token = JiraTokens.CreateTokensFromAuthResponce(await resp.Content.ReadAsJObjectAsync());
                         resource = new JiraResource()
                         {
-                            ConnectionType = Elnerex.RemoteData.EmjRemoteConnectionType.OnPremises,
+                            ConnectionType = EmjRemoteConnectionType.OnPremises,
                             Id = JiraResourceUtilities.BuildOnPremisesId(BaseUri),
                             Name = new Uri(BaseUri).Host,
                             Url = BaseUri,

@@ -1,10 +1,9 @@
 using Elnerex.IO.Log;
 using Elnerex.IO.Utilities;
 using Elnerex.UI.Controls;
-using Elnerex.Wildcat.RestClient.Logic;
-using Elnerex.Wildcat.RestClient.RemoteData.iManageCloud;
 using Elnerex.Wildcat.RestClient.RemoteFiles;
 using Elnerex.Wildcat.RestClient.Utils;
+using Elnerex.Wildcat.RestClient.Extensions;
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections.Generic;
@@ -213,7 +212,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
 
       private JObject GetClientSettings()
       {
-         var clientSettings = new JiraDataClientSettings()
+         var clientSettings = new JiraClientSerializationSettings()
          {
             Tokens = this.Tokens,
             Resource = this.Resource,
@@ -274,7 +273,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
       {
          try
          {
-            var clientSettings = JiraDataClientSettings.Deserialize(jsonSettings);
+            var clientSettings = JiraClientSerializationSettings.Deserialize(jsonSettings);
             this.Tokens = clientSettings.Tokens;
             this.Resource = clientSettings.Resource;
             this.Queries = clientSettings.Queries;
@@ -351,7 +350,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
 
       public string Name
       {
-         get => Resource.Name ?? Wildcat.RestClient.Properties.Resources.JiraName;
+         get => Resource.Name ?? Elnerex.Wildcat.RestClient.Properties.Resources.JiraName;
          set => Resource.Name = value;
       }
 
@@ -492,7 +491,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                if (!licenseTask.IsCompleted)
                {
                   RestSyncronizationContext.SetSynchronizationContext();
-                  using var progressForm = new ProgressForm(Wildcat.RestClient.Properties.Resources.WaitLabel, RemoteUIUtils.LoginVisibilityDelay);
+                  using var progressForm = new ProgressForm(Elnerex.Wildcat.RestClient.Properties.Resources.WaitLabel, RemoteUIUtils.LoginVisibilityDelay);
                   licenseTask.ContinueWith(t =>
                   {
                      RestSyncronizationContext.Post(_ =>
@@ -510,6 +509,13 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                }
             }
             if (!valid & showInvalidLicenseWindow)
+            {
+               ShowInvalidLicenseWindow();
+            }
+
+            // The paywall is a WPF window, shown from a method of its own, so that the check
+            // above also runs where WPF cannot be loaded.
+            void ShowInvalidLicenseWindow()
             {
                // Accepting the paywall window makes this call valid and forces a fresh licence
                // query next time.
@@ -850,12 +856,13 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                else if (!string.IsNullOrEmpty(filterId))
                {
                   // Assignees are taken from up to 500 filter issues and deduplicated by
-                  // accountId. No endpoint is set, so the loop runs once.
+                  // accountId (Cloud) or key (Data Center, which has no accountId). No endpoint
+                  // is set, so the loop runs once.
                   var (jsonIssues, jsonNames) = await SearchIssuesAsync(filterId, new[] { "assignee" }, c_maxItemCount);
                   var users = jsonIssues.Cast<JObject>()
                                         .Select(j => (j["fields"]["assignee"]) as JObject)
                                         .Where(j => j != null)
-                                        .GroupBy(j => j!["accountId"], JToken.EqualityComparer)
+                                        .GroupBy(j => j!["accountId"] ?? j["key"], JToken.EqualityComparer)
                                         .Select(g => g.FirstOrDefault())
                                         .ToList();
                   allUsers.AddRange(users!);
@@ -1040,7 +1047,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             // No paywall window is shown here, and an invalid licence is reported by throwing.
             if (!GetLicenseValid())
             {
-               throw new InvalidOperationException(Wildcat.RestClient.Properties.Resources.ErrorJiraInvalidLicense);
+               throw new InvalidOperationException(Elnerex.Wildcat.RestClient.Properties.Resources.ErrorJiraInvalidLicense);
             }
 
             if (!await InitAsync())
@@ -1137,7 +1144,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
          {
             if (!GetLicenseValid())
             {
-               throw new InvalidOperationException(Wildcat.RestClient.Properties.Resources.ErrorJiraInvalidLicense);
+               throw new InvalidOperationException(Elnerex.Wildcat.RestClient.Properties.Resources.ErrorJiraInvalidLicense);
             }
 
             if (!await this.InitAsync())
@@ -1232,7 +1239,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
          {
             if (!GetLicenseValid())
             {
-               throw new InvalidOperationException(Wildcat.RestClient.Properties.Resources.ErrorJiraInvalidLicense);
+               throw new InvalidOperationException(Elnerex.Wildcat.RestClient.Properties.Resources.ErrorJiraInvalidLicense);
             }
 
             if (!await this.InitAsync())
@@ -1743,7 +1750,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                   topics = new JArray(jsons.ToArray());
                }
                break;
-            case JiraQueryListStyle.SimpleHierarchy:
+            case JiraQueryListStyle.Hierarchical:
                {
                   var epicLinkFieldId = fieldDescriptions.FirstOrDefault(f => f.Name == "Epic Link")?.Id ?? string.Empty;
                   var hierarchy = new Dictionary<string, List<string>>();
@@ -1835,7 +1842,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
          {
             // Ungrouped issues form one group placed first. For example, A{x}, B{x,y} and C{} give
             // None:[C], x:[A,B], y:[B].
-            groupedIssues.Insert(0, Tuple.Create(Wildcat.RestClient.Properties.Resources.JiraNoneGroupName, remainingIssues));
+            groupedIssues.Insert(0, Tuple.Create(Elnerex.Wildcat.RestClient.Properties.Resources.JiraNoneGroupName, remainingIssues));
          }
          return groupedIssues;
       }

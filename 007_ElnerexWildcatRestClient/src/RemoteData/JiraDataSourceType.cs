@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using Elnerex.MindManager.Extensibility;
 using Elnerex.Wildcat.RestClient.Utils;
 
 namespace Elnerex.Wildcat.RestClient.RemoteData

@@ -12,7 +12,12 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
 		/// The copy is made by a JSON round trip, so only members the serializer writes are carried
 		/// over.
 		/// </summary>
-		public static T CloneAsJsonObject<T>(this T obj) where T : JiraItem => JObject.FromObject(obj).ToObject<T>();
+		public static T CloneAsJsonObject<T>(this T obj) where T : class => JObject.FromObject(obj).ToObject<T>();
+
+		/// <summary>
+		/// The same copy made into a derived type (e.g. an item into its view model).
+		/// </summary>
+		public static TTo CloneAsJsonObject<TFrom, TTo>(this TFrom obj) where TFrom : class where TTo : TFrom => JObject.FromObject(obj).ToObject<TTo>();
 		public static void SetFromAsJsonObject<T>(this T obj, T srcObject) where T : JiraItem
 		{
 			JsonSerializerSettings jsonSettings = new JsonSerializerSettings()
@@ -28,7 +33,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
 		/// Equality compares the serialized JSON trees, so members the serializer skips never
 		/// affect the result.
 		/// </summary>
-		public static bool EqualsAsJsonObject<T>(this T obj1, T obj2) where T : JiraItem
+		public static bool EqualsAsJsonObject<T>(this T obj1, T obj2) where T : class
 		{
 			JObject source = JObject.FromObject(obj1);
 			JObject target = JObject.FromObject(obj2);

@@ -101,7 +101,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
 
         public string TopicFieldName
         {
-            get { return TopicFieldConverter.Convert(TopicField, TopicFieldConverter.TopicFieldDefaultNames); }
+            get { return RemoteDataUtilities.GetTopicFieldName(TopicField); }
         }
 
         public TopicField TopicFieldSingleOption

@@ -1,7 +1,5 @@
 using System.Linq;
 using System.Runtime.Serialization;
-using Elnerex.Wildcat.RestClient.Clients;
-using Elnerex.Wildcat.RestClient.Models;
 using Elnerex.IO;
 using Elnerex.IO.Utilities;
 using Elnerex.UI.WPF.ViewModels;

@@ -5,13 +5,6 @@ using System.Collections.Generic;
 
 namespace Elnerex.Wildcat.RestClient.RemoteData
 {
-    public class RemoteDataSiteInformation
-    {
-        public string SiteId { get; set; } = string.Empty;
-        public EmjRemoteConnectionType ConnectionType { get; set; }
-        public Uri SiteUri { get; set; }
-    }
-
     /// <summary>
     /// Source types are indexed by TypeUri. Two types with the same URI make the constructor throw.
     /// </summary>

@@ -61,12 +61,40 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
         public const int MaxQueryNameLength = 80;
 
         /// <summary>
+        /// The bounds of a date filter that takes any date.
+        /// </summary>
+        public static readonly DateTime c_minFilterDate = new DateTime(1900, 1, 1);
+        public static readonly DateTime c_maxFilterDate = new DateTime(2999, 12, 31);
+
+        /// <summary>
+        /// Default captions of the remote fields that several sources share, by field id.
+        /// </summary>
+        public static IReadOnlyDictionary<string, string> FieldDefaultNames { get; } = new Dictionary<string, string>
+        {
+            { "title", Elnerex.Wildcat.RestClient.Properties.Resources.TitleLabel },
+            { "body", Elnerex.Wildcat.RestClient.Properties.Resources.BodyLabel },
+            { "description", Elnerex.Wildcat.RestClient.Properties.Resources.DescriptionLabel },
+            { "categories", Elnerex.Wildcat.RestClient.Properties.Resources.CategoriesLabel },
+            { "importance", Elnerex.Wildcat.RestClient.Properties.Resources.ImportanceLabel },
+            { "status", Elnerex.Wildcat.RestClient.Properties.Resources.StatusLabel },
+            { "priority", Elnerex.Wildcat.RestClient.Properties.Resources.PriorityLabel },
+            { "percentComplete", Elnerex.Wildcat.RestClient.Properties.Resources.PercentCompleteLabel },
+            { "startDateTime", Elnerex.Wildcat.RestClient.Properties.Resources.StartDateLabel },
+            { "dueDateTime", Elnerex.Wildcat.RestClient.Properties.Resources.DueDateLabel },
+            { "createdDateTime", Elnerex.Wildcat.RestClient.Properties.Resources.CreatedDateLabel },
+            { "isReminderOn", Elnerex.Wildcat.RestClient.Properties.Resources.IsReminderOnLabel },
+        };
+
+        /// <summary>
         /// Each topic field maps to the object member that carries it. All Property slots share
         /// "properties". A field with no entry has no member, and the indexer throws for it.
         /// </summary>
         public static IReadOnlyDictionary<TopicField, string> c_topicFieldToObjectFieldName = new Dictionary<TopicField, string>
         {
             { Elnerex.RemoteData.TopicField.TopicText, Text },
+            { Elnerex.RemoteData.TopicField.Text, Text },
+            { Elnerex.RemoteData.TopicField.Default, Text },
+            { Elnerex.RemoteData.TopicField.Tag, Tags },
             { Elnerex.RemoteData.TopicField.Tags, Tags },
             { Elnerex.RemoteData.TopicField.Icons, Icons },
             { Elnerex.RemoteData.TopicField.Hyperlink, Hyperlinks },
@@ -80,12 +108,15 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             { Elnerex.RemoteData.TopicField.Property06, Properties },
             { Elnerex.RemoteData.TopicField.Property07, Properties },
             { Elnerex.RemoteData.TopicField.Property09, Properties },
+            { Elnerex.RemoteData.TopicField.AttributeText1, Properties },
+            { Elnerex.RemoteData.TopicField.AttributeTextList, Properties },
+            { Elnerex.RemoteData.TopicField.AttributeBoolean1, Properties },
             { Elnerex.RemoteData.TopicField.Priority, Priority },
             { Elnerex.RemoteData.TopicField.Progress, Progress },
             { Elnerex.RemoteData.TopicField.StartDate, StartDate },
             { Elnerex.RemoteData.TopicField.DueDate, DueDate },
             { Elnerex.RemoteData.TopicField.Resources, Resources },
-            { Elnerex.RemoteData.TopicField.Text, Notes },
+            { Elnerex.RemoteData.TopicField.Notes, Notes },
             { Elnerex.RemoteData.TopicField.Comments, Comments },
         };
     }

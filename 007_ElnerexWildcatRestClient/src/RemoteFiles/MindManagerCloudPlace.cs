@@ -60,7 +60,15 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         /// <param name="refreshToken"></param>
         public MindManagerCloudPlace(string accessToken, string refreshToken)
         {
+            // The tokens come as AccessToken and RefreshToken gave them (encoded for the registry);
+            // they go to the desktop client when the host hands it in.
+            m_accessToken = DecodeField(accessToken);
+            m_refreshToken = DecodeField(refreshToken);
         }
+
+        private readonly string m_accessToken;
+        private readonly string m_refreshToken;
+        private IRemoteFileClientHost m_host;
 
         #endregion
 
@@ -117,9 +125,9 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         /// </summary>
         private static string PersonalFolderId => "2";
 
-        private static string RootFolderName => RestClient.Properties.Resources.AllFilesLabel;
+        private static string RootFolderName => Properties.Resources.AllFilesLabel;
 
-        private static string SharedWithMeName => RestClient.Properties.Resources.SharedWithMe;
+        private static string SharedWithMeName => Properties.Resources.SharedWithMe;
 
         /// <summary>
         /// Built again on every read, so Owner always reflects the current CurrentUser; changes
@@ -129,7 +137,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
             new RemoteFolder("0") { Name = RootFolderName, FolderType = RemoteFolder.EmjFolderType.Root, Permissions = new RemotePermissions { CanOpen = true, CanEdit = false, CanRename = false, CanDelete = false }, Owner = CurrentUser };
 
         private RemoteFolder PersonalFolderInfo =>
-            new RemoteFolder(PersonalFolderId) { Name = RestClient.Properties.Resources.MyFilesDrive, FolderType = RemoteFolder.EmjFolderType.Drive, Permissions = new RemotePermissions { CanOpen = true, CanEdit = true, CanRename = false, CanDelete = false }, PathCollection = new List<RemoteBase>{new RemoteBase("0"){ Name = RootFolderName } }, Owner = CurrentUser };
+            new RemoteFolder(PersonalFolderId) { Name = string.Format(Properties.Resources.MyFilesDrive, Properties.Resources.MindManagerCloudServiceName), FolderType = RemoteFolder.EmjFolderType.Drive, Permissions = new RemotePermissions { CanOpen = true, CanEdit = true, CanRename = false, CanDelete = false }, PathCollection = new List<RemoteBase>{new RemoteBase("0"){ Name = RootFolderName } }, Owner = CurrentUser };
 
         private RemoteFolder SharedWithMeFolderInfo =>
             new RemoteFolder("1") { Name = SharedWithMeName, FolderType = RemoteFolder.EmjFolderType.SharedWithMe, Permissions = new RemotePermissions { CanOpen = true, CanEdit = false, CanRename = false, CanDelete = false }, PathCollection = new List<RemoteBase> { new RemoteBase("0") { Name = RootFolderName } }, Owner = CurrentUser };
@@ -151,6 +159,11 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                 return MmRegistryUtilities.EncodeSecureMmRegistryValue(field, "REGISTRY_ENCODING_PASSPHRASE_PLACEHOLDER");
             }
             return string.Empty;
+        }
+
+        private static string DecodeField(string field)
+        {
+            return string.IsNullOrEmpty(field) ? string.Empty : MmRegistryUtilities.DecodeSecureMmRegistryValue(field, "REGISTRY_ENCODING_PASSPHRASE_PLACEHOLDER");
         }
 
         /// <summary>
@@ -309,7 +322,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         {
             // The caller's token is passed both to the HTTP call and to DoRequest. Request headers
             // are set on each send with the access token current at that moment.
-            return DoRequest(() => DesktopClient.CommonClient.GetAsync(uri, r => DesktopClient.SetRequestHeaders(r, log: true, useAccessToken: true), RemoteRequestHost.GetCancellationToken(requestHost)), RemoteRequestHost.GetCancellationToken(requestHost), ensureOk);
+            return DoRequest(() => DesktopClient.CommonClient.GetAsync(uri, r => DesktopClient.SetRequestHeaders(r, withJsonHeader: true, withIdToken: true), RemoteRequestHost.GetCancellationToken(requestHost)), RemoteRequestHost.GetCancellationToken(requestHost), ensureOk);
         }
 
         /// <summary>
@@ -321,7 +334,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         /// <param name="ensureOk"> Whether the response should have sucessfull status code</param>
         private Task<HttpResponseMessage> DoPutAsync(Uri uri, HttpContent content, IRemoteRequestHost requestHost, bool ensureOk = true)
         {
-            return DoRequest(() => DesktopClient.CommonClient.PutAsync(uri, content, r => DesktopClient.SetRequestHeaders(r, log: true, useAccessToken: true), RemoteRequestHost.GetCancellationToken(requestHost)), RemoteRequestHost.GetCancellationToken(requestHost), ensureOk);
+            return DoRequest(() => DesktopClient.CommonClient.PutAsync(uri, content, r => DesktopClient.SetRequestHeaders(r, withJsonHeader: true, withIdToken: true), RemoteRequestHost.GetCancellationToken(requestHost)), RemoteRequestHost.GetCancellationToken(requestHost), ensureOk);
         }
 
         /// <summary>
@@ -333,7 +346,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         /// <param name="ensureOk"> Whether the response should have sucessfull status code</param>
         private Task<HttpResponseMessage> DoPostAsync(Uri uri, HttpContent content, IRemoteRequestHost requestHost, bool ensureOk = true)
         {
-            return DoRequest(() => DesktopClient.CommonClient.PostAsync(uri, content, r => DesktopClient.SetRequestHeaders(r, log: true, useAccessToken: true), RemoteRequestHost.GetCancellationToken(requestHost)), RemoteRequestHost.GetCancellationToken(requestHost), ensureOk);
+            return DoRequest(() => DesktopClient.CommonClient.PostAsync(uri, content, r => DesktopClient.SetRequestHeaders(r, withJsonHeader: true, withIdToken: true), RemoteRequestHost.GetCancellationToken(requestHost)), RemoteRequestHost.GetCancellationToken(requestHost), ensureOk);
         }
 
         /// <summary>
@@ -344,7 +357,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         /// <param name="ensureOk"> Whether the response should have sucessfull status code</param>
         private Task<HttpResponseMessage> DoDeleteAsync(Uri uri, IRemoteRequestHost requestHost, bool ensureOk = true)
         {
-            return DoRequest(() => DesktopClient.CommonClient.DeleteAsync(uri, r => DesktopClient.SetRequestHeaders(r, log: true, useAccessToken: true), RemoteRequestHost.GetCancellationToken(requestHost)), RemoteRequestHost.GetCancellationToken(requestHost), ensureOk);
+            return DoRequest(() => DesktopClient.CommonClient.DeleteAsync(uri, r => DesktopClient.SetRequestHeaders(r, withJsonHeader: true, withIdToken: true), RemoteRequestHost.GetCancellationToken(requestHost)), RemoteRequestHost.GetCancellationToken(requestHost), ensureOk);
         }
 
         /// <summary>
@@ -462,7 +475,20 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         /// <summary>
         /// Host property
         /// </summary>
-        public IRemoteFileClientHost Host { get; set; }
+        public IRemoteFileClientHost Host
+        {
+            get => m_host;
+            set
+            {
+                m_host = value;
+                // A client that has no session yet takes the tokens this place was created with.
+                if (DesktopClient is IDesktopServerClientInternal client && string.IsNullOrEmpty(client.RefreshToken) && !string.IsNullOrEmpty(m_refreshToken))
+                {
+                    client.RefreshToken = m_refreshToken;
+                    client.IdToken = m_accessToken;
+                }
+            }
+        }
 
         /// <summary>
         /// The current user
@@ -544,7 +570,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                 // only waits for it.
                 Task<bool> login = InitAsync(requestHost);
                 RestSyncronizationContext.SetSynchronizationContext();
-                using (Elnerex.UI.Controls.ProgressForm progressDialog = new Elnerex.UI.Controls.ProgressForm(RestClient.Properties.Resources.WaitLabel, RemoteUIUtils.LoginVisibilityDelay))
+                using (Elnerex.UI.Controls.ProgressForm progressDialog = new Elnerex.UI.Controls.ProgressForm(Properties.Resources.WaitLabel, RemoteUIUtils.LoginVisibilityDelay))
                 {
                     // The progress dialog is closed whether the login task completes, faults or is
                     // cancelled. Because the close is posted, it runs on the UI thread that shows
@@ -557,13 +583,16 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                     // appears only after LoginVisibilityDelay, so a quick login shows no dialog.
                     progressDialog.ShowDialog(Host != null ? RemoteRequestHost.GetHostWindow(Host) : null);
                 }
+                // A failed login throws here, so it reaches the message box below.
+                login.GetAwaiter().GetResult();
             }
             catch (Exception e)
             {
                 LogException(e);
-                var title = RestClient.Properties.Resources.LogInFailed;
-                var error = string.Format(RestClient.Properties.Resources.ErrorFormat, GetErrorInfo(e).Description);
-                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, RestClient.Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
+                var title = Properties.Resources.LogInFailed;
+                var errorInfo = GetErrorInfo(e);
+                var error = string.Format(Properties.Resources.ErrorFormat, errorInfo.Code, errorInfo.Description);
+                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
             }
             // The outcome is read from IsInitialized, not from the task's result, so the return
             // value reflects whatever state the login reached.
@@ -683,9 +712,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
             catch (Exception e)
             {
                 LogException(e);
-                var title = RestClient.Properties.Resources.LogOutFailed;
-                var error = string.Format(RestClient.Properties.Resources.ErrorFormat, GetErrorInfo(e).Description);
-                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, RestClient.Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
+                var title = Properties.Resources.LogOutFailed;
+                var errorInfo = GetErrorInfo(e);
+                var error = string.Format(Properties.Resources.ErrorFormat, errorInfo.Code, errorInfo.Description);
+                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
             }
         }
         #endregion
@@ -708,7 +738,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                 // The header icon is scaled for the DPI of the host window.
                 var headerIconSize = BrowseRemoteFileForm.HeaderIconSize.ScaleByDpi(RemoteRequestHost.GetHostWindow(Host));
                 var browseType = BrowseRemoteFileForm.ConvertToBrowseFormType(mode);
-                using (var headerIcon = RestClient.Properties.Resources.SvgMindManagerCloud.RenderSvg(headerIconSize))
+                using (var headerIcon = Properties.Resources.SvgMindManagerCloud.RenderSvg(headerIconSize))
                 using (var browseDlg = new BrowseRemoteFileForm(this, browseType, fileExtensions, string.Empty, string.Empty, "0")
                 {
                     // icon
@@ -745,9 +775,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
             catch (Exception e)
             {
                 LogException(e);
-                var title = RestClient.Properties.Resources.BrowseFailed;
-                var error = string.Format(RestClient.Properties.Resources.ErrorFormat, GetErrorInfo(e).Description);
-                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, RestClient.Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
+                var title = Properties.Resources.BrowseFailed;
+                var errorInfo = GetErrorInfo(e);
+                var error = string.Format(Properties.Resources.ErrorFormat, errorInfo.Code, errorInfo.Description);
+                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
             }
 
             return fileSelected;
@@ -774,7 +805,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
             try
             {
                 var headerIconSize = BrowseRemoteFileForm.HeaderIconSize.ScaleByDpi(RemoteRequestHost.GetHostWindow(Host));
-                using (var headerIcon = RestClient.Properties.Resources.SvgMindManagerCloud.RenderSvg(headerIconSize))
+                using (var headerIcon = Properties.Resources.SvgMindManagerCloud.RenderSvg(headerIconSize))
                 using (var browseDlg = new BrowseRemoteFileForm(this,
                     BrowseRemoteFileForm.EmjBrowseFormType.SelectFolder, null, string.Empty, string.Empty, "0")
                 {
@@ -814,9 +845,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
             catch (Exception e)
             {
                 LogException(e);
-                var title = RestClient.Properties.Resources.BrowseFailed;
-                var error = string.Format(RestClient.Properties.Resources.ErrorFormat, GetErrorInfo(e).Description);
-                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, RestClient.Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
+                var title = Properties.Resources.BrowseFailed;
+                var errorInfo = GetErrorInfo(e);
+                var error = string.Format(Properties.Resources.ErrorFormat, errorInfo.Code, errorInfo.Description);
+                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
             }
 
             return remoteFolder;
@@ -838,7 +870,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
             try
             {
                 var headerIconSize = BrowseRemoteFileForm.HeaderIconSize.ScaleByDpi(RemoteRequestHost.GetHostWindow(Host));
-                using (var headerIcon = RestClient.Properties.Resources.SvgMindManagerCloud.RenderSvg(headerIconSize))
+                using (var headerIcon = Properties.Resources.SvgMindManagerCloud.RenderSvg(headerIconSize))
                 using (var browseDlg = new BrowseRemoteFileForm(this, BrowseRemoteFileForm.EmjBrowseFormType.Save, fileExtensions, filename, string.Empty, "0")
                 {
                     // icon
@@ -889,9 +921,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
             catch (Exception e)
             {
                 LogException(e);
-                var title = RestClient.Properties.Resources.BrowseSaveFailed;
-                var error = string.Format(RestClient.Properties.Resources.ErrorFormat, GetErrorInfo(e).Description);
-                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, RestClient.Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
+                var title = Properties.Resources.BrowseSaveFailed;
+                var errorInfo = GetErrorInfo(e);
+                var error = string.Format(Properties.Resources.ErrorFormat, errorInfo.Code, errorInfo.Description);
+                Elnerex.UI.Controls.MessageBox.Show(title + "\n\n" + error, Properties.Resources.MessageBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.None);
             }
 
             return remoteItem;
@@ -950,7 +983,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                     // Check if the item is a root folder, shared with me folder or personal folder. Not possible to proceed with these folders.
                     if (IsRoot(item) || IsSharedWithMe(item) || IsPersonalFolder(item))
                     {
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorAcessDenied);
+                        throw new InvalidOperationException(Properties.Resources.ErrorAcessDenied);
                     }
 
                     var query = new System.Collections.Specialized.NameValueCollection
@@ -1373,7 +1406,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                     if (IsRoot(item) || IsSharedWithMe(item))
                     {
                         // Folders cannot be created in "All Files" or in Shared With Me.
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorAcessDenied);
+                        throw new InvalidOperationException(Properties.Resources.ErrorAcessDenied);
                     }
                     else
                     {
@@ -1428,7 +1461,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                             if (!validName.Equals(name))
                             {
                                 // "_Name already exists. Duplicate _Names are not allowed"
-                                throw new RemoteNameConflictException(RestClient.Properties.Resources.ErrorConflict);
+                                throw new RemoteNameConflictException(Properties.Resources.ErrorConflict);
                             }
                         }
 
@@ -1512,7 +1545,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                     // The virtual folders cannot be renamed, uploaded to, or downloaded.
                     if (IsRoot(briefItem) || IsSharedWithMe(briefItem) || IsPersonalFolder(briefItem))
                     {
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorAcessDenied);
+                        throw new InvalidOperationException(Properties.Resources.ErrorAcessDenied);
                     }
 
                     var path = string.Empty;
@@ -1557,7 +1590,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                         if (!validName.Equals(newName))
                         {
                             // "_Name already exists. Duplicate _Names are not allowed"
-                            throw new RemoteNameConflictException(RestClient.Properties.Resources.ErrorConflict);
+                            throw new RemoteNameConflictException(Properties.Resources.ErrorConflict);
                         }
                     }
 
@@ -1623,7 +1656,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                     if (IsRoot(item) || IsSharedWithMe(item))
                     {
                         // Files cannot be created in "All Files" or in Shared With Me.
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorAcessDenied);
+                        throw new InvalidOperationException(Properties.Resources.ErrorAcessDenied);
                     }
                     else
                     {
@@ -1671,7 +1704,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                             if (!validName.Equals(filename))
                             {
                                 // "_Name already exists. Duplicate _Names are not allowed"
-                                throw new RemoteNameConflictException(RestClient.Properties.Resources.ErrorConflict);
+                                throw new RemoteNameConflictException(Properties.Resources.ErrorConflict);
                             }
                         }
 
@@ -1748,7 +1781,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
 
                     if (IsRoot(briefItem) || IsSharedWithMe(briefItem) || IsPersonalFolder(briefItem))
                     {
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorAcessDenied);
+                        throw new InvalidOperationException(Properties.Resources.ErrorAcessDenied);
                     }
 
                     Uri uploadUri = null;
@@ -1811,7 +1844,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
 
                     if (IsRoot(briefItem) || IsSharedWithMe(briefItem) || IsPersonalFolder(briefItem))
                     {
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorAcessDenied);
+                        throw new InvalidOperationException(Properties.Resources.ErrorAcessDenied);
                     }
 
                     Uri downloadUri = null;
@@ -1921,7 +1954,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                     var briefItem = new RemoteBriefItem(itemIdOrUrl);
                     if (IsRoot(briefItem) || IsSharedWithMe(briefItem) || IsPersonalFolder(briefItem))
                     {
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorAcessDenied);
+                        throw new InvalidOperationException(Properties.Resources.ErrorAcessDenied);
                     }
 
                     var path = string.Empty;
@@ -1965,7 +1998,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                         if (!validName.Equals(newName))
                         {
                             // "_Name already exists. Duplicate _Names are not allowed"
-                            throw new RemoteNameConflictException(RestClient.Properties.Resources.ErrorConflict);
+                            throw new RemoteNameConflictException(Properties.Resources.ErrorConflict);
                         }
                     }
 
@@ -2027,7 +2060,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                     // The type comes from the id alone, before any request; folders are refused.
                     if (briefItem.Type == RemoteBriefItem.EmjType.Folder)
                     {
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorInvalidType);
+                        throw new InvalidOperationException(Properties.Resources.ErrorInvalidType);
                     }
 
                     var destinationPath = string.Empty;
@@ -2039,7 +2072,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                     if (IsRoot(target) || IsSharedWithMe(target))
                     {
                         // Files cannot be moved to "All Files" or to Shared With Me.
-                        throw new InvalidOperationException(RestClient.Properties.Resources.ErrorAcessDenied);
+                        throw new InvalidOperationException(Properties.Resources.ErrorAcessDenied);
                     }
                     else
                     {
@@ -2090,7 +2123,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
                             if (!validName.Equals(itemName))
                             {
                                 // "_Name already exists. Duplicate _Names are not allowed"
-                                throw new RemoteNameConflictException(RestClient.Properties.Resources.ErrorConflict);
+                                throw new RemoteNameConflictException(Properties.Resources.ErrorConflict);
                             }
                         }
 

@@ -8,6 +8,11 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
     /// </summary>
     public class RemoteNameConflictException : Exception
     {
+        public RemoteNameConflictException(string message)
+        : base(message)
+        {
+        }
+
         public RemoteNameConflictException(string message, System.Exception inner)
         : base(message, inner)
         {

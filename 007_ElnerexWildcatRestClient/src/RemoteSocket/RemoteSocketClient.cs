@@ -61,7 +61,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteSocket
       set { m_socketIo.Options.EIO = value; }
     }
 
-    public Dictionary<string, string> Query
+    public IEnumerable<KeyValuePair<string, string>> Query
     {
       get { return m_socketIo.Options.Query; }
       set { m_socketIo.Options.Query = value; }
@@ -87,11 +87,11 @@ namespace Elnerex.Wildcat.RestClient.RemoteSocket
       var errorMessage = string.Empty;
       // The result is read from Connected, so a reconnect-failed signal sharing this handler
       // yields false.
-      EventHandler connected = (s, e) => tsc.SetResult(Connected);
+      EventHandler connected = (s, e) => tsc.TrySetResult(Connected);
       EventHandler<string> error = (s, e) =>
       {
         errorMessage = e;
-        tsc.SetResult(false);
+        tsc.TrySetResult(false);
       };
 
       try

@@ -26,7 +26,15 @@ namespace Elnerex.Wildcat.RestClient.Utils
     /// </summary>
     internal static bool IsInternetAvailable()
     {
-      return InternetGetConnectedState(out int flags, 0);
+      try
+      {
+        return InternetGetConnectedState(out int flags, 0);
+      }
+      catch (DllNotFoundException)
+      {
+        // No WinINet (Mono off Windows): the system's own view of the network.
+        return System.Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable();
+      }
     }
   }
 }

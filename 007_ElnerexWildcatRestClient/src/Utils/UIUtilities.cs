@@ -2,7 +2,6 @@ using System.Windows;
 
 using Elnerex.IO.Utilities;
 using Elnerex.MindManager;
-using Elnerex.MindManager.UI;
 using Elnerex.UI.WPF;
 
 namespace Elnerex.Wildcat.RestClient.Utils

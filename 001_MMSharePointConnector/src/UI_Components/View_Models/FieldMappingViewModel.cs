@@ -96,9 +96,8 @@ namespace MMSharePointConnector.UI_Components.View_Models
                         if (topicFieldCached == TopicField.UUID || topicFieldCached == TopicField.ElnerexGuid)
                         {
                             newField = m_topicFieldOptions.FirstOrDefault(f => f == TopicField.Identifier || f == TopicField.MetadataIdentifier);
-                            // This relies on TopicField.None being the enum default, which
-                            // FirstOrDefault returns when nothing matches.
-                            if (newField == TopicField.None)
+                            // FirstOrDefault returns the enum default when nothing matches.
+                            if (newField == default(TopicField))
                             {
                                 newField = m_topicFieldOptions.Any() ? m_topicFieldOptions.First() : TopicField.Text;
                             }

@@ -98,8 +98,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             get
             {
                 if (!IsEmpty)
-                    if (From != null && From.Value == BuildFrom(BaseConstants.c_minFilterDate))
-                        if (To != null && To.Value == BuildTo(BaseConstants.c_maxFilterDate))
+                    if (From != null && From.Value == BuildFrom(RemoteDataConstants.c_minFilterDate))
+                        if (To != null && To.Value == BuildTo(RemoteDataConstants.c_maxFilterDate))
                             return true;
 
                 return false;
@@ -112,8 +112,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 {
                     if (value == true)
                     {
-                        From = BaseConstants.c_minFilterDate;
-                        To = BaseConstants.c_maxFilterDate;
+                        From = RemoteDataConstants.c_minFilterDate;
+                        To = RemoteDataConstants.c_maxFilterDate;
                     }
                     else
                     {
@@ -400,7 +400,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 if (dateCriteria.From.HasValue)
                     filters.Add(dateTimeFieldName + "/dateTime ge '" + dateCriteria.From.Value.ToISO8601String() + "'");
                 else
-                    filters.Add(dateTimeFieldName + "/dateTime gt '" + BaseConstants.c_minFilterDate.ToISO8601String() + "'");
+                    filters.Add(dateTimeFieldName + "/dateTime gt '" + RemoteDataConstants.c_minFilterDate.ToISO8601String() + "'");
 
                 if (dateCriteria.To.HasValue)
                     filters.Add(dateTimeFieldName + "/dateTime le '" + dateCriteria.To.Value.ToISO8601String() + "'");
@@ -424,7 +424,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
             // Both bounds are inclusive. A missing From is checked with >= against the min filter
             // date.
-            bool pass = dateCriteria.From.HasValue ? dateTime.Value >= dateCriteria.From.Value : dateTime.Value >= BaseConstants.c_minFilterDate;
+            bool pass = dateCriteria.From.HasValue ? dateTime.Value >= dateCriteria.From.Value : dateTime.Value >= RemoteDataConstants.c_minFilterDate;
             if (pass && dateCriteria.To.HasValue)
                 pass = dateTime.Value <= dateCriteria.To.Value;
 

@@ -89,7 +89,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             {
                 // Compared by content, so rebuilding an equal list raises no change notification.
                 if (false ==
-                    Elnerex.Wildcat.RestClient.EnumerableEqualityUtilities.Equals(m_topicFieldVariants, value))
+                    EnumerableEqualityUtilities.Equals(m_topicFieldVariants, value))
                 {
                     m_topicFieldVariants = value;
                     NotifyPropertyChanged();

@@ -1,8 +1,6 @@
 using System;
 using System.Runtime.Serialization;
-using Elnerex.Log;
 using Elnerex.IO.Utilities;
-using Elnerex.Misc;
 using Newtonsoft.Json;
 using Elnerex.UI.WPF.ViewModels;
 using Elnerex.RemoteData;

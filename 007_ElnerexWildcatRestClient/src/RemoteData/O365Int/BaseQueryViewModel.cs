@@ -70,7 +70,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             private protected set
             {
                 if (false ==
-                    Elnerex.Wildcat.RestClient.EnumerableEqualityUtilities.Equals(m_fieldMappingViewModels, value))
+                    EnumerableEqualityUtilities.Equals(m_fieldMappingViewModels, value))
                 {
                     m_fieldMappingViewModels = value;
                     NotifyPropertyChanged();

@@ -1,6 +1,5 @@
 using Microsoft.Graph;
 using Microsoft.Graph.Models;
-using Elnerex.Wildcat.RestClient.RestSharpExtensions;
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections.Generic;
@@ -13,11 +12,8 @@ using Elnerex.UI.WPF.ViewModels;
 using System.Linq.Expressions;
 using System.Security.Cryptography;
 using Elnerex.Wildcat.RestClient;
-using Elnerex.Wildcat.RestClient.RemoteData.O365;
-using Elnerex.Wildcat.RestClient.Config;
 using System.Windows;
 using Elnerex.Wildcat.RestClient.Properties;
-using System.Web;
 using Microsoft.Kiota.Abstractions;
 
 namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int

@@ -147,7 +147,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         {
             // Every requested id must appear among the task's assignment keys; a task with no
             // Assignments fails.
-            return options.Assignments.All(aId => task.Assignments?.AdditionalData.Any(ta => ta.Key == aId) is true);
+            return options.Assignments.All(aId => task.Assignments?.Any(ta => ta == aId) is true);
         }
         static bool HasPriority(this PlannerQueryOptions options)
         {
@@ -156,7 +156,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         }
         static bool PassPriority (this PlannerQueryOptions options, PlannerTask task)
         {
-            return options.Priority.Pass(task.Priority);
+            return options.Priority.Pass(PlannerTaskUtilities.GetPriorityNumber(task.Priority));
         }
         #endregion internal functions
     }

@@ -8,7 +8,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int {
         internal static string GetFieldName(string fieldId) {
             string caption = string.Empty;
             bool found = PlannerConstants.FieldDefaultNames.TryGetValue(fieldId, out caption) ||
-                BaseConstants.FieldDefaultNames.TryGetValue(fieldId, out caption);
+                RemoteDataConstants.FieldDefaultNames.TryGetValue(fieldId, out caption);
             return caption;
         }
 

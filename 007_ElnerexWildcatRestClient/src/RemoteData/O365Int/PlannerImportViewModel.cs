@@ -1,7 +1,6 @@
 using Microsoft.Identity.Client;
 using Elnerex.RemoteData;
 using Elnerex.UI.WPF.Commands;
-using Elnerex.Wildcat.RestClient.Entities.O365;
 using Elnerex.Wildcat.RestClient.Properties;
 using System;
 using System.Collections.Generic;
@@ -468,7 +467,7 @@ public class PlannerImportViewModel : BaseImportViewModel<IPlannerDataClient, Pl
     {
         switch (e.PropertyName)
         {
-            case nameof(PlannerQueryOptions.GroupByFieldId):
+            case nameof(PlannerQuery.GroupByFieldId):
                 NotifyPropertyChanged(nameof(IsGroupByFieldChoiceEnabled));
                 break;
 

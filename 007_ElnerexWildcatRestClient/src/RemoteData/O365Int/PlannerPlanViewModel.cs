@@ -1,4 +1,3 @@
-using Elnerex.Wildcat.RestClient.Entities.O365;
 using Elnerex.Wildcat.RestClient.Properties;
 using System;
 using System.Runtime.CompilerServices;

@@ -184,7 +184,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             // with today's date; for example on 5 May both From and To become 5
                             // May.
                             if (Options.StartDateTimeCriteria != null
-                                    && Options.StartDateTimeCriteria.Criteria == EmjDateCriteria.On
+                                    && Options.StartDateTimeCriteria.Criteria == EmjDateTimeCriteria.Custom
                                     && !Options.StartDateTimeCriteria.From.HasValue
                                     && !Options.StartDateTimeCriteria.To.HasValue)
                             {
@@ -270,7 +270,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         if (value)
                         {
                             if (Options.DueDateTimeCriteria != null
-                                && Options.DueDateTimeCriteria.Criteria == EmjDateCriteria.On
+                                && Options.DueDateTimeCriteria.Criteria == EmjDateTimeCriteria.Custom
                                 && !Options.DueDateTimeCriteria.From.HasValue
                                 && !Options.DueDateTimeCriteria.To.HasValue)
                             {

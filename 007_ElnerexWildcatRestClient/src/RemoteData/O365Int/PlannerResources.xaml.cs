@@ -5,7 +5,6 @@ using System.Linq;
 using System.Windows;
 using Elnerex.RemoteData;
 using Elnerex.UI.WPF.Commands;
-using Elnerex.UI.WPF.Services;
 using Elnerex.UI.WPF.ViewModels;
 using Wpf.Ui.Controls;
 

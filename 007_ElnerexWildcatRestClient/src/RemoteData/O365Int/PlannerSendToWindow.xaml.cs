@@ -45,7 +45,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         {
             // CancelText is null so the popup offers only the confirm button; Details stays null
             // when no exception is passed.
-            var window = new PlannerConfirmationWindow(MessageType.Error)
+            var window = new PlannerConfirmationWindow()
             {
                 Owner = this,
                 Title = Properties.Resources.PlannerName,

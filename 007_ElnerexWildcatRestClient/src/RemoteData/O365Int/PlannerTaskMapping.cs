@@ -1,6 +1,6 @@
 using Elnerex.AddInLibrary;
 using Elnerex.AddInLibrary.Data;
-using Elnerex.AddInLibrary.Data.TopicData;
+using static Elnerex.AddInLibrary.Data.TopicData;
 using Elnerex.IO.Utilities;
 using Elnerex.RemoteData;
 using Elnerex.Wildcat.RestClient.Properties;
@@ -32,27 +32,27 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         {
             var jQuery = new JObject
             {
-                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildQueryTopicId(query.Id) },
-                { BaseConstants.ObjectKeys.Name, query.Name },
-                { BaseConstants.ObjectKeys.Text, new JArray(new JObject {
-                    { BaseConstants.ObjectKeys.ReadOnly, false },
-                    { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType },
-                    { BaseConstants.ObjectKeys.MultipleValues, false },
-                    { BaseConstants.ObjectKeys.Values, new JArray(MapToText(query.Name)) } }) }
+                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildQueryTopicId(query.Id) },
+                { RemoteDataConstants.Name, query.Name },
+                { RemoteDataConstants.Text, new JArray(new JObject {
+                    { RemoteDataConstants.ReadOnly, false },
+                    { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId },
+                    { RemoteDataConstants.MultipleValues, false },
+                    { RemoteDataConstants.Values, new JArray(MapToText(query.Name)) } }) }
             };
 
             // The plan-title property is added only when the query's plan is found in Plans.
             var plan = Plans?.FirstOrDefault(p => p.Id == query.PlanId);
             if (plan != null)
             {
-                jQuery[BaseConstants.ObjectKeys.Properties] = new JArray(new JObject
+                jQuery[RemoteDataConstants.Properties] = new JArray(new JObject
                 {
-                    { BaseConstants.ObjectKeys.ReadOnly, true },
-                    { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildFieldId(PlannerKeys.PlanTitle) },
-                    { BaseConstants.ObjectKeys.Name, PlannerFieldUtilities.GetFieldName(PlannerKeys.PlanTitle) },
-                    { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType },
-                    { BaseConstants.ObjectKeys.MultipleValues, false },
-                    { BaseConstants.ObjectKeys.Values, new JArray(MapToText(plan.Title)) }
+                    { RemoteDataConstants.ReadOnly, true },
+                    { RemoteDataConstants.Id, PlannerTopicUtilities.BuildFieldId(PlannerConstants.PlanTitle) },
+                    { RemoteDataConstants.Name, PlannerFieldUtilities.GetFieldName(PlannerConstants.PlanTitle) },
+                    { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId },
+                    { RemoteDataConstants.MultipleValues, false },
+                    { RemoteDataConstants.Values, new JArray(MapToText(plan.Title)) }
                 });
             }
 
@@ -85,7 +85,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 // Groups with no translated subtopics are left out entirely.
                 if (subtopicsArray.Any())
                 {
-                    groupParentTopic[BaseConstants.ObjectKeys.Subtopics] = subtopicsArray;
+                    groupParentTopic[RemoteDataConstants.Subtopics] = subtopicsArray;
                     AddTaskCount(groupParentTopic, showCount: true, count: group.Value.Count);
                     topics.Add(groupParentTopic);
                 }
@@ -110,7 +110,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 // Categories and assignments can place one task in several groups, so a task can
                 // appear more than once. The group counts then add up to more than the number of
                 // tasks.
-                if (groupByFieldId == PlannerKeys.Categories)
+                if (groupByFieldId == PlannerConstants.Categories)
                 {
                     var groupKeys = GetGroupKeysForCategories(task, plan);
                     foreach (var groupKey in groupKeys)
@@ -120,7 +120,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         grouped[groupKey].Add(task);
                     }
                 }
-                else if (groupByFieldId == PlannerKeys.Assignments)
+                else if (groupByFieldId == PlannerConstants.Assignments)
                 {
                     var groupKeys = GetGroupKeysForAssignments(task, plan);
                     foreach (var groupKey in groupKeys)
@@ -207,13 +207,13 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         {
             switch (groupByFieldId)
             {
-                case PlannerKeys.Priority:
+                case PlannerConstants.Priority:
                     return MapToText(task.Priority);
 
-                case PlannerKeys.BucketId:
+                case PlannerConstants.BucketId:
                     return (plan?.Buckets ?? Enumerable.Empty<PlannerBucket>()).FirstOrDefault(b => b.Id == task.BucketId)?.Name ?? Resources.NoBucketLabel;
 
-                case PlannerKeys.Assignments:
+                case PlannerConstants.Assignments:
                     if (task.Assignments?.Any() == true)
                     {
                         // Only the first assignee is used on this path. GroupTasksByField handles
@@ -225,7 +225,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     }
                     return Resources.UnassignedLabel;
 
-                case PlannerKeys.Categories:
+                case PlannerConstants.Categories:
                     // Categories are handled separately in GroupTasksByField to support multiple group membership
                     var customNames = plan?.CategoryNames ?? ReadOnlyDictionary<EmjPlannerCategory, string>.Empty();
                     var category = task.AppliedCategories?.FirstOrDefault();
@@ -235,7 +235,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     }
                     return Resources.NoCategoryLabel;
 
-                case PlannerKeys.PercentComplete:
+                case PlannerConstants.PercentComplete:
                     // Group by completion status
                     if (!task.PercentComplete.HasValue || task.PercentComplete.Value == 0)
                         return Resources.NotStartedLabel;
@@ -244,7 +244,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     else
                         return Resources.CompletedLabel;
 
-                case PlannerKeys.StartDateTime:
+                case PlannerConstants.StartDateTime:
                     // A default DateTimeOffset counts as no date. Dates are grouped by their own
                     // offset's calendar day in "yyyy-MM-dd" form, which also sorts them in date
                     // order.
@@ -252,12 +252,12 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         return task.StartDateTime.Value.ToString("yyyy-MM-dd");
                     return Resources.NoStartDateLabel;
 
-                case PlannerKeys.DueDateTime:
+                case PlannerConstants.DueDateTime:
                     if (task.DueDateTime.HasValue && task.DueDateTime.Value != default(DateTimeOffset))
                         return task.DueDateTime.Value.ToString("yyyy-MM-dd");
                     return Resources.NoDueDateLabel;
 
-                case PlannerKeys.PlanId:
+                case PlannerConstants.PlanId:
                     return plan?.Title ?? Resources.NoPlanLabel;
 
                 default:
@@ -271,7 +271,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private int GetGroupSortOrder(string groupKey, string groupByFieldId)
         {
             // Priority: Urgent > Important > Medium > Low
-            if (groupByFieldId == PlannerKeys.Priority)
+            if (groupByFieldId == PlannerConstants.Priority)
             {
                 // Ranks follow c_priority. A null priority gives a null key, which matches none of
                 // these ranks and sorts with rank 0.
@@ -282,7 +282,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             }
 
             // Progress: Not Started > In Progress > Completed
-            if (groupByFieldId == PlannerKeys.PercentComplete)
+            if (groupByFieldId == PlannerConstants.PercentComplete)
             {
                 if (groupKey == Resources.NotStartedLabel) return 1;
                 if (groupKey == Resources.InProgressLabel) return 2;
@@ -301,14 +301,14 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
             return new JObject
             {
-                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildGroupTopicId(groupByFieldId, groupName) },
-                { BaseConstants.ObjectKeys.Name, fieldDisplayName },
-                { BaseConstants.ObjectKeys.Group, groupName },
-                { BaseConstants.ObjectKeys.Text, new JArray(new JObject {
-                    { BaseConstants.ObjectKeys.ReadOnly, true },
-                    { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType },
-                    { BaseConstants.ObjectKeys.MultipleValues, false },
-                    { BaseConstants.ObjectKeys.Values, new JArray(fieldDisplayName + ": " + groupName) } }) }
+                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildGroupTopicId(groupByFieldId, groupName) },
+                { RemoteDataConstants.Name, fieldDisplayName },
+                { RemoteDataConstants.Group, groupName },
+                { RemoteDataConstants.Text, new JArray(new JObject {
+                    { RemoteDataConstants.ReadOnly, true },
+                    { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId },
+                    { RemoteDataConstants.MultipleValues, false },
+                    { RemoteDataConstants.Values, new JArray(fieldDisplayName + ": " + groupName) } }) }
             };
         }
 
@@ -318,19 +318,19 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private string GetGroupParentFieldDisplayName(string fieldId)
         {
             // For percentComplete, use the progress label
-            if (fieldId == PlannerKeys.PercentComplete)
+            if (fieldId == PlannerConstants.PercentComplete)
             {
                 return Resources.ProgressLabel;
             }
 
             // For assignments, use the assigned-to label
-            if (fieldId == PlannerKeys.Assignments)
+            if (fieldId == PlannerConstants.Assignments)
             {
                 return Resources.AssignedToLabel;
             }
 
             // For categories, use the label-is label
-            if (fieldId == PlannerKeys.Categories)
+            if (fieldId == PlannerConstants.Categories)
             {
                 return Resources.LabelIsLabel;
             }
@@ -350,16 +350,16 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             {
                 // Adds to any existing properties array and creates one when there is none, so
                 // earlier properties are kept.
-                var properties = jObject[BaseConstants.ObjectKeys.Properties] as JArray ?? new JArray();
+                var properties = jObject[RemoteDataConstants.Properties] as JArray ?? new JArray();
                 properties.Add(new JObject
                 {
-                    { BaseConstants.ObjectKeys.ID, "resultCount" },
-                    { BaseConstants.ObjectKeys.Name, Resources.CountPropertyName },
-                    { BaseConstants.ObjectKeys.ReadOnly, true },
-                    { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.NumberType },
-                    { BaseConstants.ObjectKeys.Values, new JArray { count } }
+                    { RemoteDataConstants.Id, "resultCount" },
+                    { RemoteDataConstants.Name, Resources.CountPropertyName },
+                    { RemoteDataConstants.ReadOnly, true },
+                    { RemoteDataConstants.Type, RemoteDataConstants.TypeNumberId },
+                    { RemoteDataConstants.Values, new JArray { count } }
                 });
-                jObject[BaseConstants.ObjectKeys.Properties] = properties;
+                jObject[RemoteDataConstants.Properties] = properties;
             }
         }
 
@@ -462,7 +462,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             {
                 // Checklist mappings emit one topic field per checklist item, each with its own
                 // item-specific ID. Every other mapping emits at most one field per task.
-                if (mapping.FieldId == PlannerKeys.CheckListItems)
+                if (mapping.FieldId == PlannerConstants.CheckListItems)
                 {
                     var checkItems = task.CheckItems ?? Enumerable.Empty<PlannerCheckItem>();
                     foreach (var checkItem in checkItems)
@@ -480,7 +480,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
             var topicObject = new JObject()
             {
-                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildTaskTopicId(task.PlanId, task.Id) }
+                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildTaskTopicId(task.PlanId, task.Id) }
             };
 
             // Sections left null by appendField are omitted, so the topic JSON holds only the
@@ -488,19 +488,19 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             // method.
             new Dictionary<string, JArray>()
             {
-                { BaseConstants.ObjectKeys.Text, text },
-                { BaseConstants.ObjectKeys.Tags, tags },
-                { BaseConstants.ObjectKeys.Icons, icons },
-                { BaseConstants.ObjectKeys.Links, hyperlinks },
-                { BaseConstants.ObjectKeys.Relationships, relationships },
-                { BaseConstants.ObjectKeys.Properties, properties },
-                { BaseConstants.ObjectKeys.Priority, priority },
-                { BaseConstants.ObjectKeys.Progress, progress },
-                { BaseConstants.ObjectKeys.StartDate, startDate },
-                { BaseConstants.ObjectKeys.DueDate, dueDate },
-                { BaseConstants.ObjectKeys.Resources, resources },
-                { BaseConstants.ObjectKeys.NotesHtml, notes },
-                { BaseConstants.ObjectKeys.Comments, comments }
+                { RemoteDataConstants.Text, text },
+                { RemoteDataConstants.Tags, tags },
+                { RemoteDataConstants.Icons, icons },
+                { RemoteDataConstants.Hyperlinks, hyperlinks },
+                { RemoteDataConstants.Relationships, relationships },
+                { RemoteDataConstants.Properties, properties },
+                { RemoteDataConstants.Priority, priority },
+                { RemoteDataConstants.Progress, progress },
+                { RemoteDataConstants.StartDate, startDate },
+                { RemoteDataConstants.DueDate, dueDate },
+                { RemoteDataConstants.Resources, resources },
+                { RemoteDataConstants.Notes, notes },
+                { RemoteDataConstants.Comments, comments }
             }.Where(kvp => kvp.Value != null).ForEach(kvp => topicObject.Add(kvp.Key, kvp.Value));
 
             return topicObject;
@@ -523,11 +523,11 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 {
                     foreach (var jFieldData in ((JArray)jTopicSection.Value).Where(j => j.Type == JTokenType.Object).Cast<JObject>())
                     {
-                        if (!(jFieldData[BaseConstants.ObjectKeys.ReadOnly]?.Value<bool>() ?? false))
+                        if (!(jFieldData[RemoteDataConstants.ReadOnly]?.Value<bool>() ?? false))
                         {
-                            var fieldId = jFieldData[BaseConstants.ObjectKeys.ID]?.Value<string>();
-                            var taskFieldId = GlobalConstants.String.s_emptyString;
-                            var checkItemId = GlobalConstants.String.s_emptyString;
+                            var fieldId = jFieldData[RemoteDataConstants.Id]?.Value<string>();
+                            var taskFieldId = string.Empty;
+                            var checkItemId = string.Empty;
                             // Plain field IDs are tried first. Only IDs that do not parse as plain
                             // fields are tried as checklist-item field IDs.
                             if (PlannerTopicUtilities.TryParseFieldId(fieldId, out taskFieldId))
@@ -606,28 +606,28 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         /// </summary>
         internal static readonly Lazy<IEnumerable<MappingVariant>> c_variants = new Lazy<IEnumerable<MappingVariant>>(() => new List<MappingVariant>
             {
-                new MappingVariant { FieldId = PlannerKeys.Title, TopicFieldVariants = EnumerableUtilities.Create(TopicField.Text, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerKeys.Description,
+                new MappingVariant { FieldId = PlannerConstants.Title, TopicFieldVariants = EnumerableUtilities.Create(TopicField.Text, TopicField.AttributeText1) },
+                new MappingVariant { FieldId = PlannerConstants.Description,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Notes, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerKeys.Categories,
+                new MappingVariant { FieldId = PlannerConstants.Categories,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Tags, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerKeys.PlanId, IsReadOnly = false,
+                new MappingVariant { FieldId = PlannerConstants.PlanId, IsReadOnly = false,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerKeys.BucketId, IsReadOnly = false,
+                new MappingVariant { FieldId = PlannerConstants.BucketId, IsReadOnly = false,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Tags, TopicField.AttributeTextList) },
-                new MappingVariant { FieldId = PlannerKeys.DueDateTime,
+                new MappingVariant { FieldId = PlannerConstants.DueDateTime,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.DueDate, TopicField.AttributeDate, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerKeys.StartDateTime,
+                new MappingVariant { FieldId = PlannerConstants.StartDateTime,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.StartDate, TopicField.AttributeDate, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerKeys.Assignments,
+                new MappingVariant { FieldId = PlannerConstants.Assignments,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Resource, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerKeys.Priority,
+                new MappingVariant { FieldId = PlannerConstants.Priority,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Priority, TopicField.Tags, TopicField.AttributeInt1) },
-                new MappingVariant { FieldId = PlannerKeys.PercentComplete,
+                new MappingVariant { FieldId = PlannerConstants.PercentComplete,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Progress, TopicField.AttributeFloat1, TopicField.AttributeInt1) },
-                new MappingVariant { FieldId = PlannerKeys.TaskWebUrl,
+                new MappingVariant { FieldId = PlannerConstants.TaskWebUrl,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Hyperlinks) },
-                new MappingVariant { FieldId = PlannerKeys.CheckListItems, IsReadOnly = false,
+                new MappingVariant { FieldId = PlannerConstants.CheckListItems, IsReadOnly = false,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.AttributeTextList, TopicField.AttributeBoolean1) }
             });
         /// <summary>
@@ -638,16 +638,16 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         internal static readonly Lazy<IEnumerable<MappingVariant>> c_sendToVariants = new Lazy<IEnumerable<MappingVariant>>(() =>
         {
             var variants = c_variants.Value.ToList();
-            variants.First(v => v.FieldId == PlannerKeys.Title).IsMappedDefault = true;
-            variants.First(v => v.FieldId == PlannerKeys.Description).IsMappedDefault = true;
-            variants.First(v => v.FieldId == PlannerKeys.Priority).IsMappedDefault = true;
-            variants.First(v => v.FieldId == PlannerKeys.PercentComplete).IsMappedDefault = true;
-            variants.First(v => v.FieldId == PlannerKeys.TaskWebUrl).IsMappedDefault = true;
-            var startDate = variants.First(v => v.FieldId == PlannerKeys.StartDateTime);
+            variants.First(v => v.FieldId == PlannerConstants.Title).IsMappedDefault = true;
+            variants.First(v => v.FieldId == PlannerConstants.Description).IsMappedDefault = true;
+            variants.First(v => v.FieldId == PlannerConstants.Priority).IsMappedDefault = true;
+            variants.First(v => v.FieldId == PlannerConstants.PercentComplete).IsMappedDefault = true;
+            variants.First(v => v.FieldId == PlannerConstants.TaskWebUrl).IsMappedDefault = true;
+            var startDate = variants.First(v => v.FieldId == PlannerConstants.StartDateTime);
             startDate.IsMappedDefault = true;
             // The send-to variant drops the AttributeText1 option for start and due dates.
             startDate.TopicFieldVariants = EnumerableUtilities.Create(TopicField.StartDate, TopicField.AttributeDate);
-            var dueDate = variants.First(v => v.FieldId == PlannerKeys.DueDateTime);
+            var dueDate = variants.First(v => v.FieldId == PlannerConstants.DueDateTime);
             dueDate.IsMappedDefault = true;
             dueDate.TopicFieldVariants = EnumerableUtilities.Create(TopicField.DueDate, TopicField.AttributeDate);
             return variants;
@@ -663,7 +663,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     .SelectMany(v => v.TopicFieldVariants)
                     .Select(tf =>
                     {
-                        var sectionName = GlobalConstants.String.s_emptyString;
+                        var sectionName = string.Empty;
                         RemoteDataConstants.c_topicFieldToObjectFieldName.TryGetValue(tf, out sectionName);
                         return sectionName;
                     })
@@ -690,18 +690,18 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             var mappingVariant = FindFieldVariants(fieldId);
             var jTopicFieldData = new JObject
             {
-                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildFieldId(fieldId) },
-                { BaseConstants.ObjectKeys.Name, taskFieldName },
-                { BaseConstants.ObjectKeys.ReadOnly, mappingVariant.IsReadOnly },
-                { BaseConstants.ObjectKeys.MultipleValues, false },
-                { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType }
+                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildFieldId(fieldId) },
+                { RemoteDataConstants.Name, taskFieldName },
+                { RemoteDataConstants.ReadOnly, mappingVariant.IsReadOnly },
+                { RemoteDataConstants.MultipleValues, false },
+                { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId }
             };
 
             var values = new JArray();
             var allowedValues = new JArray();
             switch (fieldId)
             {
-                case PlannerKeys.Title:
+                case PlannerConstants.Title:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Text:
@@ -710,7 +710,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerKeys.Description:
+                case PlannerConstants.Description:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Notes:
@@ -718,7 +718,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerKeys.Categories:
+                case PlannerConstants.Categories:
                     var customNames = plan?.CategoryNames ?? ReadOnlyDictionary<EmjPlannerCategory, string>.Empty();
                     var categories = task.AppliedCategories?.Select(c => PlannerTaskUtilities.GetCategoryName(c, customNames)).ToList();
                     switch (mapping.TopicField)
@@ -728,7 +728,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             {
                                 // Multiple values are enabled only when there is at least one
                                 // category.
-                                jTopicFieldData[BaseConstants.ObjectKeys.MultipleValues] = true;
+                                jTopicFieldData[RemoteDataConstants.MultipleValues] = true;
                                 values.AddRange(categories.Select(c => MapToText(c)));
                             }
                             else
@@ -747,7 +747,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerKeys.PlanId:
+                case PlannerConstants.PlanId:
                     switch (mapping.TopicField)
                     {
                         case TopicField.AttributeText1:
@@ -755,7 +755,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerKeys.BucketId:
+                case PlannerConstants.BucketId:
                     var buckets = plan?.Buckets ?? Enumerable.Empty<PlannerBucket>();
                     var bucket = buckets.FirstOrDefault(b => b.Id == task.BucketId);
                     switch (mapping.TopicField)
@@ -767,32 +767,32 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerKeys.DueDateTime:
-                case PlannerKeys.StartDateTime:
-                    var taskDate = (fieldId == PlannerKeys.StartDateTime) ? task.StartDateTime : task.DueDateTime;
+                case PlannerConstants.DueDateTime:
+                case PlannerConstants.StartDateTime:
+                    var taskDate = (fieldId == PlannerConstants.StartDateTime) ? task.StartDateTime : task.DueDateTime;
                     switch (mapping.TopicField)
                     {
                         case TopicField.AttributeDate:
                         case TopicField.AttributeDateTime:
                             // Raw "date" and "datetime" strings are used here rather than the
-                            // BaseConstants value type constants.
-                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = (mapping.TopicField == TopicField.AttributeDate) ? "date" : "datetime";
+                            // RemoteDataConstants value type constants.
+                            jTopicFieldData[RemoteDataConstants.Type] = (mapping.TopicField == TopicField.AttributeDate) ? "date" : "datetime";
                             values.Add(MapToLocalDateTime(taskDate));
                             break;
                         case TopicField.StartDate:
                         case TopicField.DueDate:
-                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = "date";
+                            jTopicFieldData[RemoteDataConstants.Type] = "date";
                             values.Add(MapToLocalDateTime(taskDate));
                             break;
                     }
                     break;
-                case PlannerKeys.Assignments:
+                case PlannerConstants.Assignments:
                     var users = Users ?? Enumerable.Empty<PlannerUser>();
                     var translator = new PlannerUserMapping();
                     switch (mapping.TopicField)
                     {
                         case TopicField.Resource:
-                            jTopicFieldData[BaseConstants.ObjectKeys.MultipleValues] = true;
+                            jTopicFieldData[RemoteDataConstants.MultipleValues] = true;
                             allowedValues = translator.TranslateUsers(users);
                             // Assignee IDs with no matching user are dropped. When none remain, a
                             // single null value is added so the field is still emitted with an
@@ -805,7 +805,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerKeys.Priority:
+                case PlannerConstants.Priority:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Tags:
@@ -814,23 +814,23 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             allowedValues.AddRange(EnumUtilities.Enumerate<EmjPlannerPriority>().Select(v => MapToText(v)));
                             break;
                         case TopicField.Priority:
-                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = BaseConstants.ValueTypes.NumberType;
+                            jTopicFieldData[RemoteDataConstants.Type] = RemoteDataConstants.TypeNumberId;
                             values.Add(MapToNumberPriority(task.Priority));
                             break;
                     }
                     break;
-                case PlannerKeys.PercentComplete:
+                case PlannerConstants.PercentComplete:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Progress:
-                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = BaseConstants.ValueTypes.IntegerType;
+                            jTopicFieldData[RemoteDataConstants.Type] = RemoteDataConstants.TypeIntegerId;
                             // With no PercentComplete, the Progress field gets no values and is
                             // omitted from the topic.
                             if (task.PercentComplete.HasValue)
                                 values.Add(MapToPercentComplete(task.PercentComplete.Value));
                             break;
                         case TopicField.AttributeFloat1:
-                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = BaseConstants.ValueTypes.PercentageType;
+                            jTopicFieldData[RemoteDataConstants.Type] = RemoteDataConstants.TypePercentageId;
                             if (task.PercentComplete.HasValue)
                                 values.Add(MapToPercentComplete(task.PercentComplete.Value) / 100f);
                             else
@@ -838,19 +838,19 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerKeys.TaskWebUrl:
+                case PlannerConstants.TaskWebUrl:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Hyperlinks:
                             values.Add(new JObject
                             {
-                                { BaseConstants.ObjectKeys.Text, MapToText(task.Title) },
-                                { BaseConstants.ObjectKeys.ValueUrl, PlannerTaskUtilities.BuildTaskWebUrl(task.PlanId, task.Id) }
+                                { RemoteDataConstants.Text, MapToText(task.Title) },
+                                { RemoteDataConstants.Url, PlannerTaskUtilities.BuildTaskWebUrl(task.PlanId, task.Id) }
                             });
                             break;
                     }
                     break;
-                case PlannerKeys.CheckListItems:
+                case PlannerConstants.CheckListItems:
                     break;
             }
 
@@ -858,8 +858,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             // covers topic-field kinds with no case above and the CheckListItems key.
             if (values.Any())
             {
-                jTopicFieldData[BaseConstants.ObjectKeys.Values] = values;
-                jTopicFieldData[BaseConstants.ObjectKeys.AllowedValues] = allowedValues;
+                jTopicFieldData[RemoteDataConstants.Values] = values;
+                jTopicFieldData[RemoteDataConstants.AllowedValues] = allowedValues;
             }
             else
             {
@@ -878,11 +878,11 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             var allowedValues = new JArray();
             var jTopicFieldData = new JObject
             {
-                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildCheckItemFieldId(fieldId, checkItem.Id) },
-                { BaseConstants.ObjectKeys.Name, taskFieldName },
-                { BaseConstants.ObjectKeys.ReadOnly, mappingVariant.IsReadOnly },
-                { BaseConstants.ObjectKeys.MultipleValues, false },
-                { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType }
+                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildCheckItemFieldId(fieldId, checkItem.Id) },
+                { RemoteDataConstants.Name, taskFieldName },
+                { RemoteDataConstants.ReadOnly, mappingVariant.IsReadOnly },
+                { RemoteDataConstants.MultipleValues, false },
+                { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId }
             };
 
             switch (mapping.TopicField)
@@ -892,15 +892,15 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     values.Add(MapToCheckItemLabel(checkItem.IsChecked));
                     break;
                 case TopicField.AttributeBoolean1:
-                    jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = BaseConstants.ValueTypes.BooleanType;
+                    jTopicFieldData[RemoteDataConstants.Type] = RemoteDataConstants.TypeBooleanId;
                     values.Add(MapToBoolean(checkItem.IsChecked));
                     break;
             }
 
             if (values.Any())
             {
-                jTopicFieldData[BaseConstants.ObjectKeys.Values] = values;
-                jTopicFieldData[BaseConstants.ObjectKeys.AllowedValues] = allowedValues;
+                jTopicFieldData[RemoteDataConstants.Values] = values;
+                jTopicFieldData[RemoteDataConstants.AllowedValues] = allowedValues;
             }
             else
             {
@@ -913,7 +913,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private bool MapTopicFieldToTask(JObject topicFieldData, string taskFieldId, PlannerTask task)
         {
             var hasChanged = false;
-            var values = topicFieldData[BaseConstants.ObjectKeys.Values] as JArray;
+            var values = topicFieldData[RemoteDataConstants.Values] as JArray;
             if (values == null)
                 return hasChanged;
 
@@ -924,10 +924,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             // null entry counts as "no value" for this check.
             var value = values.LastOrDefault();
             var hasValue = (value != null);
-            var valueType = topicFieldData[BaseConstants.ObjectKeys.ValueType]?.Value<string>() ?? string.Empty;
+            var valueType = topicFieldData[RemoteDataConstants.Type]?.Value<string>() ?? string.Empty;
             switch (taskFieldId)
             {
-                case PlannerKeys.Title:
+                case PlannerConstants.Title:
                     // A missing value maps to an empty string, which clears the title. A value
                     // whose text cannot be read leaves the field unchanged.
                     var title = hasValue ? BaseMappingUtilities.GetTextValue(value)?.Value<string>() : string.Empty;
@@ -937,7 +937,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
                     task.Title = title;
                     break;
-                case PlannerKeys.Description:
+                case PlannerConstants.Description:
                     var description = hasValue ? BaseMappingUtilities.GetTextValue(value)?.Value<string>() : string.Empty;
                     hasChanged = description != null;
                     if (!hasChanged)
@@ -945,7 +945,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
                     task.Description = description;
                     break;
-                case PlannerKeys.BucketId:
+                case PlannerConstants.BucketId:
                     var buckets = plan?.Buckets;
                     if (!(buckets != null && hasValue))
                         break;
@@ -959,7 +959,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
                     task.BucketId = bucketId;
                     break;
-                case PlannerKeys.Assignments:
+                case PlannerConstants.Assignments:
                     // Each value can be an object carrying an ID and/or name, or a bare name
                     // string. When there is no ID, the name is matched to Users
                     // case-insensitively. Unmatched names are dropped, and duplicate IDs are
@@ -971,8 +971,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                                 string userName = null;
                                 if (v is JObject jUserWithId)
                                 {
-                                    userId = jUserWithId[BaseConstants.ObjectKeys.ID]?.Value<string>();
-                                    userName = jUserWithId[BaseConstants.ObjectKeys.Name]?.Value<string>();
+                                    userId = jUserWithId[RemoteDataConstants.Id]?.Value<string>();
+                                    userName = jUserWithId[RemoteDataConstants.Name]?.Value<string>();
                                 }
                                 else if (v is JValue jUserName)
                                 {
@@ -994,8 +994,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     // An empty result therefore clears every assignee.
                     hasChanged = true;
                     break;
-                case PlannerKeys.DueDateTime:
-                case PlannerKeys.StartDateTime:
+                case PlannerConstants.DueDateTime:
+                case PlannerConstants.StartDateTime:
                     DateTime taskDate = default(DateTime);
                     // A missing value counts as a change and clears the date below. A present
                     // value that cannot be read as a DateTime counts as no change and leaves the
@@ -1010,10 +1010,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     if (hasValue)
                     {
                         taskDate = taskDate.UtcToLocalTime();
-                        if (valueType == BaseConstants.ValueTypes.DateType)
+                        if (valueType == RemoteDataConstants.TypeDateId)
                             taskDate = taskDate.Date;
                     }
-                    if (taskFieldId == PlannerKeys.StartDateTime)
+                    if (taskFieldId == PlannerConstants.StartDateTime)
                     {
                         task.StartDateTime = !hasValue ? default(DateTimeOffset) : taskDate;
                     }
@@ -1022,7 +1022,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         task.DueDateTime = !hasValue ? default(DateTimeOffset) : taskDate;
                     }
                     break;
-                case PlannerKeys.Priority:
+                case PlannerConstants.Priority:
                     EmjPlannerPriority? priority = null;
                     if (hasValue)
                     {
@@ -1050,7 +1050,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
                     task.Priority = priority.Value;
                     break;
-                case PlannerKeys.PercentComplete:
+                case PlannerConstants.PercentComplete:
                     int? percentComplete = null;
                     if (hasValue)
                     {
@@ -1078,7 +1078,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     if (hasChanged)
                         task.PercentComplete = percentComplete;
                     break;
-                case PlannerKeys.CheckListItems:
+                case PlannerConstants.CheckListItems:
                     break;
             }
             return hasChanged;
@@ -1088,12 +1088,12 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         {
             var hasChanged = false;
             var fieldId = mapping.FieldId;
-            var taskFieldName = GlobalConstants.String.s_emptyString;
-            BaseConstants.FieldDefaultNames.TryGetValue(fieldId, out taskFieldName);
+            var taskFieldName = string.Empty;
+            RemoteDataConstants.FieldDefaultNames.TryGetValue(fieldId, out taskFieldName);
 
             switch (fieldId)
             {
-                case PlannerKeys.Title:
+                case PlannerConstants.Title:
                     string title = null;
                     switch (mapping.TopicField)
                     {
@@ -1102,7 +1102,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                         case TopicField.AttributeText1:
                             // The property is found by the field's default name from
-                            // BaseConstants.FieldDefaultNames. When it is missing or empty, the
+                            // RemoteDataConstants.FieldDefaultNames. When it is missing or empty, the
                             // topic text is used instead.
                             var titleProperty = topic.Properties.FirstOrDefault(p => p.Name == taskFieldName);
                             if (titleProperty != null && titleProperty.HasValue)
@@ -1117,7 +1117,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         hasChanged = true;
                     }
                     break;
-                case PlannerKeys.Description:
+                case PlannerConstants.Description:
                     if (mapping.TopicField != TopicField.Notes)
                         break;
 
@@ -1129,7 +1129,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     task.Description = notes.PlainText ?? string.Empty;
                     hasChanged = true;
                     break;
-                case PlannerKeys.Assignments:
+                case PlannerConstants.Assignments:
                     if (mapping.TopicField != TopicField.Resource)
                         break;
 
@@ -1143,8 +1143,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             .ToList();
                     hasChanged = true;
                     break;
-                case PlannerKeys.DueDateTime:
-                case PlannerKeys.StartDateTime:
+                case PlannerConstants.DueDateTime:
+                case PlannerConstants.StartDateTime:
                     DateTime? taskDate = null;
                     switch (mapping.TopicField)
                     {
@@ -1164,14 +1164,14 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     if (taskDate == null)
                         break;
 
-                    if (fieldId == PlannerKeys.StartDateTime)
+                    if (fieldId == PlannerConstants.StartDateTime)
                         task.StartDateTime = taskDate.Value.UtcToLocalTime();
                     else
                         task.DueDateTime = taskDate.Value.UtcToLocalTime();
 
                     hasChanged = true;
                     break;
-                case PlannerKeys.Priority:
+                case PlannerConstants.Priority:
                     EmjPlannerPriority? priority = null;
                     var hasPriority = false;
                     switch (mapping.TopicField)
@@ -1206,7 +1206,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     task.Priority = priority;
                     hasChanged = true;
                     break;
-                case PlannerKeys.PercentComplete:
+                case PlannerConstants.PercentComplete:
                     int? percentComplete = null;
                     switch (mapping.TopicField)
                     {
@@ -1249,16 +1249,16 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private bool MapTopicFieldToCheckItem(JObject topicFieldData, string taskFieldId, string checkItemId, IList<PlannerCheckItem> checkItems)
         {
             var hasChanged = false;
-            var values = topicFieldData[BaseConstants.ObjectKeys.Values] as JArray;
+            var values = topicFieldData[RemoteDataConstants.Values] as JArray;
             if (values == null)
                 return hasChanged;
 
-            var valuesAllowed = topicFieldData[BaseConstants.ObjectKeys.AllowedValues] as JArray;
+            var valuesAllowed = topicFieldData[RemoteDataConstants.AllowedValues] as JArray;
             var value = values.LastOrDefault();
             var hasValue = (value != null);
             switch (taskFieldId)
             {
-                case PlannerKeys.CheckListItems:
+                case PlannerConstants.CheckListItems:
                     var checkItem = checkItems.FirstOrDefault(i => i.Id == checkItemId);
                     if (checkItem == null)
                     {

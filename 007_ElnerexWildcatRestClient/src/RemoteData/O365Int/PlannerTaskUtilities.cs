@@ -6,6 +6,7 @@ using Microsoft.Graph.Models;
 using Microsoft.Kiota.Abstractions.Serialization;
 
 using Elnerex.IO.Utilities;
+using Elnerex.UI.WPF.ViewModels;
 using Elnerex.RemoteData;
 using Elnerex.Wildcat.RestClient.RemoteFiles;
 

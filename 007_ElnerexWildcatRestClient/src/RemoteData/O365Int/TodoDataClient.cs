@@ -2,7 +2,6 @@ using Elnerex.AddInLibrary;
 using Elnerex.IO;
 using Elnerex.IO.Utilities;
 using Elnerex.RemoteData;
-using Elnerex.Services.RemoteData;
 using Elnerex.UI.WPF.Controls;
 using Elnerex.Wildcat.RestClient.Properties;
 using Newtonsoft.Json;
@@ -1473,7 +1472,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private RemoteDataSiteInformation GetSiteInformation() => new ()
         {
             ConnectionType = EmjRemoteConnectionType.Cloud,
-            SiteUri = new Uri(GraphClient.BaseUrl),
+            SiteUri = new Uri(GraphClient.RequestAdapter.BaseUrl),
             SiteId = UriPath.Combine("To-do", Tokens.AccountId) // IAccountIdentity
         };
 

@@ -2,6 +2,7 @@ using Microsoft.Graph.Me.Todo.Lists.Item.Tasks;
 using Microsoft.Graph.Models;
 using Microsoft.Kiota.Abstractions;
 
+using Elnerex.IO.Utilities;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -103,19 +104,19 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 case 1:         return conditions.First();
             }
 
-            return string.Join(options.MatchCriteria == EmjRemoteDataQueryMatchCriteria.AllSearchCriteria ? " and " : " or ",
+            return string.Join(options.MatchCriteria == EmjMatchCriteria.All ? " and " : " or ",
                                    conditions.Select(c => "(" + c + ")"));
         }
 
         /// <summary>
         /// Client-side counterpart of BuildFilter; with no active criterion every task passes.
         /// </summary>
-        internal static bool Pass(this TodoQueryOptions options, TodoTask task)
+        internal static bool Pass(this TodoQueryOptions options, Microsoft.Graph.Models.TodoTask task)
         {
             bool pass = !options.HasTitle() && !options.HasStartDate() && !options.HasDueDate() && !options.HasImportance() && !options.HasStatus();
             if (!pass)
             {
-                if (options.MatchCriteria == EmjRemoteDataQueryMatchCriteria.AllSearchCriteria)
+                if (options.MatchCriteria == EmjMatchCriteria.All)
                 {
                     // In all-criteria mode an inactive criterion counts as passed.
                     pass = (!options.HasTitle() || options.PassTitle(task)) &&
@@ -147,7 +148,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         /// <summary>
         /// Case-insensitive substring match; a task without a title never matches.
         /// </summary>
-        private static bool PassTitle(this TodoQueryOptions options, TodoTask task) =>
+        private static bool PassTitle(this TodoQueryOptions options, Microsoft.Graph.Models.TodoTask task) =>
             (task.Title != null) && (task.Title.IndexOf(options.TitleContains, StringComparison.OrdinalIgnoreCase) >= 0);
 
         /// <summary>
@@ -156,25 +157,25 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private static bool HasStartDate(this TodoQueryOptions options) =>
             options.StartDateEnabled && !(options.StartDateTimeCriteria?.IsEmpty ?? true);
 
-        private static bool PassStartDate(this TodoQueryOptions options, TodoTask task) =>
+        private static bool PassStartDate(this TodoQueryOptions options, Microsoft.Graph.Models.TodoTask task) =>
             options.StartDateTimeCriteria.Pass(task.StartDateTime?.ToDateTimeOffset());
 
         private static bool HasDueDate(this TodoQueryOptions options) =>
             options.DueDateEnabled && !(options.DueDateTimeCriteria?.IsEmpty ?? true);
 
-        private static bool PassDueDate(this TodoQueryOptions options, TodoTask task) =>
+        private static bool PassDueDate(this TodoQueryOptions options, Microsoft.Graph.Models.TodoTask task) =>
             options.DueDateTimeCriteria.Pass(task.DueDateTime?.ToDateTimeOffset());
 
         private static bool HasImportance(this TodoQueryOptions options) =>
             options.Importance != null;
 
-        private static bool PassImportance(this TodoQueryOptions options, TodoTask task) =>
+        private static bool PassImportance(this TodoQueryOptions options, Microsoft.Graph.Models.TodoTask task) =>
             options.Importance == EnumUtilities.MapNullable(task.Importance, (EmjTodoImportance?)null);
 
         private static bool HasStatus(this TodoQueryOptions options) =>
             options.Status != null;
 
-        private static bool PassStatus(this TodoQueryOptions options, TodoTask task) =>
+        private static bool PassStatus(this TodoQueryOptions options, Microsoft.Graph.Models.TodoTask task) =>
             options.Status == EnumUtilities.MapNullable(task.Status, (EmjTodoStatus?)null);
     }
 }

@@ -9,7 +9,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         {
             string label = string.Empty;
             _ = TodoConstants.FieldDefaultNames.TryGetValue(fieldId, out label) ||
-                BaseConstants.FieldDefaultNames.TryGetValue(fieldId, out label);
+                RemoteDataConstants.FieldDefaultNames.TryGetValue(fieldId, out label);
 
             return label;
         }

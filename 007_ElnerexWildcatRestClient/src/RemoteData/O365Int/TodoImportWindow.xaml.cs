@@ -1,3 +1,4 @@
+using Elnerex.IO.Utilities;
 using Elnerex.UI.WPF;
 using Elnerex.UI.WPF.Controls;
 using Elnerex.UI.WPF.ViewModels;
@@ -40,7 +41,7 @@ public partial class TodoImportWindow : BaseWindow, IBaseImportDialogService<Tod
     {
         // An OK-only notice: CancelText is null so just one button shows, and the exception text,
         // if any, goes in the details.
-        TodoConfirmationWindow window = new(TodoConfirmationWindow.Type.OK)
+        TodoConfirmationWindow window = new()
         {
             Owner = this,
             Title = Properties.Resources.TodoImportTitle,
@@ -88,7 +89,7 @@ public partial class TodoImportWindow : BaseWindow, IBaseImportDialogService<Tod
 
     public bool ConfirmationQueryDelete(TodoQuery query)
     {
-        TodoConfirmationWindow window = new(TodoConfirmationWindow.Type.OK)
+        TodoConfirmationWindow window = new()
         {
             Owner = this,
             Title = Properties.Resources.TodoImportTitle,
@@ -103,7 +104,7 @@ public partial class TodoImportWindow : BaseWindow, IBaseImportDialogService<Tod
 
     public bool ConfirmationSaveQueryChanges(TodoQuery query)
     {
-        TodoConfirmationWindow window = new(TodoConfirmationWindow.Type.OK)
+        TodoConfirmationWindow window = new()
         {
             Owner = this,
             Title = Properties.Resources.TodoImportTitle,
@@ -117,7 +118,7 @@ public partial class TodoImportWindow : BaseWindow, IBaseImportDialogService<Tod
 
     public bool ConfirmationConnectionDelete()
     {
-        TodoConfirmationWindow window = new(TodoConfirmationWindow.Type.OK)
+        TodoConfirmationWindow window = new()
         {
             Owner = this,
             Title = Properties.Resources.TodoImportTitle,

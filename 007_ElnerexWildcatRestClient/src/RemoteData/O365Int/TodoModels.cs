@@ -153,7 +153,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         Options.StartDateEnabled = value;
                         if (value)
                         {
-                            if(Options.StartDateTimeCriteria != null && Options.StartDateTimeCriteria.Criteria == DATE_CRITERIA.RANGE) 
+                            if(Options.StartDateTimeCriteria != null && Options.StartDateTimeCriteria.Criteria == EmjDateTimeCriteria.Custom) 
                             {
                                 if (!Options.StartDateTimeCriteria.From.HasValue && !Options.StartDateTimeCriteria.To.HasValue)
                                 {
@@ -220,7 +220,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         Options.DueDateEnabled = value;
                         if (value)
                         {
-                            if (Options.DueDateTimeCriteria != null && Options.DueDateTimeCriteria.Criteria == DATE_CRITERIA.RANGE)
+                            if (Options.DueDateTimeCriteria != null && Options.DueDateTimeCriteria.Criteria == EmjDateTimeCriteria.Custom)
                             {
                                 // Both bounds default to today only when both are unset, and only
                                 // for a RANGE criteria. Other criteria kinds are left untouched.

@@ -45,7 +45,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         /// </summary>
         public void ShowErrorMessage(string message, Exception e = null)
         {
-            var window = new TodoConfirmationWindow(TodoConfirmationWindow.Purpose.ShowError)
+            var window = new TodoConfirmationWindow()
             {
                 Owner = this,
                 Title = Properties.Resources.TodoName,

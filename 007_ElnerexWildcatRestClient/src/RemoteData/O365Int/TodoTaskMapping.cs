@@ -717,7 +717,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             var success = false;
             var taskFieldId = mapping.FieldId;
             var taskFieldName = string.Empty;
-            BaseConstants.FieldDefaultNames.TryGetValue(taskFieldId, out taskFieldName);
+            RemoteDataConstants.FieldDefaultNames.TryGetValue(taskFieldId, out taskFieldName);
             switch (taskFieldId)
             {
                 case "title":
@@ -969,36 +969,42 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 // Task/ToDoTask field mapping variants:
                 new MappingVariant
                 {
-                    FieldId = "title", IsMappedDefault = true
+                    FieldId = "title", IsMappedDefault = true, IsReadOnly = false,
+                    TopicFieldVariants = EnumerableUtilities.Create(TopicField.Default, TopicField.Property)
                 },
                 new MappingVariant
                 {
-                    FieldId = "body", IsMappedDefault = true
+                    FieldId = "body", IsMappedDefault = true, IsReadOnly = false,
+                    TopicFieldVariants = EnumerableUtilities.Create(TopicField.Notes)
                 },
                 new MappingVariant
                 {
-                    FieldId = "categories", IsMappedDefault = true
+                    FieldId = "categories", IsMappedDefault = true,
+                    TopicFieldVariants = EnumerableUtilities.Create(TopicField.Tag, TopicField.Property)
                 },
                 new MappingVariant
                 {
-                    FieldId = "importance", IsMappedDefault = true
+                    FieldId = "importance", IsMappedDefault = true, IsReadOnly = false,
+                    TopicFieldVariants = EnumerableUtilities.Create(TopicField.Priority, TopicField.Tag, TopicField.ComboProperty)
                 },
                 new MappingVariant
                 {
-                    FieldId = "status", IsMappedDefault = true
+                    FieldId = "status", IsMappedDefault = true, IsReadOnly = false,
+                    TopicFieldVariants = EnumerableUtilities.Create(TopicField.Tag, TopicField.ComboProperty)
                 },
                 new MappingVariant
                 {
-                    FieldId = "taskWebUrl", IsMappedDefault = true
+                    FieldId = "taskWebUrl", IsMappedDefault = true,
+                    TopicFieldVariants = EnumerableUtilities.Create(TopicField.Hyperlink)
                 },
                 new MappingVariant
                 {
-                    FieldId = "startDateTime", IsMappedDefault = true,
+                    FieldId = "startDateTime", IsMappedDefault = true, IsReadOnly = false,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.StartDate, TopicField.DeadlineDate)
                 },
                 new MappingVariant
                 {
-                    FieldId = "dueDateTime", IsMappedDefault = true,
+                    FieldId = "dueDateTime", IsMappedDefault = true, IsReadOnly = false,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.DueDate, TopicField.DeadlineDate)
                 },
             }

@@ -1,5 +1,6 @@
 using Microsoft.Graph.Models;
 using Elnerex.IO.Utilities;
+using Elnerex.UI.WPF.ViewModels;
 using Elnerex.Wildcat.RestClient.Properties;
 using Elnerex.Wildcat.RestClient.RemoteData.O365Int;
 using Elnerex.Wildcat.RestClient.RemoteFiles;

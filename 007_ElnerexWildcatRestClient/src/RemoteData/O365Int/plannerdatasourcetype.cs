@@ -1,3 +1,4 @@
+using Elnerex.IO.Utilities;
 using System;
 using System.IO;
 

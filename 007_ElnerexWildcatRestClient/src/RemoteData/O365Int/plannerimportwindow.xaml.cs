@@ -10,7 +10,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Documents;
 using System.Windows.Media;
-using ElnerexUtilities = Elnerex.Utilities;
 using Wpf.Ui.Controls;
 
 using ViewModels = Elnerex.Wildcat.RestClient.RemoteData.O365Int.PlannerImportViewModel;

@@ -42,7 +42,7 @@ namespace Elnerex.Wildcat.RestClient.Utils.Localization
           if (m_resourceManager == null)
           {
             m_resourceManager = new ResourceManager("Elnerex.Wildcat.RestClient.Properties.Resources",
-              typeof(Wildcat.RestClient.Properties.Resources).Assembly);
+              typeof(global::Elnerex.Wildcat.RestClient.Properties.Resources).Assembly);
           }
           return m_resourceManager;
         }

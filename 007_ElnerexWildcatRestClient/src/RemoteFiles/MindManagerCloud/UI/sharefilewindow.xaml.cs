@@ -144,7 +144,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles.MindManagerCloud.UI
 
             // Disposed only after the wait, so the token source outlives the pending continuation.
             m_cts.Dispose();
-            WebView?.Dispose();
+            (WebView as IDisposable)?.Dispose();
         }
 
         private bool IsNavigationCodeSucceeded(Uri uri,  int httpStatusCode)

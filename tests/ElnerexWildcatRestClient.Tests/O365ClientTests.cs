@@ -1,0 +1,248 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
+using System.Threading.Tasks;
+using Elnerex.AddInLibrary;
+using Elnerex.AddInLibrary.Controllers;
+using Elnerex.Wildcat.RestClient;
+using Elnerex.Wildcat.RestClient.RemoteData;
+using Elnerex.Wildcat.RestClient.RemoteData.O365Int;
+using GraphServer;
+using Newtonsoft.Json.Linq;
+using Xunit;
+using Interop = Elnerex.MindManager.Interop;
+
+/// <summary>
+/// The To Do and Planner clients driven as the remote-data host drives them, against the Graph
+/// stand-in; the sign-in stand-in hands out the server's token in place of MSAL.
+/// </summary>
+public sealed class O365ClientTests : IDisposable
+{
+    private sealed class Host : IRemoteDataClientHost
+    {
+        public List<IRemoteDataClient> ClientList = new List<IRemoteDataClient>();
+        public IEnumerable<IRemoteDataClient> Clients => ClientList;
+        public IntPtr HostHWND => IntPtr.Zero;
+        public bool IsReader => false;
+        public IApplicationLicense License => null;
+        public IApplicationLocale Locale => null;
+        public IApplicationFeedback Feedback => null;
+        public Elnerex.Wildcat.RestClient.InnovationCloud.IDesktopServerClient DesktopServerClient => null;
+        public IApplication Application => null;
+        public Elnerex.UI.IApplicationUIHost ApplicationUIHost => null;
+        public bool IsToDoEnabled => true;
+        public bool IsPlannerEnabled => true;
+    }
+
+    private sealed class SignIn : IGraphClientTokenProvider
+    {
+        private readonly Func<string> m_issue;
+        private string m_token;
+        public SignIn(Func<string> issue) => m_issue = issue;
+        public Task<string> GetTokenForUserAsync(CancellationToken cancellationToken, int refreshTokenIfExpiredIn = 5) => Task.FromResult(m_token ??= m_issue());
+    }
+
+    private readonly GraphApiServer m_server;
+    private readonly Host m_host = new Host();
+    private readonly Interop.Application m_app = new Interop.Application();
+
+    public O365ClientTests()
+    {
+        var probe = new TcpListener(IPAddress.Loopback, 0);
+        probe.Start();
+        var port = ((IPEndPoint)probe.LocalEndpoint).Port;
+        probe.Stop();
+        m_server = new GraphApiServer(port);
+        m_server.Start();
+        m_server.AddUser("Ann Lee", "ann@example.com");
+        BaseDataClientSettings.GraphBaseUrl = m_server.BaseUrl;
+    }
+
+    public void Dispose() => m_server.Dispose();
+
+    /// <summary>The client the host makes from the source type, signed in through the stand-in.</summary>
+    private TClient Connect<TClient>(IRemoteDataSourceType sourceType, EmjRemoteConnectionType connectionType) where TClient : class
+    {
+        Assert.True(sourceType.IsEnabled(connectionType));
+        var client = (IRemoteDataClient)Activator.CreateInstance(sourceType.ClientType, new JObject());
+        client.Host = m_host;
+        m_host.ClientList.Add(client);
+        if (client is TodoDataClient todo)
+            todo.TokenProvider = new SignIn(m_server.IssueToken);
+        if (client is PlannerDataClient planner)
+            planner.TokenProvider = new SignIn(m_server.IssueToken);
+        return (TClient)client;
+    }
+
+    private static Elnerex.UI.WPF.ViewModels.ObservableCollectionImpl<BaseFieldMapping> Mappings((string, Elnerex.RemoteData.TopicField)[] mappings) =>
+        new Elnerex.UI.WPF.ViewModels.ObservableCollectionImpl<BaseFieldMapping>(mappings.Select(m => new BaseFieldMapping { FieldId = m.Item1, TopicField = m.Item2 }));
+
+    /// <summary>Graph's JSON, its date strings kept as they are.</summary>
+    private static JObject Json(string json) =>
+        Newtonsoft.Json.JsonConvert.DeserializeObject<JObject>(json, new Newtonsoft.Json.JsonSerializerSettings { DateParseHandling = Newtonsoft.Json.DateParseHandling.None });
+
+    private static JArray Values(JToken topic, string section, string fieldId) =>
+        (JArray)topic[section]?.FirstOrDefault(f => ((string)f["id"]).EndsWith(fieldId))?["values"];
+
+    /// <summary>The selected topics of a map in the host stand-in, as the host reads them.</summary>
+    private ITopicReader Topic(string text, Action<Interop.Topic> fill)
+    {
+        var doc = m_app.Documents.Add("Map");
+        fill(doc.CentralTopic.AddSubTopic(text));
+        return new MapController(doc, false).VisibleCentralTopic.SubTopics.Single();
+    }
+
+    [Fact]
+    public async Task ToDo_ImportsAListAsTopics_RefreshesAndWritesEditsBack()
+    {
+        var list = m_server.AddTodoList("Work");
+        var taskId = m_server.AddTodoTask(list, Json(@"{ title: 'Write report', body: { content: 'Two pages', contentType: 'text' },
+            importance: 'high', status: 'inProgress', categories: [ 'Blue' ],
+            startDateTime: { dateTime: '2025-05-05T00:00:00.0000000', timeZone: 'UTC' }, dueDateTime: { dateTime: '2025-05-09T00:00:00.0000000', timeZone: 'UTC' } }"));
+        m_server.AddTodoTask(list, new JObject { ["title"] = "Call Bob" });
+        m_server.AddTodoTask(list, new JObject { ["title"] = "Book room" });
+        var client = Connect<TodoDataClient>(new TodoDataSourceType(m_host), EmjRemoteConnectionType.SendTo);
+
+        // The query the import dialog saves: the list, and its fields mapped as the dialog maps them.
+        var mappings = new (string, Elnerex.RemoteData.TopicField)[]
+        {
+            ("title", Elnerex.RemoteData.TopicField.Default), ("body", Elnerex.RemoteData.TopicField.Notes),
+            ("categories", Elnerex.RemoteData.TopicField.Tag), ("importance", Elnerex.RemoteData.TopicField.Priority),
+            ("status", Elnerex.RemoteData.TopicField.Tag), ("startDateTime", Elnerex.RemoteData.TopicField.StartDate),
+            ("dueDateTime", Elnerex.RemoteData.TopicField.DueDate),
+        };
+        var query = JObject.FromObject(new TodoQuery { Name = "Work", TaskListId = list, Mappings = Mappings(mappings) });
+
+        var tree = await client.RefreshQueryAsync(query, CancellationToken.None);
+        Assert.Equal("Work", (string)tree["properties"][0]["values"][0]);
+        var tasks = (JArray)tree["subtopics"];
+        Assert.Equal(new[] { "Write report", "Call Bob", "Book room" }, tasks.Select(t => (string)Values(t, "text", "title")[0]));
+        var topic = (JObject)tasks[0];
+        Assert.Equal("Two pages", (string)Values(topic, "notesHtml", "body")[0]["text"]);
+        Assert.Equal(new DateTime(2025, 5, 5), ((DateTime)Values(topic, "startDate", "startDateTime")[0]).ToUniversalTime().Date);
+        Assert.Equal(new DateTime(2025, 5, 9), ((DateTime)Values(topic, "dueDate", "dueDateTime")[0]).ToUniversalTime().Date);
+        Assert.Equal(1, (int)Values(topic, "priority", "importance")[0]);
+        Assert.Equal(new[] { "Blue", "In progress" }, topic["tags"].SelectMany(f => f["values"]).Select(v => (string)v));
+
+        var refreshed = await client.RefreshItemAsync((string)topic["id"], query, CancellationToken.None);
+        Assert.True(JToken.DeepEquals(topic, refreshed));
+
+        Values(topic, "text", "title")[0] = "Write final report";
+        Values(topic, "priority", "importance")[0] = 9;
+        var edited = await client.EditItemAsync(topic, query, CancellationToken.None);
+        var stored = m_server.Find("tasks", taskId);
+        Assert.Equal(("Write final report", "low"), ((string)stored["title"], (string)stored["importance"]));
+        Assert.Equal("Write final report", (string)Values(edited, "text", "title")[0]);
+
+        // A renamed connection (what the rename window's view model sets) is kept in its settings.
+        client.Name = "Work account";
+        Assert.Equal("Work account", new TodoDataClient(client.Settings).Name);
+    }
+
+    [Fact]
+    public async Task ToDo_SendsTopicsToAListAsNewTasks()
+    {
+        var list = m_server.AddTodoList("Inbox");
+        var client = Connect<TodoDataClient>(new TodoDataSourceType(m_host), EmjRemoteConnectionType.SendTo);
+        var query = JObject.FromObject(TodoTaskUtilities.BuildDefaultSendToQuery(list));
+        var topic = Topic("Buy milk", t =>
+        {
+            t.Notes.Text = "Two litres";
+            t.Task.Priority = Interop.MmTaskPriority.mmTaskPriority1;
+            t.Task.DueDate = new DateTime(2025, 6, 2);
+        });
+
+        var linked = await client.RefreshSendToQueryAsync(topic, query, CancellationToken.None);
+
+        var sent = m_server.All("tasks").Single();
+        Assert.Equal(("Buy milk", "Two litres", "high"), ((string)sent["title"], (string)sent["body"]["content"], (string)sent["importance"]));
+        Assert.StartsWith("2025-06-02", (string)sent["dueDateTime"]["dateTime"]);
+        Assert.Equal(list + "." + sent["id"], (string)linked["id"]);
+    }
+
+    [Fact]
+    public async Task Planner_ImportsAPlanByBucket_RefreshesAndWritesEditsBack()
+    {
+        var bob = m_server.AddUser("Bob Stone", "bob@example.com");
+        var plan = m_server.AddPlan(m_server.AddGroup("Team", bob), "Launch");
+        var todo = m_server.AddBucket(plan, "To do");
+        var done = m_server.AddBucket(plan, "Done");
+        var taskId = m_server.AddPlannerTask(plan, todo, Json($@"{{ title: 'Press kit', percentComplete: 50,
+            startDateTime: '2025-05-05T00:00:00Z', dueDateTime: '2025-05-09T00:00:00Z', appliedCategories: {{ category1: true }},
+            assignments: {{ '{m_server.MeId}': {{ orderHint: ' !' }}, '{bob}': {{ orderHint: ' !' }} }} }}"),
+            "For the fair", new KeyValuePair<string, bool>("Photos", true), new KeyValuePair<string, bool>("Texts", false));
+        m_server.AddPlannerTask(plan, done, new JObject { ["title"] = "Venue", ["percentComplete"] = 100 });
+        var client = Connect<PlannerDataClient>(new PlannerDataSourceType(m_host), EmjRemoteConnectionType.OnRoad);
+        var mappings = new (string, Elnerex.RemoteData.TopicField)[]
+        {
+            ("title", Elnerex.RemoteData.TopicField.Text), ("bucketId", Elnerex.RemoteData.TopicField.Tags),
+            ("assignments", Elnerex.RemoteData.TopicField.Resource), ("percentComplete", Elnerex.RemoteData.TopicField.Progress),
+            ("startDateTime", Elnerex.RemoteData.TopicField.StartDate), ("dueDateTime", Elnerex.RemoteData.TopicField.DueDate),
+            ("checkListItems", Elnerex.RemoteData.TopicField.AttributeBoolean1), ("categories", Elnerex.RemoteData.TopicField.Tags),
+        };
+        var query = JObject.FromObject(new PlannerQuery
+        {
+            Name = "Launch tasks", PlanId = plan, GroupByEnabled = true, GroupByFieldId = "bucketId",
+            Mappings = Mappings(mappings),
+        });
+
+        var tree = await client.RefreshQueryAsync(query, CancellationToken.None);
+        var buckets = (JArray)tree["subtopics"];
+        Assert.Equal(new[] { "Bucket: Done", "Bucket: To do" }, buckets.Select(b => (string)b["text"][0]["values"][0]));
+        var topic = (JObject)buckets[1]["subtopics"].Single();
+        Assert.Equal("Press kit", (string)Values(topic, "text", "title")[0]);
+        Assert.Equal(new[] { "Ann Lee", "Bob Stone" }, Values(topic, "resources", "assignments").Select(v => (string)v["name"] ?? (string)v).OrderBy(n => n));
+        Assert.Equal(50, (int)Values(topic, "progress", "percentComplete")[0]);
+        Assert.Equal(new DateTime(2025, 5, 9), ((DateTime)Values(topic, "dueDate", "dueDateTime")[0]).ToUniversalTime().Date);
+        Assert.Equal(new[] { "To do", "Red label" }, topic["tags"].SelectMany(f => f["values"]).Select(v => (string)v));
+        Assert.Equal(new[] { true, false }, topic["properties"].Select(p => (bool)p["values"][0]));
+
+        var refreshed = await client.RefreshItemAsync((string)topic["id"], query, CancellationToken.None);
+        Assert.True(JToken.DeepEquals(topic, refreshed));
+
+        topic["tags"].First(f => ((string)f["id"]).EndsWith("bucketId"))["values"][0] = "Done";
+        topic["properties"][1]["values"][0] = true;
+        await client.EditItemAsync(topic, query, CancellationToken.None);
+        Assert.Equal(done, (string)m_server.Find("ptasks", taskId)["bucketId"]);
+        Assert.All(m_server.Find("ptaskdetails", taskId)["checklist"].Values(), item => Assert.True((bool)item["isChecked"]));
+    }
+
+    [Fact]
+    public async Task Planner_SendsTopicsToAPlan()
+    {
+        var plan = m_server.AddPlan(m_server.AddGroup("Team"), "Launch");
+        var client = Connect<PlannerDataClient>(new PlannerDataSourceType(m_host), EmjRemoteConnectionType.OnRoad);
+        var query = JObject.FromObject(PlannerTaskUtilities.BuildDefaultSendToQuery(plan));
+        var topic = Topic("Print flyers", t =>
+        {
+            t.Notes.Text = "500 copies";
+            t.Task.Priority = Interop.MmTaskPriority.mmTaskPriority1;
+            t.Task.Complete = 25;
+            t.Task.StartDate = new DateTime(2025, 6, 2);
+        });
+
+        var linked = await client.RefreshSendToQueryAsync(topic, query, CancellationToken.None);
+
+        var sent = m_server.All("ptasks").Single();
+        Assert.Equal((plan, "Print flyers", 25, 0), ((string)sent["planId"], (string)sent["title"], (int)sent["percentComplete"], (int)sent["priority"]));
+        Assert.Equal("500 copies", (string)m_server.Find("ptaskdetails", (string)sent["id"])["description"]);
+        Assert.Equal(plan + "." + sent["id"], (string)linked["id"]);
+    }
+
+    [Fact]
+    public async Task GraphErrors_EndInTheClientsErrorPath()
+    {
+        var client = Connect<TodoDataClient>(new TodoDataSourceType(m_host), EmjRemoteConnectionType.SendTo);
+        var missing = JObject.FromObject(new TodoQuery { Name = "Gone", TaskListId = "L404" });
+        var error = await Assert.ThrowsAsync<Microsoft.Graph.Models.ODataErrors.ODataError>(() => client.RefreshQueryAsync(missing, CancellationToken.None));
+        Assert.Equal(404, error.ResponseStatusCode);
+
+        var signedOut = Connect<PlannerDataClient>(new PlannerDataSourceType(m_host), EmjRemoteConnectionType.OnRoad);
+        signedOut.TokenProvider = new SignIn(() => "expired");
+        Assert.Null(await signedOut.RefreshQueryAsync(missing, CancellationToken.None));
+        Assert.False(signedOut.IsLoggedIn);
+    }
+}
