@@ -8,12 +8,12 @@ using System.Linq;
 using System.Net;
 using System.Text;
 using System.Text.RegularExpressions;
-using System.Threading;
 using Newtonsoft.Json.Linq;
+using StandIns;
 
 namespace CloudServer
 {
-    public class CloudApiServer : IDisposable
+    public class CloudApiServer : StandInServer
     {
         public class User { public string Id, Username, Name, Email; }
         public class Team { public string Id, Name; public User Owner; public Dictionary<string, string> Members = new Dictionary<string, string>(); }
@@ -21,7 +21,6 @@ namespace CloudServer
         class IdToken { public string UserId, RefreshToken; public DateTime Expires; }
         class Share { public User Sender, Recipient; public string Status, RequestKey; }
 
-        private readonly HttpListener m_listener = new HttpListener();
         private readonly List<User> m_users = new List<User>();
         private readonly Dictionary<string, string> m_refreshTokens = new Dictionary<string, string>();
         private readonly Dictionary<string, IdToken> m_idTokens = new Dictionary<string, IdToken>();
@@ -29,13 +28,10 @@ namespace CloudServer
         private readonly List<Team> m_teams = new List<Team>();
         private int m_nextId;
 
-        public CloudApiServer(int port)
+        public CloudApiServer(int port) : base(port)
         {
-            Address = new Uri($"http://127.0.0.1:{port}/");
-            m_listener.Prefixes.Add(Address.ToString());
         }
 
-        public Uri Address { get; }
         public TimeSpan TokenLifetime { get; set; } = TimeSpan.FromHours(1);
         /// <summary>Captures by id, as received.</summary>
         public Dictionary<string, Capture> Captures { get; } = new Dictionary<string, Capture>();
@@ -50,26 +46,6 @@ namespace CloudServer
                 Console.WriteLine("Press Enter to stop.");
                 Console.ReadLine();
             }
-        }
-
-        public void Start()
-        {
-            m_listener.Start();
-            new Thread(Listen) { IsBackground = true }.Start();
-        }
-
-        public void Stop()
-        {
-            if (m_listener.IsListening)
-            {
-                m_listener.Stop();
-            }
-        }
-
-        public void Dispose()
-        {
-            Stop();
-            m_listener.Close();
         }
 
         #region Store
@@ -139,33 +115,21 @@ namespace CloudServer
 
         #region Requests
 
-        void Listen()
+        protected override void Handle(HttpListenerContext context)
         {
-            while (m_listener.IsListening)
+            try
             {
-                HttpListenerContext context;
-                try
+                int status;
+                JObject answer;
+                lock (m_users)
                 {
-                    context = m_listener.GetContext();
+                    status = Handle(context.Request, out answer);
                 }
-                catch (Exception) // stopped
-                {
-                    return;
-                }
-                try
-                {
-                    int status;
-                    JObject answer;
-                    lock (m_users)
-                    {
-                        status = Handle(context.Request, out answer);
-                    }
-                    Write(context.Response, status, answer);
-                }
-                catch (Exception e)
-                {
-                    Write(context.Response, 500, new JObject { ["error"] = e.Message });
-                }
+                Write(context.Response, status, answer);
+            }
+            catch (Exception e)
+            {
+                Write(context.Response, 500, new JObject { ["error"] = e.Message });
             }
         }
 
@@ -367,16 +331,6 @@ namespace CloudServer
                 }
             }
             return -1;
-        }
-
-        static void Write(HttpListenerResponse response, int status, JObject answer)
-        {
-            byte[] bytes = Encoding.UTF8.GetBytes(answer.ToString());
-            response.StatusCode = status;
-            response.ContentType = "application/json; charset=utf-8";
-            response.ContentLength64 = bytes.Length;
-            response.OutputStream.Write(bytes, 0, bytes.Length);
-            response.Close();
         }
 
         #endregion Requests

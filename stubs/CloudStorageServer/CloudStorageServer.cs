@@ -9,6 +9,7 @@ using System.Linq;
 using System.Net;
 using System.Security.Cryptography;
 using Newtonsoft.Json.Linq;
+using StandIns;
 
 namespace CloudStorageServer
 {

@@ -9,13 +9,13 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Text;
-using System.Threading;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using StandIns;
 
 namespace GraphServer
 {
-    public class GraphApiServer : IDisposable
+    public class GraphApiServer : StandInServer
     {
         private class Reply
         {
@@ -23,7 +23,6 @@ namespace GraphServer
             public JToken Body;
         }
 
-        private readonly HttpListener m_listener = new HttpListener();
         private readonly object m_lock = new object();
         private readonly HashSet<string> m_tokens = new HashSet<string>();
         // Entities by kind ("users", "groups", "lists", "tasks", "checklist", "plans", "plandetails", "buckets",
@@ -33,13 +32,10 @@ namespace GraphServer
         private readonly Dictionary<string, List<string>> m_members = new Dictionary<string, List<string>>();
         private int m_nextId;
 
-        public GraphApiServer(int port)
+        public GraphApiServer(int port) : base(port)
         {
-            Address = new Uri($"http://127.0.0.1:{port}/");
-            m_listener.Prefixes.Add(Address.ToString());
         }
 
-        public Uri Address { get; }
 
         /// <summary>The Graph service root to point the clients at.</summary>
         public string BaseUrl => Address + "v1.0";
@@ -68,26 +64,6 @@ namespace GraphServer
                 Console.WriteLine("Press Enter to stop.");
                 Console.ReadLine();
             }
-        }
-
-        public void Start()
-        {
-            m_listener.Start();
-            new Thread(Listen) { IsBackground = true }.Start();
-        }
-
-        public void Stop()
-        {
-            if (m_listener.IsListening)
-            {
-                m_listener.Stop();
-            }
-        }
-
-        public void Dispose()
-        {
-            Stop();
-            m_listener.Close();
         }
 
         #region Sign-in and data
@@ -193,24 +169,7 @@ namespace GraphServer
 
         #region Listener
 
-        private void Listen()
-        {
-            while (m_listener.IsListening)
-            {
-                HttpListenerContext context;
-                try
-                {
-                    context = m_listener.GetContext();
-                }
-                catch (Exception)
-                {
-                    return;
-                }
-                ThreadPool.QueueUserWorkItem(_ => Handle(context));
-            }
-        }
-
-        private void Handle(HttpListenerContext context)
+        protected override void Handle(HttpListenerContext context)
         {
             Reply reply;
             try

@@ -12,14 +12,14 @@ using System.Linq;
 using System.Net;
 using System.Text;
 using System.Text.RegularExpressions;
-using System.Threading;
 using System.Web;
+using StandIns;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
 namespace JiraServer
 {
-    public class JiraApiServer : IDisposable
+    public class JiraApiServer : StandInServer
     {
         public class User { public string Key, Name, DisplayName, Email; public bool Active = true; }
         public class Issue { public string Id, Key; public JObject Fields = new JObject(); }
@@ -31,20 +31,16 @@ namespace JiraServer
         // Fields the site can set on an issue (editmeta), with the JSON type of their value.
         private static readonly string[] c_editableFields = { "summary", "description", "priority", "assignee", "labels", "duedate", "customfield_10200" };
 
-        private readonly HttpListener m_listener = new HttpListener();
         private readonly object m_lock = new object();
         private readonly Dictionary<string, string> m_codes = new Dictionary<string, string>();
         private readonly Dictionary<string, Grant> m_accessTokens = new Dictionary<string, Grant>();
         private readonly Dictionary<string, Grant> m_refreshTokens = new Dictionary<string, Grant>();
 
-        public JiraApiServer(int port)
+        public JiraApiServer(int port) : base(port)
         {
-            Address = new Uri($"http://127.0.0.1:{port}/");
-            m_listener.Prefixes.Add(Address.ToString());
             SeedDemoSite();
         }
 
-        public Uri Address { get; }
         /// <summary>Requests answered, as "METHOD path?query", in order.</summary>
         public List<string> RequestLog { get; } = new List<string>();
         /// <summary>The user who signs in (and consents) on the authorization page.</summary>
@@ -72,26 +68,6 @@ namespace JiraServer
                 Console.WriteLine($"Jira stand-in at {server.Address} (application mm-client / mm-secret). Enter ends it.");
                 Console.ReadLine();
             }
-        }
-
-        public void Start()
-        {
-            m_listener.Start();
-            new Thread(Listen) { IsBackground = true }.Start();
-        }
-
-        public void Stop()
-        {
-            if (m_listener.IsListening)
-            {
-                m_listener.Stop();
-            }
-        }
-
-        public void Dispose()
-        {
-            Stop();
-            m_listener.Close();
         }
 
         /// <summary>Withdraws every token, as an administrator revoking the application's access would.</summary>
@@ -193,24 +169,7 @@ namespace JiraServer
             { "key", u.Key }, { "name", u.Name }, { "displayName", u.DisplayName }, { "emailAddress", u.Email }, { "active", u.Active },
         };
 
-        private void Listen()
-        {
-            while (m_listener.IsListening)
-            {
-                HttpListenerContext context;
-                try
-                {
-                    context = m_listener.GetContext();
-                }
-                catch (Exception)
-                {
-                    return;
-                }
-                ThreadPool.QueueUserWorkItem(_ => Answer(context));
-            }
-        }
-
-        private void Answer(HttpListenerContext context)
+        protected override void Handle(HttpListenerContext context)
         {
             var request = context.Request;
             string body;

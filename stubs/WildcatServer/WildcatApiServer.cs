@@ -9,13 +9,13 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Text;
-using System.Threading;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using StandIns;
 
 namespace WildcatServer
 {
-    public class WildcatApiServer : IDisposable
+    public class WildcatApiServer : StandInServer
     {
         // Service codes in the "status" field of a failed reply.
         public const int InvalidAuthentication = 4000;
@@ -49,7 +49,6 @@ namespace WildcatServer
         private class Reply { public int Status = 200; public byte[] Body; public string ContentType = "application/json"; public string Cookie; }
         private class Part { public string Name, FileName; public byte[] Data; public string Text => Encoding.UTF8.GetString(Data); }
 
-        private readonly HttpListener m_listener = new HttpListener();
         private readonly object m_lock = new object();
         private readonly List<User> m_users = new List<User>();
         private readonly List<Account> m_accounts = new List<Account>();
@@ -60,13 +59,10 @@ namespace WildcatServer
         private int m_nextId;
         private int m_faultCount, m_faultHttpStatus, m_faultStatus;
 
-        public WildcatApiServer(int port)
+        public WildcatApiServer(int port) : base(port)
         {
-            Address = new Uri($"http://127.0.0.1:{port}/");
-            m_listener.Prefixes.Add(Address.ToString());
         }
 
-        public Uri Address { get; }
         /// <summary>Base address of the template gallery.</summary>
         public Uri GalleryAddress => new Uri(Address, "mft/");
         /// <summary>Invitation mails that adding contacts to an ACL sent.</summary>
@@ -85,26 +81,6 @@ namespace WildcatServer
                 Console.WriteLine("Press Enter to stop.");
                 Console.ReadLine();
             }
-        }
-
-        public void Start()
-        {
-            m_listener.Start();
-            new Thread(Listen) { IsBackground = true }.Start();
-        }
-
-        public void Stop()
-        {
-            if (m_listener.IsListening)
-            {
-                m_listener.Stop();
-            }
-        }
-
-        public void Dispose()
-        {
-            Stop();
-            m_listener.Close();
         }
 
         #region Store
@@ -218,24 +194,7 @@ namespace WildcatServer
 
         #region Listener
 
-        private void Listen()
-        {
-            while (m_listener.IsListening)
-            {
-                HttpListenerContext context;
-                try
-                {
-                    context = m_listener.GetContext();
-                }
-                catch (Exception)
-                {
-                    return;
-                }
-                ThreadPool.QueueUserWorkItem(_ => Handle(context));
-            }
-        }
-
-        private void Handle(HttpListenerContext context)
+        protected override void Handle(HttpListenerContext context)
         {
             Reply reply;
             try

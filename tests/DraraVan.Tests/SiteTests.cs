@@ -17,6 +17,7 @@ public class SiteTests : IDisposable
 {
     readonly SharePointServer m_server;
     readonly Uri m_team;
+
     public SiteTests()
     {
         var probe = new TcpListener(IPAddress.Loopback, 0);
@@ -48,7 +49,10 @@ public class SiteTests : IDisposable
         m_server.Dispose();
     }
 
-    /// <summary>Starts a call (on a pool thread, outside the test's own context) and waits for the event that ends it.</summary>
+    /// <summary>
+    /// Starts a call and waits for the event that ends it. The call starts outside the test's own context,
+    /// which would otherwise wait for the operations the site leaves open.
+    /// </summary>
     static void Run(Action<BaseConnector.DraraVanSharePointCallback> hook, Func<bool> start)
     {
         var done = new ManualResetEventSlim();
@@ -86,7 +90,6 @@ public class SiteTests : IDisposable
         int completions = 0;
         site.TestConnectionCompleted += s => completions++;
         var dialogs = new HashSet<Form>();
-        Task.Run(() => new Form().Handle).Wait(); // the display is opened before two threads use it
         // answers each credentials dialog the login shows (again, until it is gone)
         using (new System.Threading.Timer(_ =>
         {

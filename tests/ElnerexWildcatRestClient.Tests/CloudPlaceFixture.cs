@@ -4,6 +4,7 @@ using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading;
+using System.Threading.Tasks;
 using System.Windows.Forms;
 using Elnerex.Wildcat.RestClient;
 using Elnerex.Wildcat.RestClient.InnovationCloud;
@@ -27,6 +28,21 @@ public sealed class CloudPlaceFixture : IDisposable
     public Storage.User User(string name)
     {
         return Server.AddUser(name, name + "@example.com", char.ToUpper(name[0]) + name.Substring(1), "Lee");
+    }
+
+    public static async Task<T> Within<T>(Task<T> task)
+    {
+        await Within((Task)task);
+        return await task;
+    }
+
+    public static async Task Within(Task task)
+    {
+        if (await Task.WhenAny(task, Task.Delay(20000)) != task)
+        {
+            throw new TimeoutException();
+        }
+        await task;
     }
 
     public static int FreePort()

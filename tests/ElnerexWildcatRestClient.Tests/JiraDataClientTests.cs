@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Reflection;
 using System.Threading;
 using System.Threading.Tasks;
@@ -15,50 +13,49 @@ using Newtonsoft.Json.Linq;
 using Xunit;
 
 /// <summary>
-/// JiraDataClient driven as the remote-data host drives it, against the Jira stand-in. The test's
-/// host answers with an offline Gold licence unless a test withdraws it.
+/// The remote-data host add-in as the clients see it: unlicensed unless a test's own call sets it to
+/// an offline Gold licence.
 /// </summary>
-public sealed class JiraDataClientTests : IDisposable
+internal sealed class RemoteDataHost : IRemoteDataClientHost, IApplicationLicense
 {
-    private sealed class Host : IRemoteDataClientHost, IApplicationLicense
-    {
-        public bool Licensed = true;
-        public List<IRemoteDataClient> ClientList = new List<IRemoteDataClient>();
-        public IEnumerable<IRemoteDataClient> Clients => ClientList;
-        public IntPtr HostHWND => IntPtr.Zero;
-        public bool IsReader => false;
-        public IApplicationLicense License => this;
-        public IApplicationLocale Locale => null;
-        public IApplicationFeedback Feedback => null;
-        public Elnerex.Wildcat.RestClient.InnovationCloud.IDesktopServerClient DesktopServerClient => null;
-        public Elnerex.AddInLibrary.IApplication Application => null;
-        public Elnerex.UI.IApplicationUIHost ApplicationUIHost => null;
-        public bool IsToDoEnabled => false;
-        public bool IsPlannerEnabled => false;
-        public event EventHandler LicenseChanged { add { } remove { } }
+    public bool Licensed;
+    public List<IRemoteDataClient> ClientList = new List<IRemoteDataClient>();
+    public IEnumerable<IRemoteDataClient> Clients => ClientList;
+    public IntPtr HostHWND => IntPtr.Zero;
+    public bool IsReader => false;
+    public IApplicationLicense License => this;
+    public IApplicationLocale Locale => null;
+    public IApplicationFeedback Feedback => null;
+    public Elnerex.Wildcat.RestClient.InnovationCloud.IDesktopServerClient DesktopServerClient => null;
+    public Elnerex.AddInLibrary.IApplication Application => null;
+    public Elnerex.UI.IApplicationUIHost ApplicationUIHost => null;
+    public bool IsToDoEnabled => true;
+    public bool IsPlannerEnabled => true;
+    public event EventHandler LicenseChanged { add { } remove { } }
         public bool IsCloud => false;
         public bool IsCloudPerpetual => false;
         public bool IsCloudEnterpriseEdition => false;
         public bool IsTrial => false;
         public bool IsEligibleForTrial => false;
-        public bool IsOffline => true;
+        public bool IsOffline => Licensed;
         public bool IsOfflineEnterpriseEdition => false;
         public bool IsOfflineGoldEdition => Licensed;
         public Task<Dictionary<string, CloudProductLicense>> GetCloudProductLicenseAsync(params string[] product) => throw new NotSupportedException();
         public Task StartTrialLicenseAsync() => throw new NotSupportedException();
         public void ShowUpgradeLicense(string purchaseUrl) => throw new NotSupportedException();
-    }
+}
 
+/// <summary>
+/// JiraDataClient driven as the remote-data host drives it, against the Jira stand-in.
+/// </summary>
+public sealed class JiraDataClientTests : IDisposable
+{
     private readonly JiraApiServer m_server;
-    private readonly Host m_host = new Host();
+    private readonly RemoteDataHost m_host = new RemoteDataHost();
 
     public JiraDataClientTests()
     {
-        var probe = new TcpListener(IPAddress.Loopback, 0);
-        probe.Start();
-        var port = ((IPEndPoint)probe.LocalEndpoint).Port;
-        probe.Stop();
-        m_server = new JiraApiServer(port);
+        m_server = new JiraApiServer(CloudPlaceFixture.FreePort());
         m_server.Start();
     }
 
@@ -111,6 +108,7 @@ public sealed class JiraDataClientTests : IDisposable
     [Fact]
     public async Task SignInRefreshesTheTokenFromStoredSettingsAndSignsOut()
     {
+        m_host.Licensed = true;
         var client = await SignInAsync();
         Assert.True(client.IsLoggedIn);
         Assert.Equal("ada@example.test", client.AccountName);
@@ -134,6 +132,7 @@ public sealed class JiraDataClientTests : IDisposable
     [Fact]
     public async Task QueriesRefreshIntoTopicTrees()
     {
+        m_host.Licensed = true;
         var client = await SignInAsync();
         Assert.Equal(new[] { "All demo issues", "Open work of mine" }, (await client.LoadStarredFiltersAsync()).Select(f => f.Name));
 
@@ -142,13 +141,9 @@ public sealed class JiraDataClientTests : IDisposable
         Assert.Equal("DEMO-1(DEMO-2(DEMO-3)) DEMO-4", Keys(tree["subtopics"]));
         Assert.Equal(4, (int)tree["properties"][0]["values"][0]);
         var story = tree["subtopics"][0]["subtopics"][0];
-        Assert.Equal("Design the start page", (string)story["text"][0]["values"][0]);
-        Assert.Equal("To Do", (string)story["tags"][0]["values"][0]);
-        Assert.Equal(new[] { "In Progress", "Done" }, story["tags"][0]["allowedValues"].Select(v => (string)v));
-        Assert.Equal("bob", (string)story["resources"][0]["values"][0]["name"]);
-        Assert.Equal(new DateTime(2031, 3, 15), (DateTime)story["dueDate"][0]["values"][0]);
-        Assert.Equal("Use the new colours.", (string)story["comments"][0]["values"][0]["text"]);
-        Assert.Equal(m_server.Address + "browse/DEMO-2", (string)story["links"][0]["values"][0]["url"]);
+        Assert.Equal(new object[] { "Design the start page", "To Do", "In Progress,Done", "bob", new DateTime(2031, 3, 15), "Use the new colours.", m_server.Address + "browse/DEMO-2" }, new object[] {
+            (string)story["text"][0]["values"][0], (string)story["tags"][0]["values"][0], string.Join(",", story["tags"][0]["allowedValues"]), (string)story["resources"][0]["values"][0]["name"],
+            (DateTime)story["dueDate"][0]["values"][0], (string)story["comments"][0]["values"][0]["text"], (string)story["links"][0]["values"][0]["url"] });
 
         // Grouped by assignee: the unassigned issue in the "None" group first.
         tree = (JObject)await client.RefreshQueryAsync(Query("10000", "assignee"), CancellationToken.None);
@@ -167,6 +162,7 @@ public sealed class JiraDataClientTests : IDisposable
     [Fact]
     public async Task EditingTheMappedFieldsWritesTheIssueBack()
     {
+        m_host.Licensed = true;
         var client = await SignInAsync();
         var topic = (JObject)await client.RefreshItemAsync("10002", Query("10000"), CancellationToken.None);
         topic["tags"][0]["values"] = new JArray("Done");
@@ -187,6 +183,7 @@ public sealed class JiraDataClientTests : IDisposable
     [Fact]
     public async Task UsersOfAQueryAndIcons()
     {
+        m_host.Licensed = true;
         var client = await SignInAsync();
         async Task<string> Users(string resources) =>
             string.Join(" ", ((JArray)await client.GetUsersAsync(Query("10000", resources: resources), CancellationToken.None)).Select(u => (string)u["name"]));
@@ -208,6 +205,7 @@ public sealed class JiraDataClientTests : IDisposable
     [Fact]
     public async Task RefusalsEndInTheClientsErrorPath()
     {
+        m_host.Licensed = true;
         var client = await SignInAsync();
 
         // A 4xx from the site, with its message.
@@ -219,13 +217,6 @@ public sealed class JiraDataClientTests : IDisposable
         topic["tags"][0]["values"] = new JArray("Blocked");
         await Assert.ThrowsAsync<InvalidOperationException>(() => client.EditItemAsync(topic, Query("10000"), CancellationToken.None));
 
-        // No licence: refresh and write-back refuse before any request.
-        m_host.Licensed = false;
-        var requests = m_server.RequestLog.Count;
-        await Assert.ThrowsAsync<InvalidOperationException>(() => client.RefreshQueryAsync(Query("10000"), CancellationToken.None));
-        Assert.Equal(requests, m_server.RequestLog.Count);
-        m_host.Licensed = true;
-
         // A refused refresh token ends the session; the client then offers its sign-in window
         // (WPF, which cannot open here).
         var settings = client.Settings;
@@ -234,5 +225,11 @@ public sealed class JiraDataClientTests : IDisposable
         m_server.RevokeTokens();
         await Assert.ThrowsAnyAsync<Exception>(() => restored.RefreshQueryAsync(Query("10000"), CancellationToken.None));
         Assert.False(restored.IsLoggedIn);
+
+        // No licence: a refresh refuses before any request.
+        m_host.Licensed = false;
+        var requests = m_server.RequestLog.Count;
+        await Assert.ThrowsAsync<InvalidOperationException>(() => client.RefreshQueryAsync(Query("10000"), CancellationToken.None));
+        Assert.Equal(requests, m_server.RequestLog.Count);
     }
 }

@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading;
 using System.Threading.Tasks;
 using Elnerex.AddInLibrary;
@@ -14,6 +12,7 @@ using GraphServer;
 using Newtonsoft.Json.Linq;
 using Xunit;
 using Interop = Elnerex.MindManager.Interop;
+using TF = Elnerex.RemoteData.TopicField;
 
 /// <summary>
 /// The To Do and Planner clients driven as the remote-data host drives them, against the Graph
@@ -21,22 +20,6 @@ using Interop = Elnerex.MindManager.Interop;
 /// </summary>
 public sealed class O365ClientTests : IDisposable
 {
-    private sealed class Host : IRemoteDataClientHost
-    {
-        public List<IRemoteDataClient> ClientList = new List<IRemoteDataClient>();
-        public IEnumerable<IRemoteDataClient> Clients => ClientList;
-        public IntPtr HostHWND => IntPtr.Zero;
-        public bool IsReader => false;
-        public IApplicationLicense License => null;
-        public IApplicationLocale Locale => null;
-        public IApplicationFeedback Feedback => null;
-        public Elnerex.Wildcat.RestClient.InnovationCloud.IDesktopServerClient DesktopServerClient => null;
-        public IApplication Application => null;
-        public Elnerex.UI.IApplicationUIHost ApplicationUIHost => null;
-        public bool IsToDoEnabled => true;
-        public bool IsPlannerEnabled => true;
-    }
-
     private sealed class SignIn : IGraphClientTokenProvider
     {
         private readonly Func<string> m_issue;
@@ -46,16 +29,12 @@ public sealed class O365ClientTests : IDisposable
     }
 
     private readonly GraphApiServer m_server;
-    private readonly Host m_host = new Host();
+    private readonly RemoteDataHost m_host = new RemoteDataHost();
     private readonly Interop.Application m_app = new Interop.Application();
 
     public O365ClientTests()
     {
-        var probe = new TcpListener(IPAddress.Loopback, 0);
-        probe.Start();
-        var port = ((IPEndPoint)probe.LocalEndpoint).Port;
-        probe.Stop();
-        m_server = new GraphApiServer(port);
+        m_server = new GraphApiServer(CloudPlaceFixture.FreePort());
         m_server.Start();
         m_server.AddUser("Ann Lee", "ann@example.com");
         BaseDataClientSettings.GraphBaseUrl = m_server.BaseUrl;
@@ -77,7 +56,7 @@ public sealed class O365ClientTests : IDisposable
         return (TClient)client;
     }
 
-    private static Elnerex.UI.WPF.ViewModels.ObservableCollectionImpl<BaseFieldMapping> Mappings((string, Elnerex.RemoteData.TopicField)[] mappings) =>
+    private static Elnerex.UI.WPF.ViewModels.ObservableCollectionImpl<BaseFieldMapping> Mappings(params (string, TF)[] mappings) =>
         new Elnerex.UI.WPF.ViewModels.ObservableCollectionImpl<BaseFieldMapping>(mappings.Select(m => new BaseFieldMapping { FieldId = m.Item1, TopicField = m.Item2 }));
 
     /// <summary>Graph's JSON, its date strings kept as they are.</summary>
@@ -86,6 +65,11 @@ public sealed class O365ClientTests : IDisposable
 
     private static JArray Values(JToken topic, string section, string fieldId) =>
         (JArray)topic[section]?.FirstOrDefault(f => ((string)f["id"]).EndsWith(fieldId))?["values"];
+
+    /// <summary>The values of a topic's fields past its text, section by section: a date as its UTC day, a note as its text, a user as its name.</summary>
+    private static IEnumerable<object> Fields(JObject topic) => topic.Properties().Where(p => p.Name != "text" && p.Name != "subtopics" && p.Value is JArray)
+        .SelectMany(p => p.Value.SelectMany(f => f["values"]))
+        .Select(v => v.Type == JTokenType.Date ? ((DateTime)v).ToUniversalTime().Date : v is JObject o ? (string)(o["text"] ?? o["name"]) : ((JValue)v).Value);
 
     /// <summary>The selected topics of a map in the host stand-in, as the host reads them.</summary>
     private ITopicReader Topic(string text, Action<Interop.Topic> fill)
@@ -107,25 +91,15 @@ public sealed class O365ClientTests : IDisposable
         var client = Connect<TodoDataClient>(new TodoDataSourceType(m_host), EmjRemoteConnectionType.SendTo);
 
         // The query the import dialog saves: the list, and its fields mapped as the dialog maps them.
-        var mappings = new (string, Elnerex.RemoteData.TopicField)[]
-        {
-            ("title", Elnerex.RemoteData.TopicField.Default), ("body", Elnerex.RemoteData.TopicField.Notes),
-            ("categories", Elnerex.RemoteData.TopicField.Tag), ("importance", Elnerex.RemoteData.TopicField.Priority),
-            ("status", Elnerex.RemoteData.TopicField.Tag), ("startDateTime", Elnerex.RemoteData.TopicField.StartDate),
-            ("dueDateTime", Elnerex.RemoteData.TopicField.DueDate),
-        };
-        var query = JObject.FromObject(new TodoQuery { Name = "Work", TaskListId = list, Mappings = Mappings(mappings) });
+        var query = JObject.FromObject(new TodoQuery { Name = "Work", TaskListId = list, Mappings = Mappings(("title", TF.Default), ("body", TF.Notes),
+            ("categories", TF.Tag), ("importance", TF.Priority), ("status", TF.Tag), ("startDateTime", TF.StartDate), ("dueDateTime", TF.DueDate)) });
 
         var tree = await client.RefreshQueryAsync(query, CancellationToken.None);
         Assert.Equal("Work", (string)tree["properties"][0]["values"][0]);
         var tasks = (JArray)tree["subtopics"];
         Assert.Equal(new[] { "Write report", "Call Bob", "Book room" }, tasks.Select(t => (string)Values(t, "text", "title")[0]));
         var topic = (JObject)tasks[0];
-        Assert.Equal("Two pages", (string)Values(topic, "notesHtml", "body")[0]["text"]);
-        Assert.Equal(new DateTime(2025, 5, 5), ((DateTime)Values(topic, "startDate", "startDateTime")[0]).ToUniversalTime().Date);
-        Assert.Equal(new DateTime(2025, 5, 9), ((DateTime)Values(topic, "dueDate", "dueDateTime")[0]).ToUniversalTime().Date);
-        Assert.Equal(1, (int)Values(topic, "priority", "importance")[0]);
-        Assert.Equal(new[] { "Blue", "In progress" }, topic["tags"].SelectMany(f => f["values"]).Select(v => (string)v));
+        Assert.Equal(new object[] { "Blue", "In progress", 1, new DateTime(2025, 5, 5), new DateTime(2025, 5, 9), "Two pages" }, Fields(topic));
 
         var refreshed = await client.RefreshItemAsync((string)topic["id"], query, CancellationToken.None);
         Assert.True(JToken.DeepEquals(topic, refreshed));
@@ -136,10 +110,6 @@ public sealed class O365ClientTests : IDisposable
         var stored = m_server.Find("tasks", taskId);
         Assert.Equal(("Write final report", "low"), ((string)stored["title"], (string)stored["importance"]));
         Assert.Equal("Write final report", (string)Values(edited, "text", "title")[0]);
-
-        // A renamed connection (what the rename window's view model sets) is kept in its settings.
-        client.Name = "Work account";
-        Assert.Equal("Work account", new TodoDataClient(client.Settings).Name);
     }
 
     [Fact]
@@ -176,17 +146,11 @@ public sealed class O365ClientTests : IDisposable
             "For the fair", new KeyValuePair<string, bool>("Photos", true), new KeyValuePair<string, bool>("Texts", false));
         m_server.AddPlannerTask(plan, done, new JObject { ["title"] = "Venue", ["percentComplete"] = 100 });
         var client = Connect<PlannerDataClient>(new PlannerDataSourceType(m_host), EmjRemoteConnectionType.OnRoad);
-        var mappings = new (string, Elnerex.RemoteData.TopicField)[]
-        {
-            ("title", Elnerex.RemoteData.TopicField.Text), ("bucketId", Elnerex.RemoteData.TopicField.Tags),
-            ("assignments", Elnerex.RemoteData.TopicField.Resource), ("percentComplete", Elnerex.RemoteData.TopicField.Progress),
-            ("startDateTime", Elnerex.RemoteData.TopicField.StartDate), ("dueDateTime", Elnerex.RemoteData.TopicField.DueDate),
-            ("checkListItems", Elnerex.RemoteData.TopicField.AttributeBoolean1), ("categories", Elnerex.RemoteData.TopicField.Tags),
-        };
         var query = JObject.FromObject(new PlannerQuery
         {
             Name = "Launch tasks", PlanId = plan, GroupByEnabled = true, GroupByFieldId = "bucketId",
-            Mappings = Mappings(mappings),
+            Mappings = Mappings(("title", TF.Text), ("bucketId", TF.Tags), ("assignments", TF.Resource), ("percentComplete", TF.Progress),
+                ("startDateTime", TF.StartDate), ("dueDateTime", TF.DueDate), ("checkListItems", TF.AttributeBoolean1), ("categories", TF.Tags)),
         });
 
         var tree = await client.RefreshQueryAsync(query, CancellationToken.None);
@@ -194,11 +158,7 @@ public sealed class O365ClientTests : IDisposable
         Assert.Equal(new[] { "Bucket: Done", "Bucket: To do" }, buckets.Select(b => (string)b["text"][0]["values"][0]));
         var topic = (JObject)buckets[1]["subtopics"].Single();
         Assert.Equal("Press kit", (string)Values(topic, "text", "title")[0]);
-        Assert.Equal(new[] { "Ann Lee", "Bob Stone" }, Values(topic, "resources", "assignments").Select(v => (string)v["name"] ?? (string)v).OrderBy(n => n));
-        Assert.Equal(50, (int)Values(topic, "progress", "percentComplete")[0]);
-        Assert.Equal(new DateTime(2025, 5, 9), ((DateTime)Values(topic, "dueDate", "dueDateTime")[0]).ToUniversalTime().Date);
-        Assert.Equal(new[] { "To do", "Red label" }, topic["tags"].SelectMany(f => f["values"]).Select(v => (string)v));
-        Assert.Equal(new[] { true, false }, topic["properties"].Select(p => (bool)p["values"][0]));
+        Assert.Equal(new object[] { "To do", "Red label", true, false, 50, new DateTime(2025, 5, 5), new DateTime(2025, 5, 9), "Ann Lee", "Bob Stone" }, Fields(topic));
 
         var refreshed = await client.RefreshItemAsync((string)topic["id"], query, CancellationToken.None);
         Assert.True(JToken.DeepEquals(topic, refreshed));

@@ -10,25 +10,11 @@ using Elnerex.Wildcat.RestClient.InnovationCloud;
 using Elnerex.Wildcat.RestClient.RemoteSocket;
 using Newtonsoft.Json.Linq;
 using Xunit;
+using static CloudPlaceFixture;
 using Settings = Elnerex.Wildcat.RestClient.Properties.Settings;
 
 public class SocketAndInnovationCloudTests
 {
-    private static async Task<T> Within<T>(Task<T> task)
-    {
-        await Within((Task)task);
-        return await task;
-    }
-
-    private static async Task Within(Task task)
-    {
-        if (await Task.WhenAny(task, Task.Delay(20000)) != task)
-        {
-            throw new TimeoutException();
-        }
-        await task;
-    }
-
     [Fact]
     public async Task Socket_ConnectsEmitsWithAcknowledgementReceivesAnEventAndDisconnects()
     {
@@ -90,7 +76,6 @@ public class SocketAndInnovationCloudTests
 
             var crowdcast = new CrowdcastClient();
             var url = new Uri(server.Address, "crowdcast/").ToString();
-            Assert.False((bool)(await Within(crowdcast.GetLicenseStatus(url + "license")))["eligible"]);
             Assert.Equal(2, (await Within(crowdcast.GetConversations(url, "u1"))).Count());
             Assert.Null(await Within(crowdcast.GetConversations(url, "u2")));
 

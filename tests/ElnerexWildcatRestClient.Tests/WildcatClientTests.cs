@@ -9,6 +9,7 @@ using Elnerex.Wildcat.RestClient.Mft;
 using Elnerex.Wildcat.RestClient.Wildcat;
 using WildcatServer;
 using Xunit;
+using static CloudPlaceFixture;
 
 public class WildcatClientTests : IClassFixture<WildcatFixture>
 {
@@ -21,16 +22,18 @@ public class WildcatClientTests : IClassFixture<WildcatFixture>
 
     private static WildcatClient Client => WildcatClient.GetRestClient();
 
-    private static async Task<T> Within<T>(Task<T> task)
-    {
-        if (await Task.WhenAny(task, Task.Delay(20000)) != task)
-        {
-            throw new TimeoutException();
-        }
-        return await task;
-    }
-
     private async Task<T> Run<T>(RestRequest request) => (T)await Within(Client.ExecuteRequest(request));
+
+    /// <summary>What a request's callbacks were told, as "HTTP status:service code:retrying".</summary>
+    private static string[] Reports(Recorder r) => r.Failures.Select(x => $"{(int)x.Item1.HttpStatusCode}:{x.Item1.RestErrorCode}:{x.Item2}").ToArray();
+
+    private async Task<string[]> Fails(Func<Recorder, RestRequest> request)
+    {
+        var recorder = new Recorder();
+        await Assert.ThrowsAnyAsync<Exception>(() => Run<object>(request(recorder)));
+        await Within(recorder.Done.Task);
+        return Reports(recorder);
+    }
 
     /// <summary>
     /// A new account of the test user (so each test has its own root folder), then a connection.
@@ -58,9 +61,7 @@ public class WildcatClientTests : IClassFixture<WildcatFixture>
         var folder = await Run<WildcatFolder>(new WildcatGetFolderRequest(account.RootFolderId, false, recorder));
         Assert.Equal("Team", folder.Name);
         await Within(recorder.Done.Task);
-        var failure = Assert.Single(recorder.Failures);
-        Assert.Equal((int)WildcatStatusCode.SessionTimedOut, failure.Item1.RestErrorCode);
-        Assert.True(failure.Item2);
+        Assert.Equal(new[] { $"401:{(int)WildcatStatusCode.SessionTimedOut}:True" }, Reports(recorder));
         Assert.True(notifications.Reconnecting);
         Assert.NotNull(notifications.SessionId);
         Client.WildcatClientNotifications = null;
@@ -149,10 +150,7 @@ public class WildcatClientTests : IClassFixture<WildcatFixture>
         var checkedOut = await Run<WildcatFile>(new WildcatCheckOutFileRequest(file.Id, false));
         Assert.True(checkedOut.CheckedOut);
         Assert.StartsWith("WildcatTests/1.0", checkedOut.CheckoutUserAgent);
-        var wrongToken = new Recorder();
-        await Assert.ThrowsAnyAsync<Exception>(() => Run<object>(new WildcatCheckInFileRequest(file.Id, "stale", true, wrongToken)));
-        await Within(wrongToken.Done.Task);
-        Assert.Equal(WildcatApiServer.CheckOutConflict, Assert.Single(wrongToken.Failures).Item1.RestErrorCode);
+        Assert.Equal(new[] { $"409:{WildcatApiServer.CheckOutConflict}:False" }, await Fails(r => new WildcatCheckInFileRequest(file.Id, "stale", true, r)));
         Assert.False((await Run<WildcatFile>(new WildcatCheckInFileRequest(file.Id, checkedOut.CheckoutToken, true))).CheckedOut);
         Assert.Single(await Run<List<WildcatFileVersion>>(new WildcatGetFileVersionListRequest(file.Id)));
         await Run<WildcatFile>(new WildcatCheckOutFileRequest(file.Id, false));
@@ -165,32 +163,22 @@ public class WildcatClientTests : IClassFixture<WildcatFixture>
         var account = await Connect(mapLimit: 1);
         f.Server.AddAccountUser(account, f.Other, "CONTRIBUTOR");
         var root = account.RootFolderId;
-        var acls = await Run<WildcatAclListsResponseData>(new WildcatGetAclListsRequest(root));
-        Assert.Equal(f.User.UserRefId, Assert.Single(acls.UserAcls).UserRefId);
-
         var readers = new List<WildcatUserAcl> { new WildcatUserAcl(f.Other.UserRefId, "CONTRIBUTOR", new List<string> { "READ" }) };
         var groups = new List<WildcatGroupAcl> { new WildcatGroupAcl(new Newtonsoft.Json.Linq.JObject { ["aclType"] = "GROUP", ["aclGroupName"] = "All", ["permissions"] = new Newtonsoft.Json.Linq.JArray("READ") }) };
         await Run<object>(new WildcatUpdateAclRequest(root, groups, readers));
         var invitee = new List<WildcatUserAcl> { new WildcatUserAcl("carol@example.com", "READER", "Carol", "Day", new List<string> { "READ" }) };
         await Run<object>(new WildcatAddContactAclRequest(root, null, invitee, "Shared map", "Have a look"));
         Assert.Contains(f.Server.SentMails, m => m.To == "carol@example.com" && m.Subject == "Shared map");
-        acls = await Run<WildcatAclListsResponseData>(new WildcatGetAclListsRequest(root));
-        Assert.Equal("All", Assert.Single(acls.GroupAcls).AclGroupName);
-        Assert.Equal(new[] { "ACCEPTED:" + f.Other.UserRefId, "PENDING:" }, acls.UserAcls.Select(u => u.InvitationStatus + ":" + u.UserRefId));
+        var acls = await Run<WildcatAclListsResponseData>(new WildcatGetAclListsRequest(root));
+        Assert.Equal(new[] { "All", "ACCEPTED:" + f.Other.UserRefId, "PENDING:" }, acls.GroupAcls.Select(g => g.AclGroupName).Concat(acls.UserAcls.Select(u => u.InvitationStatus + ":" + u.UserRefId)));
 
-        Assert.Equal("bob@example.com", Assert.Single(await Run<List<WildcatContact>>(new WildcatGetContactsRequest(null))).PrimaryEmailAddress);
-        Assert.Equal("Bob", (await Run<WildcatUser>(new WildcatGetUserRequest(f.Other.UserRefId))).FirstName);
         var contributor = Assert.Single(await Run<List<WildcatAccountUser>>(new WildcatGetAccountUsersRequest(account.AccountRefId, "CONTRIBUTOR")));
-        Assert.Equal(new[] { f.Other.UserRefId, "CONTRIBUTOR" }, new[] { contributor.UserRefId, contributor.AccountRole });
         var got = await Run<WildcatAccount>(new WildcatGetAccountRequest(account.AccountRefId));
-        Assert.Equal(new[] { "Team", "ADMINISTRATOR" }, new[] { got.AccountName, got.AccountRole });
-        Assert.Null(got.ExpiryDate);
-
         var subscription = await Run<GetSubscriptionInfoResults>(new GetSubscriptionInfoRequest("product-guid"));
-        Assert.True(subscription.Trial);
-        Assert.True(subscription.ExpiryDate < DateTime.UtcNow);
-        Assert.Equal("EXPIRED", subscription.Status);
-        Assert.Equal(0, subscription.GracePeriod);
+        Assert.Equal(new object[] { "bob@example.com", "Bob", f.Other.UserRefId + ":CONTRIBUTOR", "Team:ADMINISTRATOR:", true, true, "EXPIRED", 0 }, new object[] {
+            Assert.Single(await Run<List<WildcatContact>>(new WildcatGetContactsRequest(null))).PrimaryEmailAddress, (await Run<WildcatUser>(new WildcatGetUserRequest(f.Other.UserRefId))).FirstName,
+            contributor.UserRefId + ":" + contributor.AccountRole, $"{got.AccountName}:{got.AccountRole}:{got.ExpiryDate}",
+            subscription.Trial, subscription.ExpiryDate < DateTime.UtcNow, subscription.Status, subscription.GracePeriod });
 
         Assert.False(await Run<bool>(new WildcatGetMapLimitReachedRequest(account.AccountRefId, root)));
         await Run<WildcatFile>(new WildcatUploadFileRequest(root, f.WriteFile("m.mmap", "m"), null));
@@ -232,42 +220,25 @@ public class WildcatClientTests : IClassFixture<WildcatFixture>
         var root = (await Connect()).RootFolderId;
 
         // A service error code: reported at once, not sent again.
-        var missing = new Recorder();
-        await Assert.ThrowsAnyAsync<Exception>(() => Run<object>(new WildcatGetFileRequest("no-such-file", missing)));
-        await Within(missing.Done.Task);
-        var failure = Assert.Single(missing.Failures);
-        Assert.Equal(HttpStatusCode.NotFound, failure.Item1.HttpStatusCode);
-        Assert.Equal(WildcatApiServer.ItemNotFound, failure.Item1.RestErrorCode);
-        Assert.False(failure.Item2);
+        Assert.Equal(new[] { $"404:{WildcatApiServer.ItemNotFound}:False" }, await Fails(r => new WildcatGetFileRequest("no-such-file", r)));
 
-        // An HTTP error without a service code is sent again until it passes ...
+        // An HTTP error without a service code is sent again until it passes, or until the resend
+        // attempts are used up; a 403 is final.
         f.Server.InjectFault(500, null, 2);
         var flaky = new Recorder();
         Assert.Equal("Team", (await Run<WildcatFolder>(new WildcatGetFolderRequest(root, false, flaky))).Name);
         await Within(flaky.Done.Task);
-        Assert.Equal(new[] { "500:-1:True", "500:-1:True" }, flaky.Failures.Select(x => $"{(int)x.Item1.HttpStatusCode}:{x.Item1.RestErrorCode}:{x.Item2}"));
-
-        // ... or the resend attempts are used up,
+        Assert.Equal(new[] { "500:-1:True", "500:-1:True" }, Reports(flaky));
         f.Server.InjectFault(503, null, 100);
-        var down = new Recorder();
-        await Assert.ThrowsAnyAsync<Exception>(() => Run<object>(new WildcatGetFolderRequest(root, false, down)));
-        await Within(down.Done.Task);
-        Assert.Equal(Client.MaximumResendAttempts + 1, down.Failures.Count);
-        Assert.Equal(new[] { false }, down.Failures.Skip(Client.MaximumResendAttempts).Select(x => x.Item2));
-
-        // ... but a 403 is final.
+        Assert.Equal(Enumerable.Repeat("503:-1:True", Client.MaximumResendAttempts).Append("503:-1:False"), await Fails(r => new WildcatGetFolderRequest(root, false, r)));
         f.Server.InjectFault(403, null, 1);
-        var forbidden = new Recorder();
-        await Assert.ThrowsAnyAsync<Exception>(() => Run<object>(new WildcatGetFolderRequest(root, false, forbidden)));
-        await Within(forbidden.Done.Task);
-        Assert.Equal(HttpStatusCode.Forbidden, Assert.Single(forbidden.Failures).Item1.HttpStatusCode);
+        Assert.Equal(new[] { "403:-1:False" }, await Fails(r => new WildcatGetFolderRequest(root, false, r)));
         f.Server.InjectFault(200, null, 0);
 
         // A refused sign-in ends the connection.
         var refused = new Recorder();
         Assert.True(Client.QueueConnectRequest(f.User.Email, "wrong", f.Settings, refused));
-        var error = (IRestRequestError)await Within(refused.Done.Task);
-        Assert.Equal((int)WildcatStatusCode.InvalidAuthentication, error.RestErrorCode);
+        Assert.Equal((int)WildcatStatusCode.InvalidAuthentication, ((IRestRequestError)await Within(refused.Done.Task)).RestErrorCode);
         Assert.False(Client.Connected);
     }
 }

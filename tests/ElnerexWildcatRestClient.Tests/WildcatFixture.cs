@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Threading.Tasks;
 using Elnerex.Wildcat.RestClient;
@@ -23,11 +21,7 @@ public sealed class WildcatFixture : IDisposable
 
     public WildcatFixture()
     {
-        var probe = new TcpListener(IPAddress.Loopback, 0);
-        probe.Start();
-        var port = ((IPEndPoint)probe.LocalEndpoint).Port;
-        probe.Stop();
-        Server = new WildcatApiServer(port);
+        Server = new WildcatApiServer(CloudPlaceFixture.FreePort());
         Server.Start();
         User = Server.AddUser("ann@example.com", Password, "Ann", "Lee");
         Other = Server.AddUser("bob@example.com", "bob", "Bob", "Ray");

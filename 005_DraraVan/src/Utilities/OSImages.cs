@@ -41,10 +41,18 @@ namespace DraraVan.Utilities
         SHFILEINFO shinfo = new SHFILEINFO();
 
         // get the icon for this file.
-        Win32.SHGetFileInfo(
-          fileName, 0, ref shinfo,
-          (uint)Marshal.SizeOf(shinfo),
-          Win32.SHGFI_ICON | Win32.SHGFI_LARGEICON);
+        try
+        {
+          Win32.SHGetFileInfo(
+            fileName, 0, ref shinfo,
+            (uint)Marshal.SizeOf(shinfo),
+            Win32.SHGFI_ICON | Win32.SHGFI_LARGEICON);
+        }
+        catch (System.DllNotFoundException)
+        {
+          // No Windows shell (Mono elsewhere): the system's application icon stands for every file type.
+          return (Icon)SystemIcons.Application.Clone();
+        }
 
         // icon from file.
         return  Icon.FromHandle(shinfo.hIcon);
@@ -59,10 +67,18 @@ namespace DraraVan.Utilities
       SHFILEINFO shinfo = new SHFILEINFO();
 
       // get the standard folder icon.
-      Win32.SHGetFileInfo(
-        folderPath, conFILE_ATTRIBUTE_DIRECTORY, ref shinfo,
-        (uint) Marshal.SizeOf(shinfo),
-        Win32.SHGFI_ICON |Win32.SHGFI_LARGEICON);
+      try
+      {
+        Win32.SHGetFileInfo(
+          folderPath, conFILE_ATTRIBUTE_DIRECTORY, ref shinfo,
+          (uint) Marshal.SizeOf(shinfo),
+          Win32.SHGFI_ICON |Win32.SHGFI_LARGEICON);
+      }
+      catch (System.DllNotFoundException)
+      {
+        // No Windows shell (Mono elsewhere): the system's application icon stands for the folder.
+        return (Icon)SystemIcons.Application.Clone();
+      }
 
       return Icon.FromHandle(shinfo.hIcon);
     }

@@ -74,8 +74,8 @@ namespace Elnerex.Wildcat.RestClient.InnovationCloud
         }
 
         /// <summary>
-        /// Builds the event body with created_at in whole Unix seconds; the metadata key is added
-        /// only when metadata is given.
+        /// Posts the event to "events" with created_at in whole Unix seconds; the metadata key is
+        /// added only when metadata is given.
         /// </summary>
         public void SendEvent(string eventName, string userId, Dictionary<string, string> metadata)
         {

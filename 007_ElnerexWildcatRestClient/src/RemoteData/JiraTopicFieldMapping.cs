@@ -23,10 +23,6 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             foreach (var mapping in fieldMappings ?? Enumerable.Empty<JiraQueryFieldMapping>())
             {
                 var section = GetSection(mapping.TopicField);
-                if (section == null)
-                {
-                    continue;
-                }
                 var description = fieldDescriptions?.FirstOrDefault(f => f.Id == mapping.FieldId);
                 var values = GetValues(issue, mapping, description, baseUrl, out var allowedValues);
                 var jField = new JObject
@@ -114,46 +110,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             jSection.Add(jField);
         }
 
-        private static string GetSection(TopicField topicField)
-        {
-            switch (topicField)
-            {
-                case TopicField.Text:
-                case TopicField.TopicText:
-                    return RemoteDataConstants.Text;
-                case TopicField.Notes:
-                    return RemoteDataConstants.Notes;
-                case TopicField.Comment:
-                case TopicField.Comments:
-                    return RemoteDataConstants.Comments;
-                case TopicField.Tag:
-                case TopicField.Tags:
-                    return RemoteDataConstants.Tags;
-                case TopicField.Icon:
-                case TopicField.Icons:
-                    return RemoteDataConstants.Icons;
-                case TopicField.Hyperlink:
-                case TopicField.Hyperlinks:
-                    return RemoteDataConstants.Hyperlinks;
-                case TopicField.Priority:
-                    return RemoteDataConstants.Priority;
-                case TopicField.Progress:
-                    return RemoteDataConstants.Progress;
-                case TopicField.StartDate:
-                    return RemoteDataConstants.StartDate;
-                case TopicField.DueDate:
-                    return RemoteDataConstants.DueDate;
-                case TopicField.Resource:
-                case TopicField.Resources:
-                    return RemoteDataConstants.Resources;
-                case TopicField.Subtopic:
-                case TopicField.Subtopics:
-                case TopicField.ChildTopic:
-                    return null;
-                default:
-                    return RemoteDataConstants.Properties;
-            }
-        }
+        private static string GetSection(TopicField topicField) =>
+            RemoteDataConstants.c_topicFieldToObjectFieldName.TryGetValue(topicField, out var section) ? section : RemoteDataConstants.Properties;
 
         private static string GetValueType(TopicField topicField, JiraFieldDescription description)
         {

@@ -19,9 +19,9 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             if (e != null)
             {
                 // The exception text goes on its own line after the message, formatted by
-                // ErrorFormat.
+                // ErrorFormat as "text(code): "; an exception carries no service code, so the code is empty.
                 jiraMessage = string.Join("\n", jiraMessage,
-                    string.Format(Resources.ErrorFormat, e.Message));
+                    string.Format(Resources.ErrorFormat, string.Empty, e.Message));
             }
 
             // Without an owner the box is shown unparented.
@@ -43,7 +43,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             // Only the issue key field gets a decorated name. Other fields are returned unchanged.
             if (fieldId == "issuekey")
             {
-                name = string.Format(Resources.JiraIssueKeyNameFormat, name);
+                name = string.Format(Resources.JiraIssueKeyNameFormat, name, fieldId);
             }
 
             return name;

@@ -42,6 +42,25 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
         public const string TypeStringId = "string";
         public const string TypeMultiLineTextId = "multiLineText";
 
+        /// <summary>
+        /// The names above, grouped as the Planner mapping reads them (BaseConstants.ObjectKeys and ValueTypes).
+        /// </summary>
+        public static class ObjectKeys
+        {
+            public const string ID = Id, ValueType = Type, Links = Hyperlinks, NotesHtml = Notes, ValueUrl = Url;
+            public const string AllowedValues = RemoteDataConstants.AllowedValues, Comments = RemoteDataConstants.Comments, DueDate = RemoteDataConstants.DueDate,
+                Group = RemoteDataConstants.Group, Icons = RemoteDataConstants.Icons, MultipleValues = RemoteDataConstants.MultipleValues, Name = RemoteDataConstants.Name,
+                Priority = RemoteDataConstants.Priority, Progress = RemoteDataConstants.Progress, Properties = RemoteDataConstants.Properties, ReadOnly = RemoteDataConstants.ReadOnly,
+                Relationships = RemoteDataConstants.Relationships, Resources = RemoteDataConstants.Resources, StartDate = RemoteDataConstants.StartDate,
+                Subtopics = RemoteDataConstants.Subtopics, Tags = RemoteDataConstants.Tags, Text = RemoteDataConstants.Text, Values = RemoteDataConstants.Values;
+        }
+
+        public static class ValueTypes
+        {
+            public const string BooleanType = TypeBooleanId, DateType = TypeDateId, IntegerType = TypeIntegerId, NumberType = TypeNumberId,
+                PercentageType = TypePercentageId, TextType = TypeStringId;
+        }
+
         public const string FieldId = "fieldId";
         public const string Filter = "filter";
         public const string Mappings = "mappings";
@@ -96,6 +115,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             { Elnerex.RemoteData.TopicField.Default, Text },
             { Elnerex.RemoteData.TopicField.Tag, Tags },
             { Elnerex.RemoteData.TopicField.Tags, Tags },
+            { Elnerex.RemoteData.TopicField.Icon, Icons },
             { Elnerex.RemoteData.TopicField.Icons, Icons },
             { Elnerex.RemoteData.TopicField.Hyperlink, Hyperlinks },
             // Properties
@@ -115,6 +135,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             { Elnerex.RemoteData.TopicField.Progress, Progress },
             { Elnerex.RemoteData.TopicField.StartDate, StartDate },
             { Elnerex.RemoteData.TopicField.DueDate, DueDate },
+            { Elnerex.RemoteData.TopicField.Resource, Resources },
             { Elnerex.RemoteData.TopicField.Resources, Resources },
             { Elnerex.RemoteData.TopicField.Notes, Notes },
             { Elnerex.RemoteData.TopicField.Comments, Comments },

@@ -9,6 +9,8 @@ using Newtonsoft.Json.Linq;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using BaseConstants = Elnerex.Wildcat.RestClient.RemoteData.RemoteDataConstants;
+using PlannerKeys = Elnerex.Wildcat.RestClient.RemoteData.O365Int.PlannerConstants;
 
 namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 {
@@ -32,27 +34,27 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         {
             var jQuery = new JObject
             {
-                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildQueryTopicId(query.Id) },
-                { RemoteDataConstants.Name, query.Name },
-                { RemoteDataConstants.Text, new JArray(new JObject {
-                    { RemoteDataConstants.ReadOnly, false },
-                    { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId },
-                    { RemoteDataConstants.MultipleValues, false },
-                    { RemoteDataConstants.Values, new JArray(MapToText(query.Name)) } }) }
+                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildQueryTopicId(query.Id) },
+                { BaseConstants.ObjectKeys.Name, query.Name },
+                { BaseConstants.ObjectKeys.Text, new JArray(new JObject {
+                    { BaseConstants.ObjectKeys.ReadOnly, false },
+                    { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType },
+                    { BaseConstants.ObjectKeys.MultipleValues, false },
+                    { BaseConstants.ObjectKeys.Values, new JArray(MapToText(query.Name)) } }) }
             };
 
             // The plan-title property is added only when the query's plan is found in Plans.
             var plan = Plans?.FirstOrDefault(p => p.Id == query.PlanId);
             if (plan != null)
             {
-                jQuery[RemoteDataConstants.Properties] = new JArray(new JObject
+                jQuery[BaseConstants.ObjectKeys.Properties] = new JArray(new JObject
                 {
-                    { RemoteDataConstants.ReadOnly, true },
-                    { RemoteDataConstants.Id, PlannerTopicUtilities.BuildFieldId(PlannerConstants.PlanTitle) },
-                    { RemoteDataConstants.Name, PlannerFieldUtilities.GetFieldName(PlannerConstants.PlanTitle) },
-                    { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId },
-                    { RemoteDataConstants.MultipleValues, false },
-                    { RemoteDataConstants.Values, new JArray(MapToText(plan.Title)) }
+                    { BaseConstants.ObjectKeys.ReadOnly, true },
+                    { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildFieldId(PlannerKeys.PlanTitle) },
+                    { BaseConstants.ObjectKeys.Name, PlannerFieldUtilities.GetFieldName(PlannerKeys.PlanTitle) },
+                    { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType },
+                    { BaseConstants.ObjectKeys.MultipleValues, false },
+                    { BaseConstants.ObjectKeys.Values, new JArray(MapToText(plan.Title)) }
                 });
             }
 
@@ -85,7 +87,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 // Groups with no translated subtopics are left out entirely.
                 if (subtopicsArray.Any())
                 {
-                    groupParentTopic[RemoteDataConstants.Subtopics] = subtopicsArray;
+                    groupParentTopic[BaseConstants.ObjectKeys.Subtopics] = subtopicsArray;
                     AddTaskCount(groupParentTopic, showCount: true, count: group.Value.Count);
                     topics.Add(groupParentTopic);
                 }
@@ -110,7 +112,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 // Categories and assignments can place one task in several groups, so a task can
                 // appear more than once. The group counts then add up to more than the number of
                 // tasks.
-                if (groupByFieldId == PlannerConstants.Categories)
+                if (groupByFieldId == PlannerKeys.Categories)
                 {
                     var groupKeys = GetGroupKeysForCategories(task, plan);
                     foreach (var groupKey in groupKeys)
@@ -120,7 +122,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         grouped[groupKey].Add(task);
                     }
                 }
-                else if (groupByFieldId == PlannerConstants.Assignments)
+                else if (groupByFieldId == PlannerKeys.Assignments)
                 {
                     var groupKeys = GetGroupKeysForAssignments(task, plan);
                     foreach (var groupKey in groupKeys)
@@ -207,13 +209,13 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         {
             switch (groupByFieldId)
             {
-                case PlannerConstants.Priority:
+                case PlannerKeys.Priority:
                     return MapToText(task.Priority);
 
-                case PlannerConstants.BucketId:
+                case PlannerKeys.BucketId:
                     return (plan?.Buckets ?? Enumerable.Empty<PlannerBucket>()).FirstOrDefault(b => b.Id == task.BucketId)?.Name ?? Resources.NoBucketLabel;
 
-                case PlannerConstants.Assignments:
+                case PlannerKeys.Assignments:
                     if (task.Assignments?.Any() == true)
                     {
                         // Only the first assignee is used on this path. GroupTasksByField handles
@@ -225,7 +227,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     }
                     return Resources.UnassignedLabel;
 
-                case PlannerConstants.Categories:
+                case PlannerKeys.Categories:
                     // Categories are handled separately in GroupTasksByField to support multiple group membership
                     var customNames = plan?.CategoryNames ?? ReadOnlyDictionary<EmjPlannerCategory, string>.Empty();
                     var category = task.AppliedCategories?.FirstOrDefault();
@@ -235,7 +237,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     }
                     return Resources.NoCategoryLabel;
 
-                case PlannerConstants.PercentComplete:
+                case PlannerKeys.PercentComplete:
                     // Group by completion status
                     if (!task.PercentComplete.HasValue || task.PercentComplete.Value == 0)
                         return Resources.NotStartedLabel;
@@ -244,7 +246,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     else
                         return Resources.CompletedLabel;
 
-                case PlannerConstants.StartDateTime:
+                case PlannerKeys.StartDateTime:
                     // A default DateTimeOffset counts as no date. Dates are grouped by their own
                     // offset's calendar day in "yyyy-MM-dd" form, which also sorts them in date
                     // order.
@@ -252,12 +254,12 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         return task.StartDateTime.Value.ToString("yyyy-MM-dd");
                     return Resources.NoStartDateLabel;
 
-                case PlannerConstants.DueDateTime:
+                case PlannerKeys.DueDateTime:
                     if (task.DueDateTime.HasValue && task.DueDateTime.Value != default(DateTimeOffset))
                         return task.DueDateTime.Value.ToString("yyyy-MM-dd");
                     return Resources.NoDueDateLabel;
 
-                case PlannerConstants.PlanId:
+                case PlannerKeys.PlanId:
                     return plan?.Title ?? Resources.NoPlanLabel;
 
                 default:
@@ -271,7 +273,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private int GetGroupSortOrder(string groupKey, string groupByFieldId)
         {
             // Priority: Urgent > Important > Medium > Low
-            if (groupByFieldId == PlannerConstants.Priority)
+            if (groupByFieldId == PlannerKeys.Priority)
             {
                 // Ranks follow c_priority. A null priority gives a null key, which matches none of
                 // these ranks and sorts with rank 0.
@@ -282,7 +284,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             }
 
             // Progress: Not Started > In Progress > Completed
-            if (groupByFieldId == PlannerConstants.PercentComplete)
+            if (groupByFieldId == PlannerKeys.PercentComplete)
             {
                 if (groupKey == Resources.NotStartedLabel) return 1;
                 if (groupKey == Resources.InProgressLabel) return 2;
@@ -301,14 +303,14 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
             return new JObject
             {
-                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildGroupTopicId(groupByFieldId, groupName) },
-                { RemoteDataConstants.Name, fieldDisplayName },
-                { RemoteDataConstants.Group, groupName },
-                { RemoteDataConstants.Text, new JArray(new JObject {
-                    { RemoteDataConstants.ReadOnly, true },
-                    { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId },
-                    { RemoteDataConstants.MultipleValues, false },
-                    { RemoteDataConstants.Values, new JArray(fieldDisplayName + ": " + groupName) } }) }
+                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildGroupTopicId(groupByFieldId, groupName) },
+                { BaseConstants.ObjectKeys.Name, fieldDisplayName },
+                { BaseConstants.ObjectKeys.Group, groupName },
+                { BaseConstants.ObjectKeys.Text, new JArray(new JObject {
+                    { BaseConstants.ObjectKeys.ReadOnly, true },
+                    { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType },
+                    { BaseConstants.ObjectKeys.MultipleValues, false },
+                    { BaseConstants.ObjectKeys.Values, new JArray(fieldDisplayName + ": " + groupName) } }) }
             };
         }
 
@@ -318,19 +320,19 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private string GetGroupParentFieldDisplayName(string fieldId)
         {
             // For percentComplete, use the progress label
-            if (fieldId == PlannerConstants.PercentComplete)
+            if (fieldId == PlannerKeys.PercentComplete)
             {
                 return Resources.ProgressLabel;
             }
 
             // For assignments, use the assigned-to label
-            if (fieldId == PlannerConstants.Assignments)
+            if (fieldId == PlannerKeys.Assignments)
             {
                 return Resources.AssignedToLabel;
             }
 
             // For categories, use the label-is label
-            if (fieldId == PlannerConstants.Categories)
+            if (fieldId == PlannerKeys.Categories)
             {
                 return Resources.LabelIsLabel;
             }
@@ -350,16 +352,16 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             {
                 // Adds to any existing properties array and creates one when there is none, so
                 // earlier properties are kept.
-                var properties = jObject[RemoteDataConstants.Properties] as JArray ?? new JArray();
+                var properties = jObject[BaseConstants.ObjectKeys.Properties] as JArray ?? new JArray();
                 properties.Add(new JObject
                 {
-                    { RemoteDataConstants.Id, "resultCount" },
-                    { RemoteDataConstants.Name, Resources.CountPropertyName },
-                    { RemoteDataConstants.ReadOnly, true },
-                    { RemoteDataConstants.Type, RemoteDataConstants.TypeNumberId },
-                    { RemoteDataConstants.Values, new JArray { count } }
+                    { BaseConstants.ObjectKeys.ID, "resultCount" },
+                    { BaseConstants.ObjectKeys.Name, Resources.CountPropertyName },
+                    { BaseConstants.ObjectKeys.ReadOnly, true },
+                    { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.NumberType },
+                    { BaseConstants.ObjectKeys.Values, new JArray { count } }
                 });
-                jObject[RemoteDataConstants.Properties] = properties;
+                jObject[BaseConstants.ObjectKeys.Properties] = properties;
             }
         }
 
@@ -462,7 +464,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             {
                 // Checklist mappings emit one topic field per checklist item, each with its own
                 // item-specific ID. Every other mapping emits at most one field per task.
-                if (mapping.FieldId == PlannerConstants.CheckListItems)
+                if (mapping.FieldId == PlannerKeys.CheckListItems)
                 {
                     var checkItems = task.CheckItems ?? Enumerable.Empty<PlannerCheckItem>();
                     foreach (var checkItem in checkItems)
@@ -480,7 +482,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
             var topicObject = new JObject()
             {
-                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildTaskTopicId(task.PlanId, task.Id) }
+                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildTaskTopicId(task.PlanId, task.Id) }
             };
 
             // Sections left null by appendField are omitted, so the topic JSON holds only the
@@ -488,19 +490,19 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             // method.
             new Dictionary<string, JArray>()
             {
-                { RemoteDataConstants.Text, text },
-                { RemoteDataConstants.Tags, tags },
-                { RemoteDataConstants.Icons, icons },
-                { RemoteDataConstants.Hyperlinks, hyperlinks },
-                { RemoteDataConstants.Relationships, relationships },
-                { RemoteDataConstants.Properties, properties },
-                { RemoteDataConstants.Priority, priority },
-                { RemoteDataConstants.Progress, progress },
-                { RemoteDataConstants.StartDate, startDate },
-                { RemoteDataConstants.DueDate, dueDate },
-                { RemoteDataConstants.Resources, resources },
-                { RemoteDataConstants.Notes, notes },
-                { RemoteDataConstants.Comments, comments }
+                { BaseConstants.ObjectKeys.Text, text },
+                { BaseConstants.ObjectKeys.Tags, tags },
+                { BaseConstants.ObjectKeys.Icons, icons },
+                { BaseConstants.ObjectKeys.Links, hyperlinks },
+                { BaseConstants.ObjectKeys.Relationships, relationships },
+                { BaseConstants.ObjectKeys.Properties, properties },
+                { BaseConstants.ObjectKeys.Priority, priority },
+                { BaseConstants.ObjectKeys.Progress, progress },
+                { BaseConstants.ObjectKeys.StartDate, startDate },
+                { BaseConstants.ObjectKeys.DueDate, dueDate },
+                { BaseConstants.ObjectKeys.Resources, resources },
+                { BaseConstants.ObjectKeys.NotesHtml, notes },
+                { BaseConstants.ObjectKeys.Comments, comments }
             }.Where(kvp => kvp.Value != null).ForEach(kvp => topicObject.Add(kvp.Key, kvp.Value));
 
             return topicObject;
@@ -523,9 +525,9 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 {
                     foreach (var jFieldData in ((JArray)jTopicSection.Value).Where(j => j.Type == JTokenType.Object).Cast<JObject>())
                     {
-                        if (!(jFieldData[RemoteDataConstants.ReadOnly]?.Value<bool>() ?? false))
+                        if (!(jFieldData[BaseConstants.ObjectKeys.ReadOnly]?.Value<bool>() ?? false))
                         {
-                            var fieldId = jFieldData[RemoteDataConstants.Id]?.Value<string>();
+                            var fieldId = jFieldData[BaseConstants.ObjectKeys.ID]?.Value<string>();
                             var taskFieldId = string.Empty;
                             var checkItemId = string.Empty;
                             // Plain field IDs are tried first. Only IDs that do not parse as plain
@@ -606,28 +608,28 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         /// </summary>
         internal static readonly Lazy<IEnumerable<MappingVariant>> c_variants = new Lazy<IEnumerable<MappingVariant>>(() => new List<MappingVariant>
             {
-                new MappingVariant { FieldId = PlannerConstants.Title, TopicFieldVariants = EnumerableUtilities.Create(TopicField.Text, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerConstants.Description,
+                new MappingVariant { FieldId = PlannerKeys.Title, TopicFieldVariants = EnumerableUtilities.Create(TopicField.Text, TopicField.AttributeText1) },
+                new MappingVariant { FieldId = PlannerKeys.Description,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Notes, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerConstants.Categories,
+                new MappingVariant { FieldId = PlannerKeys.Categories,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Tags, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerConstants.PlanId, IsReadOnly = false,
+                new MappingVariant { FieldId = PlannerKeys.PlanId, IsReadOnly = false,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerConstants.BucketId, IsReadOnly = false,
+                new MappingVariant { FieldId = PlannerKeys.BucketId, IsReadOnly = false,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Tags, TopicField.AttributeTextList) },
-                new MappingVariant { FieldId = PlannerConstants.DueDateTime,
+                new MappingVariant { FieldId = PlannerKeys.DueDateTime,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.DueDate, TopicField.AttributeDate, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerConstants.StartDateTime,
+                new MappingVariant { FieldId = PlannerKeys.StartDateTime,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.StartDate, TopicField.AttributeDate, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerConstants.Assignments,
+                new MappingVariant { FieldId = PlannerKeys.Assignments,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Resource, TopicField.AttributeText1) },
-                new MappingVariant { FieldId = PlannerConstants.Priority,
+                new MappingVariant { FieldId = PlannerKeys.Priority,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Priority, TopicField.Tags, TopicField.AttributeInt1) },
-                new MappingVariant { FieldId = PlannerConstants.PercentComplete,
+                new MappingVariant { FieldId = PlannerKeys.PercentComplete,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Progress, TopicField.AttributeFloat1, TopicField.AttributeInt1) },
-                new MappingVariant { FieldId = PlannerConstants.TaskWebUrl,
+                new MappingVariant { FieldId = PlannerKeys.TaskWebUrl,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.Hyperlinks) },
-                new MappingVariant { FieldId = PlannerConstants.CheckListItems, IsReadOnly = false,
+                new MappingVariant { FieldId = PlannerKeys.CheckListItems, IsReadOnly = false,
                     TopicFieldVariants = EnumerableUtilities.Create(TopicField.AttributeTextList, TopicField.AttributeBoolean1) }
             });
         /// <summary>
@@ -638,16 +640,16 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         internal static readonly Lazy<IEnumerable<MappingVariant>> c_sendToVariants = new Lazy<IEnumerable<MappingVariant>>(() =>
         {
             var variants = c_variants.Value.ToList();
-            variants.First(v => v.FieldId == PlannerConstants.Title).IsMappedDefault = true;
-            variants.First(v => v.FieldId == PlannerConstants.Description).IsMappedDefault = true;
-            variants.First(v => v.FieldId == PlannerConstants.Priority).IsMappedDefault = true;
-            variants.First(v => v.FieldId == PlannerConstants.PercentComplete).IsMappedDefault = true;
-            variants.First(v => v.FieldId == PlannerConstants.TaskWebUrl).IsMappedDefault = true;
-            var startDate = variants.First(v => v.FieldId == PlannerConstants.StartDateTime);
+            variants.First(v => v.FieldId == PlannerKeys.Title).IsMappedDefault = true;
+            variants.First(v => v.FieldId == PlannerKeys.Description).IsMappedDefault = true;
+            variants.First(v => v.FieldId == PlannerKeys.Priority).IsMappedDefault = true;
+            variants.First(v => v.FieldId == PlannerKeys.PercentComplete).IsMappedDefault = true;
+            variants.First(v => v.FieldId == PlannerKeys.TaskWebUrl).IsMappedDefault = true;
+            var startDate = variants.First(v => v.FieldId == PlannerKeys.StartDateTime);
             startDate.IsMappedDefault = true;
             // The send-to variant drops the AttributeText1 option for start and due dates.
             startDate.TopicFieldVariants = EnumerableUtilities.Create(TopicField.StartDate, TopicField.AttributeDate);
-            var dueDate = variants.First(v => v.FieldId == PlannerConstants.DueDateTime);
+            var dueDate = variants.First(v => v.FieldId == PlannerKeys.DueDateTime);
             dueDate.IsMappedDefault = true;
             dueDate.TopicFieldVariants = EnumerableUtilities.Create(TopicField.DueDate, TopicField.AttributeDate);
             return variants;
@@ -690,18 +692,18 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             var mappingVariant = FindFieldVariants(fieldId);
             var jTopicFieldData = new JObject
             {
-                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildFieldId(fieldId) },
-                { RemoteDataConstants.Name, taskFieldName },
-                { RemoteDataConstants.ReadOnly, mappingVariant.IsReadOnly },
-                { RemoteDataConstants.MultipleValues, false },
-                { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId }
+                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildFieldId(fieldId) },
+                { BaseConstants.ObjectKeys.Name, taskFieldName },
+                { BaseConstants.ObjectKeys.ReadOnly, mappingVariant.IsReadOnly },
+                { BaseConstants.ObjectKeys.MultipleValues, false },
+                { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType }
             };
 
             var values = new JArray();
             var allowedValues = new JArray();
             switch (fieldId)
             {
-                case PlannerConstants.Title:
+                case PlannerKeys.Title:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Text:
@@ -710,7 +712,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerConstants.Description:
+                case PlannerKeys.Description:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Notes:
@@ -718,7 +720,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerConstants.Categories:
+                case PlannerKeys.Categories:
                     var customNames = plan?.CategoryNames ?? ReadOnlyDictionary<EmjPlannerCategory, string>.Empty();
                     var categories = task.AppliedCategories?.Select(c => PlannerTaskUtilities.GetCategoryName(c, customNames)).ToList();
                     switch (mapping.TopicField)
@@ -728,7 +730,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             {
                                 // Multiple values are enabled only when there is at least one
                                 // category.
-                                jTopicFieldData[RemoteDataConstants.MultipleValues] = true;
+                                jTopicFieldData[BaseConstants.ObjectKeys.MultipleValues] = true;
                                 values.AddRange(categories.Select(c => MapToText(c)));
                             }
                             else
@@ -747,7 +749,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerConstants.PlanId:
+                case PlannerKeys.PlanId:
                     switch (mapping.TopicField)
                     {
                         case TopicField.AttributeText1:
@@ -755,7 +757,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerConstants.BucketId:
+                case PlannerKeys.BucketId:
                     var buckets = plan?.Buckets ?? Enumerable.Empty<PlannerBucket>();
                     var bucket = buckets.FirstOrDefault(b => b.Id == task.BucketId);
                     switch (mapping.TopicField)
@@ -767,32 +769,32 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerConstants.DueDateTime:
-                case PlannerConstants.StartDateTime:
-                    var taskDate = (fieldId == PlannerConstants.StartDateTime) ? task.StartDateTime : task.DueDateTime;
+                case PlannerKeys.DueDateTime:
+                case PlannerKeys.StartDateTime:
+                    var taskDate = (fieldId == PlannerKeys.StartDateTime) ? task.StartDateTime : task.DueDateTime;
                     switch (mapping.TopicField)
                     {
                         case TopicField.AttributeDate:
                         case TopicField.AttributeDateTime:
                             // Raw "date" and "datetime" strings are used here rather than the
-                            // RemoteDataConstants value type constants.
-                            jTopicFieldData[RemoteDataConstants.Type] = (mapping.TopicField == TopicField.AttributeDate) ? "date" : "datetime";
+                            // BaseConstants value type constants.
+                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = (mapping.TopicField == TopicField.AttributeDate) ? "date" : "datetime";
                             values.Add(MapToLocalDateTime(taskDate));
                             break;
                         case TopicField.StartDate:
                         case TopicField.DueDate:
-                            jTopicFieldData[RemoteDataConstants.Type] = "date";
+                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = "date";
                             values.Add(MapToLocalDateTime(taskDate));
                             break;
                     }
                     break;
-                case PlannerConstants.Assignments:
+                case PlannerKeys.Assignments:
                     var users = Users ?? Enumerable.Empty<PlannerUser>();
                     var translator = new PlannerUserMapping();
                     switch (mapping.TopicField)
                     {
                         case TopicField.Resource:
-                            jTopicFieldData[RemoteDataConstants.MultipleValues] = true;
+                            jTopicFieldData[BaseConstants.ObjectKeys.MultipleValues] = true;
                             allowedValues = translator.TranslateUsers(users);
                             // Assignee IDs with no matching user are dropped. When none remain, a
                             // single null value is added so the field is still emitted with an
@@ -805,7 +807,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerConstants.Priority:
+                case PlannerKeys.Priority:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Tags:
@@ -814,23 +816,23 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             allowedValues.AddRange(EnumUtilities.Enumerate<EmjPlannerPriority>().Select(v => MapToText(v)));
                             break;
                         case TopicField.Priority:
-                            jTopicFieldData[RemoteDataConstants.Type] = RemoteDataConstants.TypeNumberId;
+                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = BaseConstants.ValueTypes.NumberType;
                             values.Add(MapToNumberPriority(task.Priority));
                             break;
                     }
                     break;
-                case PlannerConstants.PercentComplete:
+                case PlannerKeys.PercentComplete:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Progress:
-                            jTopicFieldData[RemoteDataConstants.Type] = RemoteDataConstants.TypeIntegerId;
+                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = BaseConstants.ValueTypes.IntegerType;
                             // With no PercentComplete, the Progress field gets no values and is
                             // omitted from the topic.
                             if (task.PercentComplete.HasValue)
                                 values.Add(MapToPercentComplete(task.PercentComplete.Value));
                             break;
                         case TopicField.AttributeFloat1:
-                            jTopicFieldData[RemoteDataConstants.Type] = RemoteDataConstants.TypePercentageId;
+                            jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = BaseConstants.ValueTypes.PercentageType;
                             if (task.PercentComplete.HasValue)
                                 values.Add(MapToPercentComplete(task.PercentComplete.Value) / 100f);
                             else
@@ -838,19 +840,19 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                     }
                     break;
-                case PlannerConstants.TaskWebUrl:
+                case PlannerKeys.TaskWebUrl:
                     switch (mapping.TopicField)
                     {
                         case TopicField.Hyperlinks:
                             values.Add(new JObject
                             {
-                                { RemoteDataConstants.Text, MapToText(task.Title) },
-                                { RemoteDataConstants.Url, PlannerTaskUtilities.BuildTaskWebUrl(task.PlanId, task.Id) }
+                                { BaseConstants.ObjectKeys.Text, MapToText(task.Title) },
+                                { BaseConstants.ObjectKeys.ValueUrl, PlannerTaskUtilities.BuildTaskWebUrl(task.PlanId, task.Id) }
                             });
                             break;
                     }
                     break;
-                case PlannerConstants.CheckListItems:
+                case PlannerKeys.CheckListItems:
                     break;
             }
 
@@ -858,8 +860,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             // covers topic-field kinds with no case above and the CheckListItems key.
             if (values.Any())
             {
-                jTopicFieldData[RemoteDataConstants.Values] = values;
-                jTopicFieldData[RemoteDataConstants.AllowedValues] = allowedValues;
+                jTopicFieldData[BaseConstants.ObjectKeys.Values] = values;
+                jTopicFieldData[BaseConstants.ObjectKeys.AllowedValues] = allowedValues;
             }
             else
             {
@@ -878,11 +880,11 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             var allowedValues = new JArray();
             var jTopicFieldData = new JObject
             {
-                { RemoteDataConstants.Id, PlannerTopicUtilities.BuildCheckItemFieldId(fieldId, checkItem.Id) },
-                { RemoteDataConstants.Name, taskFieldName },
-                { RemoteDataConstants.ReadOnly, mappingVariant.IsReadOnly },
-                { RemoteDataConstants.MultipleValues, false },
-                { RemoteDataConstants.Type, RemoteDataConstants.TypeStringId }
+                { BaseConstants.ObjectKeys.ID, PlannerTopicUtilities.BuildCheckItemFieldId(fieldId, checkItem.Id) },
+                { BaseConstants.ObjectKeys.Name, taskFieldName },
+                { BaseConstants.ObjectKeys.ReadOnly, mappingVariant.IsReadOnly },
+                { BaseConstants.ObjectKeys.MultipleValues, false },
+                { BaseConstants.ObjectKeys.ValueType, BaseConstants.ValueTypes.TextType }
             };
 
             switch (mapping.TopicField)
@@ -892,15 +894,15 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     values.Add(MapToCheckItemLabel(checkItem.IsChecked));
                     break;
                 case TopicField.AttributeBoolean1:
-                    jTopicFieldData[RemoteDataConstants.Type] = RemoteDataConstants.TypeBooleanId;
+                    jTopicFieldData[BaseConstants.ObjectKeys.ValueType] = BaseConstants.ValueTypes.BooleanType;
                     values.Add(MapToBoolean(checkItem.IsChecked));
                     break;
             }
 
             if (values.Any())
             {
-                jTopicFieldData[RemoteDataConstants.Values] = values;
-                jTopicFieldData[RemoteDataConstants.AllowedValues] = allowedValues;
+                jTopicFieldData[BaseConstants.ObjectKeys.Values] = values;
+                jTopicFieldData[BaseConstants.ObjectKeys.AllowedValues] = allowedValues;
             }
             else
             {
@@ -913,7 +915,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private bool MapTopicFieldToTask(JObject topicFieldData, string taskFieldId, PlannerTask task)
         {
             var hasChanged = false;
-            var values = topicFieldData[RemoteDataConstants.Values] as JArray;
+            var values = topicFieldData[BaseConstants.ObjectKeys.Values] as JArray;
             if (values == null)
                 return hasChanged;
 
@@ -924,10 +926,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             // null entry counts as "no value" for this check.
             var value = values.LastOrDefault();
             var hasValue = (value != null);
-            var valueType = topicFieldData[RemoteDataConstants.Type]?.Value<string>() ?? string.Empty;
+            var valueType = topicFieldData[BaseConstants.ObjectKeys.ValueType]?.Value<string>() ?? string.Empty;
             switch (taskFieldId)
             {
-                case PlannerConstants.Title:
+                case PlannerKeys.Title:
                     // A missing value maps to an empty string, which clears the title. A value
                     // whose text cannot be read leaves the field unchanged.
                     var title = hasValue ? BaseMappingUtilities.GetTextValue(value)?.Value<string>() : string.Empty;
@@ -937,7 +939,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
                     task.Title = title;
                     break;
-                case PlannerConstants.Description:
+                case PlannerKeys.Description:
                     var description = hasValue ? BaseMappingUtilities.GetTextValue(value)?.Value<string>() : string.Empty;
                     hasChanged = description != null;
                     if (!hasChanged)
@@ -945,7 +947,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
                     task.Description = description;
                     break;
-                case PlannerConstants.BucketId:
+                case PlannerKeys.BucketId:
                     var buckets = plan?.Buckets;
                     if (!(buckets != null && hasValue))
                         break;
@@ -959,7 +961,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
                     task.BucketId = bucketId;
                     break;
-                case PlannerConstants.Assignments:
+                case PlannerKeys.Assignments:
                     // Each value can be an object carrying an ID and/or name, or a bare name
                     // string. When there is no ID, the name is matched to Users
                     // case-insensitively. Unmatched names are dropped, and duplicate IDs are
@@ -971,8 +973,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                                 string userName = null;
                                 if (v is JObject jUserWithId)
                                 {
-                                    userId = jUserWithId[RemoteDataConstants.Id]?.Value<string>();
-                                    userName = jUserWithId[RemoteDataConstants.Name]?.Value<string>();
+                                    userId = jUserWithId[BaseConstants.ObjectKeys.ID]?.Value<string>();
+                                    userName = jUserWithId[BaseConstants.ObjectKeys.Name]?.Value<string>();
                                 }
                                 else if (v is JValue jUserName)
                                 {
@@ -994,8 +996,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     // An empty result therefore clears every assignee.
                     hasChanged = true;
                     break;
-                case PlannerConstants.DueDateTime:
-                case PlannerConstants.StartDateTime:
+                case PlannerKeys.DueDateTime:
+                case PlannerKeys.StartDateTime:
                     DateTime taskDate = default(DateTime);
                     // A missing value counts as a change and clears the date below. A present
                     // value that cannot be read as a DateTime counts as no change and leaves the
@@ -1010,10 +1012,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     if (hasValue)
                     {
                         taskDate = taskDate.UtcToLocalTime();
-                        if (valueType == RemoteDataConstants.TypeDateId)
+                        if (valueType == BaseConstants.ValueTypes.DateType)
                             taskDate = taskDate.Date;
                     }
-                    if (taskFieldId == PlannerConstants.StartDateTime)
+                    if (taskFieldId == PlannerKeys.StartDateTime)
                     {
                         task.StartDateTime = !hasValue ? default(DateTimeOffset) : taskDate;
                     }
@@ -1022,7 +1024,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         task.DueDateTime = !hasValue ? default(DateTimeOffset) : taskDate;
                     }
                     break;
-                case PlannerConstants.Priority:
+                case PlannerKeys.Priority:
                     EmjPlannerPriority? priority = null;
                     if (hasValue)
                     {
@@ -1050,7 +1052,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 
                     task.Priority = priority.Value;
                     break;
-                case PlannerConstants.PercentComplete:
+                case PlannerKeys.PercentComplete:
                     int? percentComplete = null;
                     if (hasValue)
                     {
@@ -1078,7 +1080,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     if (hasChanged)
                         task.PercentComplete = percentComplete;
                     break;
-                case PlannerConstants.CheckListItems:
+                case PlannerKeys.CheckListItems:
                     break;
             }
             return hasChanged;
@@ -1089,11 +1091,11 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             var hasChanged = false;
             var fieldId = mapping.FieldId;
             var taskFieldName = string.Empty;
-            RemoteDataConstants.FieldDefaultNames.TryGetValue(fieldId, out taskFieldName);
+            BaseConstants.FieldDefaultNames.TryGetValue(fieldId, out taskFieldName);
 
             switch (fieldId)
             {
-                case PlannerConstants.Title:
+                case PlannerKeys.Title:
                     string title = null;
                     switch (mapping.TopicField)
                     {
@@ -1102,7 +1104,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             break;
                         case TopicField.AttributeText1:
                             // The property is found by the field's default name from
-                            // RemoteDataConstants.FieldDefaultNames. When it is missing or empty, the
+                            // BaseConstants.FieldDefaultNames. When it is missing or empty, the
                             // topic text is used instead.
                             var titleProperty = topic.Properties.FirstOrDefault(p => p.Name == taskFieldName);
                             if (titleProperty != null && titleProperty.HasValue)
@@ -1117,7 +1119,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                         hasChanged = true;
                     }
                     break;
-                case PlannerConstants.Description:
+                case PlannerKeys.Description:
                     if (mapping.TopicField != TopicField.Notes)
                         break;
 
@@ -1129,7 +1131,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     task.Description = notes.PlainText ?? string.Empty;
                     hasChanged = true;
                     break;
-                case PlannerConstants.Assignments:
+                case PlannerKeys.Assignments:
                     if (mapping.TopicField != TopicField.Resource)
                         break;
 
@@ -1143,8 +1145,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             .ToList();
                     hasChanged = true;
                     break;
-                case PlannerConstants.DueDateTime:
-                case PlannerConstants.StartDateTime:
+                case PlannerKeys.DueDateTime:
+                case PlannerKeys.StartDateTime:
                     DateTime? taskDate = null;
                     switch (mapping.TopicField)
                     {
@@ -1164,14 +1166,14 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     if (taskDate == null)
                         break;
 
-                    if (fieldId == PlannerConstants.StartDateTime)
+                    if (fieldId == PlannerKeys.StartDateTime)
                         task.StartDateTime = taskDate.Value.UtcToLocalTime();
                     else
                         task.DueDateTime = taskDate.Value.UtcToLocalTime();
 
                     hasChanged = true;
                     break;
-                case PlannerConstants.Priority:
+                case PlannerKeys.Priority:
                     EmjPlannerPriority? priority = null;
                     var hasPriority = false;
                     switch (mapping.TopicField)
@@ -1206,7 +1208,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     task.Priority = priority;
                     hasChanged = true;
                     break;
-                case PlannerConstants.PercentComplete:
+                case PlannerKeys.PercentComplete:
                     int? percentComplete = null;
                     switch (mapping.TopicField)
                     {
@@ -1249,16 +1251,16 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private bool MapTopicFieldToCheckItem(JObject topicFieldData, string taskFieldId, string checkItemId, IList<PlannerCheckItem> checkItems)
         {
             var hasChanged = false;
-            var values = topicFieldData[RemoteDataConstants.Values] as JArray;
+            var values = topicFieldData[BaseConstants.ObjectKeys.Values] as JArray;
             if (values == null)
                 return hasChanged;
 
-            var valuesAllowed = topicFieldData[RemoteDataConstants.AllowedValues] as JArray;
+            var valuesAllowed = topicFieldData[BaseConstants.ObjectKeys.AllowedValues] as JArray;
             var value = values.LastOrDefault();
             var hasValue = (value != null);
             switch (taskFieldId)
             {
-                case PlannerConstants.CheckListItems:
+                case PlannerKeys.CheckListItems:
                     var checkItem = checkItems.FirstOrDefault(i => i.Id == checkItemId);
                     if (checkItem == null)
                     {

@@ -1,5 +1,5 @@
-// Base of the stand-in servers of this folder: an HttpListener on 127.0.0.1 at a given port, each
-// request handled on the thread pool; an answer is a status with a JSON body, or bytes.
+// Base of the stand-in servers in stubs/ (linked into each server's project): an HttpListener on 127.0.0.1 at a
+// given port, each request handled on the thread pool; an answer is a status with a JSON body, or bytes.
 using System;
 using System.IO;
 using System.Net;
@@ -8,7 +8,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using Newtonsoft.Json.Linq;
 
-namespace CloudStorageServer
+namespace StandIns
 {
     public abstract class StandInServer : IDisposable
     {
