@@ -115,7 +115,7 @@ namespace MMSharePointConnector
             // its column exist.
             if (!isInitValExist || title != initialState.Title)
             {
-                var mapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.ListItemTitle);
+                var mapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.Text);
                 if (mapping != null && columns.TryGetValue(mapping.InternalName, out column))
                     yield return new ColumnValue(column, title, mapping.TopicField);
             }
@@ -222,7 +222,7 @@ namespace MMSharePointConnector
 
                             // A tag group maps to a column only when the group's stored internal
                             // name and column id both match the list schema.
-                            res.Add(new ColumnValue(column, tagsMarkers, Elnerex.RemoteData.TopicField.CustomField));
+                            res.Add(new ColumnValue(column, tagsMarkers, Elnerex.RemoteData.TopicField.Tag));
 
                             if (!initialTagsGroups)
                                 usedGroups.Add(groupInfo.GroupId);
@@ -235,7 +235,7 @@ namespace MMSharePointConnector
                                 ? string.Empty
                                 : string.Join("; ", group.Select(item => item.Name));
 
-                            res.Add(new ColumnValue(spList.CategoriesColumn, categoriesMarkers, Elnerex.RemoteData.TopicField.CustomField));
+                            res.Add(new ColumnValue(spList.CategoriesColumn, categoriesMarkers, Elnerex.RemoteData.TopicField.Tag));
 
                             if (!initialTagsGroups)
                                 usedGroups.Add(groupInfo.GroupId);

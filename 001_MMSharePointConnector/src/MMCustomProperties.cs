@@ -300,36 +300,36 @@ namespace MMSharePointConnector
 
             switch(topicField)
             {
-                case Elnerex.RemoteData.TopicField.TopicFieldCustomerInfo:
+                case Elnerex.RemoteData.TopicField.PropertyText:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeText;
                     break;
 
-                case Elnerex.RemoteData.TopicField.TopicFieldDescription:
+                case Elnerex.RemoteData.TopicField.PropertyMultilineText:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeMultiLineText;
                     break;
-                case Elnerex.RemoteData.TopicField.TopicFieldDueDate:
+                case Elnerex.RemoteData.TopicField.PropertyDate:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeDate;
                     break;
-                case Elnerex.RemoteData.TopicField.TopicFieldActionExpirationDate:
+                case Elnerex.RemoteData.TopicField.PropertyDateTime:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeDateAndTime;  // DateAndTime
                     break;
-                case Elnerex.RemoteData.TopicField.TopicFieldCost:
+                case Elnerex.RemoteData.TopicField.PropertyNumber:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeReal;  // Real
                     break;
-                case Elnerex.RemoteData.TopicField.TopicFieldDuration:
+                case Elnerex.RemoteData.TopicField.PropertyInteger:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger;  // integer
                     break;
-                case Elnerex.RemoteData.TopicField.TopicFieldPercentageComplete:
+                case Elnerex.RemoteData.TopicField.PropertyPercentage:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypePercentage; // Percentage
                     break;
-                case Elnerex.RemoteData.TopicField.TopicFieldPriority:
+                case Elnerex.RemoteData.TopicField.PropertyCurrency:
                     // Priority is mapped to the currency format.
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeCurrency; // Currency
                     break;
-                case Elnerex.RemoteData.TopicField.TopicFieldResources:
+                case Elnerex.RemoteData.TopicField.PropertyList:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeList; // List
                     break;
-                case Elnerex.RemoteData.TopicField.TopicFieldStatus:
+                case Elnerex.RemoteData.TopicField.PropertyBoolean:
                     propType = MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeBoolean; // Boolean
                     break;
                 case Elnerex.RemoteData.TopicField.TopicFieldNone:

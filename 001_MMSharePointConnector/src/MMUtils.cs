@@ -78,18 +78,18 @@ namespace MMSharePointConnector
         internal const string c_categoriesAttribute = "CategoriesGroup";
 
         /// <summary>
-        /// Topic fields held as raw enum values; IsExclusiveTopicField tests membership only.
+        /// The topic fields that one column at most maps to; IsExclusiveTopicField tests membership only.
         /// </summary>
         private static IEnumerable<TopicField> ExclusiveTopicFields { get; } = new HashSet<TopicField>
         {
-            (TopicField)0,
-            (TopicField)16,
-            (TopicField)17,
-            (TopicField)14,
-            (TopicField)15,
-            (TopicField)20,
-            (TopicField)19,
-            (TopicField)18
+            TopicField.Text,
+            TopicField.StartDate,
+            TopicField.DueDate,
+            TopicField.Priority,
+            TopicField.Progress,
+            TopicField.Comments,
+            TopicField.Notes,
+            TopicField.Resource
         };
 
         #endregion

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Runtime.InteropServices;
 using System.Threading;
@@ -168,6 +169,37 @@ namespace MMSharePointConnector
             context.EventHandlers.RegisterMMEvent(MmDocumentEventFlags.mmEventFlagDocumentOpened, false, true, null, onDocumentOpened);
             context.EventHandlers.RegisterMMEvent(MmDocumentEventFlags.mmEventFlagDocumentAdded, false, true, null, onDocumentOpened);
             context.EventHandlers.RegisterMMEvent(MmDocumentEventFlags.mmEventFlagDocumentClosed, true, false, null, onDocumentClosed);
+            context.EventHandlers.RegisterMMEvent(MmDocumentEventFlags.mmEventFlagTopicChanged, true, true, null, onTopicChanged);
+        }
+
+        /// <summary>What a synchronised topic held before the change that is under way, by topic guid.</summary>
+        private static readonly Dictionary<string, BidirectionalTopicData> s_topicsBeforeChange = new Dictionary<string, BidirectionalTopicData>();
+
+        /// <summary>
+        /// Two-way sync: before a synchronised topic of an editable map changes its data is kept (BeforeChanges counts
+        /// nested changes); after the last change, a topic whose data differs is queued to update its list item.
+        /// </summary>
+        private static void onTopicChanged(int eventFlag, MmEventTime time, object pSource, ref object pExtra)
+        {
+            if (!(pSource is Topic topic) || !MMAppContext.Instance.EventHandlers.IsTopicEnabled(topic.Guid))
+                return;
+            s_topicsBeforeChange.TryGetValue(topic.Guid, out BidirectionalTopicData before);
+            if (time == MmEventTime.mmEventTimeBefore)
+            {
+                if (before != null)
+                    before.BeforeChanges++;
+                else if (MMTopic.IsBidirectionalTopicType(topic) && MMUtils.IsMapEditable(topic))
+                    s_topicsBeforeChange[topic.Guid] = new BidirectionalTopicData(topic) { BeforeChanges = 1 };
+            }
+            else if (before != null && --before.BeforeChanges == 0)
+            {
+                s_topicsBeforeChange.Remove(topic.Guid);
+                if (before.IsChanged(topic))
+                {
+                    SyncManager.Instance.AddParentToBusyList(topic);
+                    SyncManager.Instance.AddUpdateToQueue(topic, before);
+                }
+            }
         }
 
         private static void onDocumentOpened(int eventFlag, MmEventTime time, object pSource, ref object pExtra)

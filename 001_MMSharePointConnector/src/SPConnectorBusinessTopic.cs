@@ -325,12 +325,45 @@ namespace MMSharePointConnector
             var events = (IBusinessTypeEvents_Event)_spaiConnectorBizType;
             events.BusinessTopicAdded += _spConnectorType_BusinessTopicAdded;
             events.Refresh += SPConnectorTypeRefresh;
+            _commandGetErrorDetails = createCommand(app, Resources.Cmd_GetErrorDetails_Title, _command_Click, _command_UpdateState, _command_UpdateCommand);
+            _commandCancel = createCommand(app, Resources.Cmd_Cancel_Refresh, _commandCancel_Click, _commandCancel_UpdateState, _commandCancel_UpdateCommand);
+            _commandDisconnectFromSP = createCommand(app, Resources.LinkedTopicContext_Disconnect, _disconnectFromSP_Click, _disconnectFromSP_UpdateState, _command_UpdateCommand);
+        }
+
+        /// <summary>A command of the map part topics (error details, cancel sync, disconnect), with its events hooked.</summary>
+        private static Command createCommand(Application app, string caption, ICommandEvents_ClickEventHandler click,
+            ICommandEvents_UpdateStateEventHandler updateState, ICommandEvents_UpdateCommandEventHandler updateCommand)
+        {
+            Command command = app.Commands.Add(SPConnectorAddIn.AddInProgId, MMUtils.GetInternalCommandName(caption));
+            command.Caption = caption;
+            var events = (ICommandEvents_Event)command;
+            events.Click += click;
+            events.UpdateState += updateState;
+            events.UpdateCommand += updateCommand;
+            return command;
+        }
+
+        private void deleteCommand(ref Command command, ICommandEvents_ClickEventHandler click,
+            ICommandEvents_UpdateStateEventHandler updateState, ICommandEvents_UpdateCommandEventHandler updateCommand)
+        {
+            if (command == null)
+                return;
+            var events = (ICommandEvents_Event)command;
+            events.Click -= click;
+            events.UpdateState -= updateState;
+            events.UpdateCommand -= updateCommand;
+            command.Delete();
+            ComUtilities.Release(command);
+            command = null;
         }
 
         public void Disconnect(Application app)
         {
             try
             {
+                deleteCommand(ref _commandGetErrorDetails, _command_Click, _command_UpdateState, _command_UpdateCommand);
+                deleteCommand(ref _commandCancel, _commandCancel_Click, _commandCancel_UpdateState, _commandCancel_UpdateCommand);
+                deleteCommand(ref _commandDisconnectFromSP, _disconnectFromSP_Click, _disconnectFromSP_UpdateState, _command_UpdateCommand);
                 if (_spaiConnectorBizType != null)
                 {
                     var events = (IBusinessTypeEvents_Event)_spaiConnectorBizType;
@@ -359,7 +392,12 @@ namespace MMSharePointConnector
         /// </summary>
         public void CreateMapPart(Document doc, UI_Components.View_Models.QueryFilterType filterType)
         {
-            SyncDefinition syncDef = MMUtils.CreateQuery(filterType);
+            CreateMapPart(doc, MMUtils.CreateQuery(filterType));
+        }
+
+        /// <summary>The map part of a query the window made (none when it was cancelled).</summary>
+        internal void CreateMapPart(Document doc, SyncDefinition syncDef)
+        {
             if (syncDef != null)
             {
                 var create = new SPAICreate(syncDef, true);

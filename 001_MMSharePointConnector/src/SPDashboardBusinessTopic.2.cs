@@ -19,6 +19,12 @@ namespace MMSharePointConnector
 				return;
 			addCustomProperties();
 			((IBusinessTypeEvents_Event)_spaiDashBizType).Refresh += m_SPConnectorType_Refresh;
+			_command = app.Commands.Add(SPConnectorAddIn.AddInProgId, MMUtils.GetInternalCommandName(BusTopicUriQualifier));
+			_command.Caption = Properties.Resources.DashboardMapPartEditCaption;
+			var events = (ICommandEvents_Event)_command;
+			events.Click += _command_Click;
+			events.UpdateState += _command_UpdateState;
+			events.UpdateCommand += _command_UpdateCommand;
 		}
 
 		public void Disconnect(Application app)
@@ -34,6 +40,7 @@ namespace MMSharePointConnector
 			}
 			finally
 			{
+				_command?.Delete();
 				ComUtilities.Release(_command);
 				_command = null;
 				ComUtilities.Release(_spaiDashBizType);

@@ -643,21 +643,21 @@ namespace MMSharePointConnector
 						case TopicField.ToDoXhtml:
 							spValues.Add(columnValue.Column, columnValue.Value);
 							break;
-						case TopicField.TaskPriority:
+						case TopicField.Priority:
 							int priorityIndex = Convert.ToInt32(columnValue.Value);
 							string priorityValue = SPUtils.GetPriorityValue(columnValue.Column, priorityIndex, showErrors, ref updateRequired);
 							spValues.Add(columnValue.Column, priorityValue);
 							break;
-						case TopicField.TaskComplete:
+						case TopicField.Progress:
 							double? spPercentValue = MMSPTranslator.ConvertTaskPercentMMtoSP(Convert.ToInt32(columnValue.Value));
 							spValues.Add(columnValue.Column, spPercentValue);
 							break;
-						case TopicField.TaskStartTime:
-						case TopicField.TaskEndTime:
+						case TopicField.StartDate:
+						case TopicField.DueDate:
 							var spDateValue = MMSPTranslator.ConvertDateTimeMMtoSP(Convert.ToDateTime(columnValue.Value));
 							spValues.Add(columnValue.Column, spDateValue);
 							break;
-						case TopicField.Tags:
+						case TopicField.Tag:
 							string spTagValue = string.Empty;
 							// A false return means the value is unchanged, so the column is left
 							// out of the update.
@@ -667,7 +667,7 @@ namespace MMSharePointConnector
 							}
 							spValues.Add(columnValue.Column, spTagValue);
 							break;
-						case TopicField.TaskInfoResources:
+						case TopicField.Resource:
 							string spResourcesValue = string.Empty;
 							if ( !MmResourcesToSpValue(columnValue, spSite, spItem, topic, showErrors, ref updateRequired, out spResourcesValue))
 							{
@@ -778,7 +778,7 @@ namespace MMSharePointConnector
 
 		internal static bool MmTagToSpValue(ColumnValue columnValue, Item spItem, bool showErrors, ref bool updateRequired, out string spValue)
 		{
-			Debug.Assert(columnValue.TopicField == TopicField.Tags);
+			Debug.Assert(columnValue.TopicField == TopicField.Tag);
 
 			spValue = string.Empty;
 			var setSingleTag = false;

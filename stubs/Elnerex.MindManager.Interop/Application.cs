@@ -168,6 +168,8 @@ namespace Elnerex.MindManager.Interop
             return document;
         }
 
+        internal bool Contains(Document document) { return _items.Contains(document); }
+
         internal void Remove(Document document)
         {
             _items.Remove(document);
@@ -273,12 +275,16 @@ namespace Elnerex.MindManager.Interop
         /// <summary>The host's side: a document event happens (before, then after).</summary>
         public void Raise(MmDocumentEventFlags flag, object source)
         {
-            foreach (MmEventTime time in new[] { MmEventTime.mmEventTimeBefore, MmEventTime.mmEventTimeAfter })
+            Raise(flag, MmEventTime.mmEventTimeBefore, source);
+            Raise(flag, MmEventTime.mmEventTimeAfter, source);
+        }
+
+        /// <summary>The event fires at one time (before or after what happens) to the registrations for it.</summary>
+        internal void Raise(MmDocumentEventFlags flag, MmEventTime time, object source)
+        {
+            foreach (Event e in Items.ToList())
             {
-                foreach (Event e in Items.ToList())
-                {
-                    if ((e.Flags & flag) != 0 && (e.Time & time) != 0) e.Raise(flag, time, source);
-                }
+                if ((e.Flags & flag) != 0 && (e.Time & time) != 0) e.Raise(flag, time, source);
             }
         }
 

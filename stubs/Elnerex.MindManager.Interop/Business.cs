@@ -24,6 +24,13 @@ namespace Elnerex.MindManager.Interop
         public string AlternativeVariationIconUri { get; set; } = string.Empty;
         public bool IsValid { get { return _topic.IsValid; } }
 
+        /// <summary>A map being opened gives the topic back its business type and variation (no event).</summary>
+        internal void Load(string businessTypeUri, string variationUri)
+        {
+            _businessTypeUri = businessTypeUri;
+            BusinessTypeVariationUri = variationUri;
+        }
+
         /// <summary>Turns the topic back into a regular one.</summary>
         public void ConvertToRegular()
         {

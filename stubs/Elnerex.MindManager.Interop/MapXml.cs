@@ -49,6 +49,16 @@ namespace Elnerex.MindManager.Interop
             w.WriteStartElement("DocumentGroup", Namespace);
             w.WriteAttributeString("Name", document.Name);
             WriteAttributes(w, document.AttributeStore);
+            // The text label groups added to the map keep their id, labels and attributes (the tags' groups).
+            foreach (MapMarkerGroup group in document.MapMarkerGroups.Items.Where(g => g.Type == MmMapMarkerGroupType.mmMapMarkerGroupTypeTextLabel))
+            {
+                w.WriteStartElement("MarkerGroup", Namespace);
+                w.WriteAttributeString("Name", group.Name);
+                w.WriteAttributeString("GroupId", group.GroupId);
+                foreach (MapMarker marker in group.Items) WriteItem(w, "Marker", "Label", marker.Label);
+                WriteAttributes(w, group.AttributeStore);
+                w.WriteEndElement();
+            }
             w.WriteEndElement();
             w.WriteStartElement("OneTopic", Namespace);
             WriteTopic(w, document.CentralTopic);
@@ -113,6 +123,8 @@ namespace Elnerex.MindManager.Interop
                     "Format", p.CustomPropertyFormat.FormatType.ToString());
             }
             foreach (Formula f in topic.Formulas.Items) WriteItem(w, "Formula", "Text", f.Text);
+            if (!string.IsNullOrEmpty(topic.BusinessTopic.BusinessTypeUri))
+                WriteItem(w, "BusinessTopic", "Type", topic.BusinessTopic.BusinessTypeUri, "Variation", topic.BusinessTopic.BusinessTypeVariationUri);
             WriteAttributes(w, topic.AttributeStore);
             if (topic.HasBoundary) w.WriteElementString("Boundary", Namespace, string.Empty);
             WriteTopics(w, "Callouts", topic.CalloutList);
@@ -171,6 +183,13 @@ namespace Elnerex.MindManager.Interop
             document.Guid = map.GetAttribute("Guid");
             document.TaskCostsVisible = map.GetAttribute("TaskCostsVisible") == "true";
             ReadAttributes(map.SelectSingleNode("ap:DocumentGroup", ns), ns, document.AttributeStore);
+            foreach (XmlElement g in map.SelectNodes("ap:DocumentGroup/ap:MarkerGroup", ns))
+            {
+                MapMarkerGroup group = document.MapMarkerGroups.AddTextLabelMarkerGroup(g.GetAttribute("Name"));
+                group.GroupId = g.GetAttribute("GroupId");
+                foreach (XmlElement m in g.SelectNodes("ap:Marker", ns)) group.AddTextLabelMarker(m.GetAttribute("Label"));
+                ReadAttributes(g, ns, group.AttributeStore);
+            }
             XmlElement central = (XmlElement)map.SelectSingleNode("ap:OneTopic/ap:Topic", ns);
             ReadTopic(central, ns, document.CentralTopic);
             foreach (XmlElement f in central.SelectNodes("ap:FloatingTopics/ap:Topic", ns))
@@ -243,6 +262,8 @@ namespace Elnerex.MindManager.Interop
                 topic.DataContainer.CustomProperties.CustomPropertyCollection.AddCustomProperty(p.GetAttribute("Name"), p.GetAttribute("Name"), format).Value = p.GetAttribute("Value");
             }
             foreach (XmlElement f in e.SelectNodes("ap:Formula", ns)) topic.Formulas.Add(f.GetAttribute("Text"));
+            XmlElement business = (XmlElement)e.SelectSingleNode("ap:BusinessTopic", ns);
+            if (business != null) topic.BusinessTopic.Load(business.GetAttribute("Type"), business.GetAttribute("Variation"));
             ReadAttributes(e, ns, topic.AttributeStore);
             if (e.SelectSingleNode("ap:Boundary", ns) != null) topic.CreateBoundary();
             foreach (XmlElement c in e.SelectNodes("ap:Callouts/ap:Topic", ns)) ReadTopic(c, ns, topic.AddCalloutTopic(string.Empty));

@@ -73,7 +73,7 @@ namespace Elnerex.MindManager.Interop
 
         public MmMapMarkerGroupType Type { get; }
         public string Name { get; set; }
-        public string GroupId { get; } = System.Guid.NewGuid().ToString("D").ToUpperInvariant();
+        public string GroupId { get; internal set; } = System.Guid.NewGuid().ToString("D").ToUpperInvariant();
         public bool IsValid { get { return true; } }
         public bool MutuallyExclusive { get; set; }
         public int Count { get { return Items.Count; } }

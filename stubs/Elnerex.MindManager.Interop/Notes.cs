@@ -22,6 +22,7 @@ namespace Elnerex.MindManager.Interop
         // For each character of the plain text: where its markup starts and ends in the body.
         private readonly List<int> _from = new List<int>(), _to = new List<int>();
         private int _selStart, _selEnd;
+        internal Topic Owner;
 
         public string Text { get { return _text; } set { SetBody(ParagraphsOf(value)); } }
 
@@ -116,8 +117,14 @@ namespace Elnerex.MindManager.Interop
             "p", "div", "li", "ul", "ol", "table", "tr", "h1", "h2", "h3", "h4", "h5", "h6", "blockquote", "pre"
         };
 
-        /// <summary>Keeps the body and works out its plain text: blocks and line breaks end lines, spaces collapse.</summary>
+        /// <summary>A change of the note is a change of its topic (the host's topic-changed event).</summary>
         private void SetBody(string body)
+        {
+            if (Owner != null) Owner.Change(() => KeepBody(body)); else KeepBody(body);
+        }
+
+        /// <summary>Keeps the body and works out its plain text: blocks and line breaks end lines, spaces collapse.</summary>
+        private void KeepBody(string body)
         {
             _body = body;
             StringBuilder text = new StringBuilder();

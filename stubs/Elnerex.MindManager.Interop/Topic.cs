@@ -90,11 +90,12 @@ namespace Elnerex.MindManager.Interop
         internal string ImagePath;
         private Notes _notes;
         private Task _task;
+        private string _text;
 
         internal Topic(Document document, Topic parent, string text) : base(document)
         {
             ParentTopic = parent;
-            Text = text ?? string.Empty;
+            _text = text ?? string.Empty;
             Title = new TopicTitle(this);
             TextLabels = new TextLabels(this);
             Hyperlinks = new Hyperlinks(this);
@@ -103,7 +104,7 @@ namespace Elnerex.MindManager.Interop
             Icons = new List<Icon>();
         }
 
-        public string Text { get; set; }
+        public string Text { get { return _text; } set { Change(() => _text = value); } }
         public TopicTitle Title { get; }
         public TopicFont Font { get; } = new TopicFont();
         public SubTopicsLayout SubTopicsLayout { get; } = new SubTopicsLayout();
@@ -121,8 +122,8 @@ namespace Elnerex.MindManager.Interop
         public Topics AllSubTopics { get { return SubTopics; } }
         public Topics UnfilteredCalloutTopics { get { return new Topics(CalloutList, AddCalloutTopic); } }
         public Topics CalloutTopics { get { return UnfilteredCalloutTopics; } }
-        public Notes Notes { get { return _notes ?? (_notes = new Notes()); } }
-        public Task Task { get { return _task ?? (_task = new Task()); } }
+        public Notes Notes { get { return _notes ?? (_notes = new Notes { Owner = this }); } }
+        public Task Task { get { return _task ?? (_task = new Task { Owner = this }); } }
         public TextLabels TextLabels { get; }
         public Hyperlinks Hyperlinks { get; }
         public Hyperlink Hyperlink { get { return Hyperlinks.Count > 0 ? Hyperlinks[1] : null; } }
@@ -232,6 +233,19 @@ namespace Elnerex.MindManager.Interop
             Deleted = true;
         }
 
+        /// <summary>
+        /// A change of the topic's text, notes or task: in an open map the host fires its topic-changed event
+        /// before and after it (to the add-ins registered for it).
+        /// </summary>
+        internal void Change(Action change)
+        {
+            Application application = Document?.Application;
+            bool open = application != null && application.Documents.Contains(Document);
+            if (open) application.Events.Raise(MmDocumentEventFlags.mmEventFlagTopicChanged, MmEventTime.mmEventTimeBefore, this);
+            change();
+            if (open) application.Events.Raise(MmDocumentEventFlags.mmEventFlagTopicChanged, MmEventTime.mmEventTimeAfter, this);
+        }
+
         /// <summary>Copies this topic's content and branch onto another topic (used by Topics.Insert).</summary>
         internal void CopyTo(Topic target)
         {
@@ -243,14 +257,22 @@ namespace Elnerex.MindManager.Interop
 
     public class Task
     {
-        public int Complete { get; set; } = -1;
+        private int _complete = -1;
+        private DateTime _startDate, _dueDate;
+        private MmTaskPriority _priority;
+        private string _resources = string.Empty;
+        internal Topic Owner;
+
+        public int Complete { get { return _complete; } set { Owner.Change(() => _complete = value); } }
         public bool IsComplete { get { return Complete == 100; } }
-        public DateTime StartDate { get; set; }
-        public DateTime DueDate { get; set; }
-        public bool HasStartDate { get { return StartDate != default(DateTime); } }
-        public bool HasDueDate { get { return DueDate != default(DateTime); } }
-        public MmTaskPriority Priority { get; set; }
-        public string Resources { get; set; } = string.Empty;
+        public DateTime StartDate { get { return _startDate; } set { Owner.Change(() => _startDate = value); } }
+        public DateTime DueDate { get { return _dueDate; } set { Owner.Change(() => _dueDate = value); } }
+        public bool HasStartDate { get { return StartDate != default(DateTime) && StartDate != NoDate; } }
+        public bool HasDueDate { get { return DueDate != default(DateTime) && DueDate != NoDate; } }
+        /// <summary>The date the host's API gives and takes for "no date" (day 0 of an OLE date).</summary>
+        internal static readonly DateTime NoDate = new DateTime(1899, 12, 30);
+        public MmTaskPriority Priority { get { return _priority; } set { Owner.Change(() => _priority = value); } }
+        public string Resources { get { return _resources; } set { Owner.Change(() => _resources = value); } }
         public bool Milestone { get; set; }
         public double Duration { get; set; }
         public double Effort { get; set; }

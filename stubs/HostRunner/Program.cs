@@ -8,6 +8,10 @@
 //                  [--accept-dialogs] (from then on an add-in's modal form is answered with its AcceptButton,
 //                  pressed again while the form stays open, e.g. a wizard's Next then Finish; at most
 //                  MaxAccepts presses a click, then the form is closed as without the option)
+//                  [--wait MS] (the host's message loop runs for MS milliseconds: an add-in's background work,
+//                  timers and delayed refreshes come back through it)
+//                  [--edit FIELD=VALUE] (the user edits the selected topics: text, notes, start, due (yyyy-MM-dd),
+//                  priority (0-9) or complete (0-100))
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -105,6 +109,8 @@ internal static class Program
                 case "--open-url": OpenLink(app, args[i], args[++i]); break;
                 case "--pane-button": ClickPaneButton(app, args[++i]); break;
                 case "--accept-dialogs": s_acceptDialogs = true; break;
+                case "--wait": Wait(int.Parse(args[++i])); break;
+                case "--edit": Edit(app, args[++i]); break;
                 default: throw new ArgumentException("Unknown argument: " + args[i]);
             }
         }
@@ -148,29 +154,69 @@ internal static class Program
         bool enabled, isChecked;
         command.FireUpdateState(out enabled, out isChecked);
         Console.WriteLine("[command] " + command.Caption + ": enabled=" + enabled + " checked=" + isChecked);
-        using (Forms.Timer watcher = new Forms.Timer { Interval = 200 })
+        using (WatchDialogs())
         {
-            // The add-in's own message boxes are printed and answered, so a run needs nobody at the display.
-            int accepts = 0;
-            watcher.Tick += (s, e) =>
-            {
-                foreach (Forms.Form form in Forms.Application.OpenForms.Cast<Forms.Form>().Where(f => f.Modal).ToList())
-                {
-                    Forms.IButtonControl accept = form.AcceptButton;
-                    if (s_acceptDialogs && accept != null && accepts < MaxAccepts)
-                    {
-                        accepts++;
-                        bool messageBox = form.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic) != null;
-                        Console.WriteLine("[dialog] " + form.Text + (messageBox ? ": " + ModalText(form) : string.Empty) + " -> " + ((Forms.Control)accept).Text);
-                        accept.PerformClick();
-                        continue;
-                    }
-                    Console.WriteLine("[message box] " + form.Text + ": " + ModalText(form));
-                    form.Close();
-                }
-            };
-            watcher.Start();
             command.FireClick();
+        }
+    }
+
+    /// <summary>While the timer runs, the add-in's own message boxes are printed and answered, so a run needs nobody at the display.</summary>
+    private static Forms.Timer WatchDialogs()
+    {
+        Forms.Timer watcher = new Forms.Timer { Interval = 200 };
+        int accepts = 0;
+        watcher.Tick += (s, e) =>
+        {
+            foreach (Forms.Form form in Forms.Application.OpenForms.Cast<Forms.Form>().Where(f => f.Modal).ToList())
+            {
+                Forms.IButtonControl accept = form.AcceptButton;
+                if (s_acceptDialogs && accept != null && accepts < MaxAccepts)
+                {
+                    accepts++;
+                    bool messageBox = form.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic) != null;
+                    Console.WriteLine("[dialog] " + form.Text + (messageBox ? ": " + ModalText(form) : string.Empty) + " -> " + ((Forms.Control)accept).Text);
+                    accept.PerformClick();
+                    continue;
+                }
+                Console.WriteLine("[message box] " + form.Text + ": " + ModalText(form));
+                form.Close();
+            }
+        };
+        watcher.Start();
+        return watcher;
+    }
+
+    /// <summary>The user edits a field of each selected topic (the host raises its topic-changed event around each edit).</summary>
+    private static void Edit(Application app, string edit)
+    {
+        string field = edit.Substring(0, edit.IndexOf('=')), value = edit.Substring(field.Length + 1);
+        foreach (Topic topic in app.ActiveDocument.Selection.Cast<object>().OfType<Topic>().ToList())
+        {
+            switch (field)
+            {
+                case "text": topic.Text = value; break;
+                case "notes": topic.Notes.Text = value; break;
+                case "start": topic.Task.StartDate = DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture); break;
+                case "due": topic.Task.DueDate = DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture); break;
+                case "priority": topic.Task.Priority = (MmTaskPriority)int.Parse(value); break;
+                case "complete": topic.Task.Complete = int.Parse(value); break;
+                default: throw new ArgumentException("Unknown field: " + field);
+            }
+            Console.WriteLine("[edit] " + topic.Text + ": " + edit);
+        }
+    }
+
+    /// <summary>The host idles: its message loop runs for the time given, then the next argument is carried out.</summary>
+    private static void Wait(int milliseconds)
+    {
+        DateTime end = DateTime.Now.AddMilliseconds(milliseconds);
+        using (WatchDialogs())
+        {
+            while (DateTime.Now < end)
+            {
+                Forms.Application.DoEvents();
+                System.Threading.Thread.Sleep(10);
+            }
         }
     }
 

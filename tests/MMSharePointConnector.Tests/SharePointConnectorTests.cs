@@ -144,7 +144,7 @@ namespace MMSharePointConnector.Tests
             Assert.Equal(new[] { "Send To SharePoint", "-", "Add List Map Part", "Add Document Library Map Part", "-", "Manage SharePoint Sites", "Refresh Selected", "Refresh All" },
                 button.Controls.Cast<HostControl>().Select(c => c.Caption));
             Assert.Equal(MmDynamicMenu.mmDynamicMenuSendTo, _app.Commands.FindByCaption("Send To SharePoint").DynamicMenu);
-            Assert.Equal(3, _app.Events.Cast<Event>().Count());
+            Assert.Equal(4, _app.Events.Cast<Event>().Count());
             Assert.Equal(1, _app.OptionPanes.Count);
             Assert.Throws<InvalidOperationException>(() => _app.BusinessTypeRegistry.RegisterBusinessType(SPConnectorBusinessTopic.GetSPAIBusinessTopicUri(), string.Empty));
 

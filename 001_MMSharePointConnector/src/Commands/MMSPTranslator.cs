@@ -97,13 +97,13 @@ namespace MMSharePointConnector.Commands
             }
 
             // Special case to ensure there is always a Topic Name, instead of setting it to empty string.
-            if (!mapping.Any(fm => fm.TopicField == TopicField.tfUndefined))
+            if (!mapping.Any(fm => fm.TopicField == TopicField.Text))
             {
                 BaseColumn column = spList.Schema.Values.FirstOrDefault(c => SPMappingUtilities.IsDefaultTitle(c, spList));
                 SPFieldMapping newMapping = null;
                 if (column != null)
                     newMapping = SPMappingUtilities.GetSPFieldMapping(column, spList);
-                if (newMapping != null && newMapping.TopicField == TopicField.tfUndefined)
+                if (newMapping != null && newMapping.TopicField == TopicField.Text)
                     mapping.Add(newMapping);
             }
             return mapping;
@@ -296,11 +296,11 @@ namespace MMSharePointConnector.Commands
 
             switch (fieldMapping.TopicField)
             {
-                case TopicField.tfUndefined:
+                case TopicField.Text:
                     MMHelpers.MMTopic.SetTopicTitle(topic, spValue, false , isReadOnly);
                     break;
 
-                case TopicField.tfTag:
+                case TopicField.Tag:
                     if (DataUtils.IsCategoriesColumn(spList, column) && listType == List.ListTypes.Tasks )
                         MMUtils.EnsureCategoryTags(spItem, topic, column);
                     else
@@ -308,41 +308,41 @@ namespace MMSharePointConnector.Commands
                     break;
 
                 // Custom properties start here ...
-                case TopicField.tfCustom1:
-                case TopicField.tfCustom2:
-                case TopicField.tfCustom3:
-                case TopicField.tfCustom4:
-                case TopicField.tfCustom5:
-                case TopicField.tfCustom6:
-                case TopicField.tfCustom7:
-                case TopicField.tfCustom8:
+                case TopicField.PropertyText:
+                case TopicField.PropertyMultilineText:
+                case TopicField.PropertyDateTime:
+                case TopicField.PropertyInteger:
+                case TopicField.PropertyPercentage:
+                case TopicField.PropertyCurrency:
+                case TopicField.PropertyList:
+                case TopicField.PropertyBoolean:
                 // Date and number mappings are stored as custom properties as well.
-                case TopicField.tfDate: // these should really NOT be custom properties but leave here for compatibility w/ mms-13 mapping.
-                case TopicField.tfNumber:
+                case TopicField.PropertyDate: // these should really NOT be custom properties but leave here for compatibility w/ mms-13 mapping.
+                case TopicField.PropertyNumber:
                     success = UpdateTopicCustomProp(topic, fieldMapping, column, spValue, spList);
                     break;
 
 
-                case TopicField.tfPriority:
+                case TopicField.Priority:
                     // Special method required for L1 (task progress / L2 (New task panel)
                     UpdatePriority(topic, column, spValue, isReadOnly);
                     break;
-                case TopicField.tfTaskProgress:
+                case TopicField.Progress:
                     // Special method required for L1 (task progress / L2 (New task panel)
                     UpdateProgress(topic, spValue, isReadOnly);
                     break;
 
-                case TopicField.tfTaskStartDate:
-                case TopicField.tfTaskDueDate:
+                case TopicField.StartDate:
+                case TopicField.DueDate:
                     UpdateTopicTaskDates(topic, spItem, fieldMapping.InternalName, ref spValue,
                         listType,
-                        (fieldMapping.TopicField == TopicField.tfTaskStartDate), isReadOnly);
+                        (fieldMapping.TopicField == TopicField.StartDate), isReadOnly);
                     break;
-                case TopicField.tfTaskResources:
+                case TopicField.Resource:
                     UpdateResources(topic, spValue);
                     break;
                 
-                case TopicField.tfNotes:
+                case TopicField.Notes:
                     MMHelpers.MMTopic.SetTopicNotes(topic, spItem, column, out bool customDescription);
                     // The notes setter reports whether the description was customised, and the
                     // item records this as ReadOnlyDescription.

@@ -107,10 +107,10 @@ namespace MMSharePointConnector.Commands
                     }
 
                     reportMessage("Calling wrap up topic");
+                    // Wrap-up reads the recorded result (the Cancel variation, the completion report).
+                    _result = _finalResult;
                     wrapUpTopic();
                 }
-                // endExecution runs before wrap-up reads _result, so the final result has to be
-                // set by this point.
                 endExecution(_finalResult);
             }
             catch (Exception ex)

@@ -52,7 +52,19 @@ namespace MMSharePointConnector.Commands
             _spSynchronizer = new SPSynchronizer(_refreshContext, _key, MMTopic.GetTopicTitle(_refreshContext.TargetTopic),
                 reporterKeyPath, ref _errors);
             _spSynchronizer.ExecutionFinished += spSynchronizer_ExecutionFinished;
+            _subCommands.TryAdd(_spSynchronizer, 0);
             return PerformMapTransaction(executeSpSynchronizer, Resources.UndoCaption_RefreshMapPart);
+        }
+
+        /// <summary>
+        /// Cancelling (the map part's Cancel command, through SyncManager.RemoveFromSync, which then drops this
+        /// command) stops the sites' synchronizers and shows the map part as cancelled.
+        /// </summary>
+        protected override bool cancelOperation()
+        {
+            bool cancelled = base.cancelOperation();
+            TopicVariation.SetVariation(MapIdentifier, _spaiMapPartGuid, MMUtils.SPMapPartVariation.Cancel, true);
+            return cancelled;
         }
 
         /// <summary>

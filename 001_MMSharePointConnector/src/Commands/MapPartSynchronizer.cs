@@ -33,6 +33,9 @@ namespace MMSharePointConnector.Commands
             _mapIdentifier = mapIdentifier;
             _commandName = Utils.StringFormat(Resources.Operation_RefreshMapPart, "'" + mapPartTitle + "'");
             _operation = CommandErrors.SPOperation.RefreshMapPart;
+            // The refresh's commands share one collection of errors; the summary writes them into the map part.
+            if (_errors == null)
+                _errors = new CommandErrors();
             _refreshContext = new MMRefreshContext();
             // The target topic is resolved once here so dispose can release it even if execution
             // never starts; getOriginalTopicSet resolves it again before the refresh.

@@ -94,10 +94,11 @@ namespace MMSharePointConnector.Commands
 					return true;
 				}
 
-				// The item id is what remains of the qualified id once the list-id prefix is taken
-				// off; it throws if the qualified id is shorter than the list id, and the catch
-				// below handles that.
-				_itemId = _qualifiedID.Remove(0, _listID.Length);
+				// The item id is what remains of the qualified id once the list-id prefix (the list
+				// id in braces, as CreateQualifiedServerID writes it; the stored list id is read
+				// without them) is taken off; a shorter qualified id throws, and the catch below
+				// handles that.
+				_itemId = _qualifiedID.Remove(0, (_listID.StartsWith("{") ? _listID : "{" + _listID + "}").Length);
 
                 checkForTopicDeletion(_syncDef, _listsSynchronized, _checkListSuccess);
 			}

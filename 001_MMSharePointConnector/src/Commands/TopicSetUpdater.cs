@@ -283,9 +283,11 @@ namespace MMSharePointConnector.Commands
 				_fullReporterKey = NestedActivityReporter.AppendKey(_fullReporterKey, "syncitems");
 				if (!_fatalError)
 				{
-					// Delete orphaned topics - those for which the SP item has been deleted.
-					if (_refreshContext.SyncGroupings == null || _refreshContext.SyncGroupings.Count == 0
-						|| _refreshContext.SyncGroupings.Groupings[0].Criteria == null)
+					// An import matches no item to an existing topic, so the topics of the last
+					// import go first; a refresh keeps its topics (the map part's topic deletion
+					// handles those whose items went away).
+					if (import && (_refreshContext.SyncGroupings == null || _refreshContext.SyncGroupings.Count == 0
+						|| _refreshContext.SyncGroupings.Groupings[0].Criteria == null))
 					{
 						// Only runs when there is no grouping or the first grouping has no
 						// criteria; with criteria-based groupings orphaned topics are left in

@@ -51,7 +51,10 @@ namespace MMSharePointConnector.Commands
             // The key joins the topic GUID with the current tick count, so two updaters for the
             // same topic still get different keys for saving and restoring event state.
             _key = (itemTopic.Guid + DateTime.Now.Ticks);
-            _errors = errors;
+            // The update and its item retriever share one collection of errors (a missing item marks the topic deleted).
+            _errors = errors ?? new CommandErrors();
+            // The item is fetched when the command runs (CommandExecutionAsync).
+            m_asyncExecution = true;
         }
 
         /// <summary>
@@ -362,6 +365,16 @@ namespace MMSharePointConnector.Commands
                 MMAppContext.Instance.EventHandlers.RestoreAllEventsEnabledState(_key);
                 base.endExecution(result);
             }
+        }
+
+        /// <summary>
+        /// With the list item at hand (the second constructor) the topic is updated at once; otherwise the item is
+        /// read first (CommandExecutionAsync).
+        /// </summary>
+        protected override bool startExecution()
+        {
+            m_asyncExecution = _spItem == null;
+            return base.startExecution() && (m_asyncExecution || TransactionPerformUpdate());
         }
 
         /// <summary>Writes the SharePoint item into the topic in one undoable map transaction.</summary>

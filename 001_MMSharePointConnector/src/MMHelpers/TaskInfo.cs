@@ -99,7 +99,7 @@ namespace MMSharePointConnector.MMHelpers
             TaskInfo currTaskInfo = new TaskInfo(topic);
             var hasInitState = initialTaskInfo != null;
 
-            var startMapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.TaskStartDate);
+            var startMapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.StartDate);
             // A cleared date compares unequal to the snapshot, yet it is sent as DateTime's
             // default value because the column value is built with GetValueOrDefault.
             if (startMapping != null && schema.TryGetValue(startMapping.InternalName, out BaseColumn mappedColumn) &&
@@ -107,7 +107,7 @@ namespace MMSharePointConnector.MMHelpers
                 || (hasInitState && currTaskInfo.StartDate != initialTaskInfo.StartDate)))
                 yield return new ColumnValue(mappedColumn, currTaskInfo.StartDate.GetValueOrDefault(), startMapping.TopicField);
 
-            var dueDateMapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.TaskDueDate);
+            var dueDateMapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.DueDate);
             if (dueDateMapping != null && schema.TryGetValue(dueDateMapping.InternalName, out mappedColumn) &&
                 ((!hasInitState && currTaskInfo.DueDate != null)
                 || (hasInitState && currTaskInfo.DueDate != initialTaskInfo.DueDate)))
@@ -118,7 +118,7 @@ namespace MMSharePointConnector.MMHelpers
             if ((!hasInitState && currTaskInfo.Priority != default(MmTaskPriority))
                 || (hasInitState && currTaskInfo.Priority != initialTaskInfo.Priority))
             {
-                var mapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.TaskPriority);
+                var mapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.Priority);
                 if (mapping != null && schema.TryGetValue(mapping.InternalName, out mappedColumn))
                     yield return new ColumnValue(mappedColumn, currTaskInfo.Priority, mapping.TopicField);
             }
@@ -126,7 +126,7 @@ namespace MMSharePointConnector.MMHelpers
             if ((!hasInitState && currTaskInfo.Complete != 0)
                 || (hasInitState && currTaskInfo.Complete != initialTaskInfo.Complete))
             {
-                var mapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.TaskCompletion);
+                var mapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.Progress);
                 if (mapping != null && schema.TryGetValue(mapping.InternalName, out mappedColumn))
                     yield return new ColumnValue(mappedColumn, currTaskInfo.Complete, mapping.TopicField);
             }
@@ -136,7 +136,7 @@ namespace MMSharePointConnector.MMHelpers
             if ((!hasInitState && !string.IsNullOrEmpty(currTaskInfo.Resources))
                 || (hasInitState && currTaskInfo.Resources != initialTaskInfo.Resources))
             {
-                var mapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.TaskResources);
+                var mapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.Resource);
                 if (mapping != null && schema.TryGetValue(mapping.InternalName, out mappedColumn))
                     yield return new ColumnValue(mappedColumn, currTaskInfo.Resources, mapping.TopicField);
             }

@@ -102,16 +102,16 @@ namespace MMSharePointConnector.Utilities
             switch (topicField)
             {
 
-                case TopicField.Owner:
-                case TopicField.OwnerNotes:
-                case TopicField.DateTask:
-                case TopicField.DateTaskFloating:
-                case TopicField.NumberNotes:
-                case TopicField.Number:
-                case TopicField.PercentNumber:
-                case TopicField.Currency:
-                case TopicField.Responsible:
-                case TopicField.Checkbox:
+                case TopicField.PropertyText:
+                case TopicField.PropertyMultilineText:
+                case TopicField.PropertyDate:
+                case TopicField.PropertyDateTime:
+                case TopicField.PropertyNumber:
+                case TopicField.PropertyInteger:
+                case TopicField.PropertyPercentage:
+                case TopicField.PropertyCurrency:
+                case TopicField.PropertyList:
+                case TopicField.PropertyBoolean:
                     result = true;
                     break;
             }
@@ -192,7 +192,7 @@ namespace MMSharePointConnector.Utilities
 
         internal static bool IsReadOnlyMapping(ListTypes listType, TopicField topicField)
         {
-            var result = topicField == TopicField.Operator;
+            var result = topicField == TopicField.Notes;
             if (result || IsCustomListType(listType))
                 return result;
 
@@ -208,9 +208,9 @@ namespace MMSharePointConnector.Utilities
 
                 default:
                     result = IsProperty(topicField) ||
-                             topicField == TopicField.Description ||
-                             topicField == TopicField.TimeframeBeginning ||
-                             topicField == TopicField.TimeframeEnd ||
+                             topicField == TopicField.Text ||
+                             topicField == TopicField.StartDate ||
+                             topicField == TopicField.DueDate ||
                              (topicField == TopicField.Hyperlink && listType != ListTypes.PromotedLinks);
                     break;
             }
@@ -230,7 +230,7 @@ namespace MMSharePointConnector.Utilities
             bool allowExclusiveTopicField = spList.IsExclusiveSupported || spList.IsIssuesTaskList;
             if (allowExclusiveTopicField)
             {
-                yield return TopicField.ExclusiveOwner;
+                yield return TopicField.Text;
             }
 
             switch (column)
@@ -265,18 +265,25 @@ namespace MMSharePointConnector.Utilities
                     yield return TopicField.Hyperlink;
                     break;
 
+                case Choice _:
+                    // The priority column's choices are task priorities (ConvertPrioritySPtoMM); any choice can be tags.
+                    if (column.Name == InternalName_Enum.Priority)
+                        yield return TopicField.Priority;
+                    yield return TopicField.Tag;
+                    break;
+
                 case LookupColumn _:
-                    yield return TopicField.Number;
-                    yield return TopicField.NumberNotes;
+                    yield return TopicField.PropertyInteger;
+                    yield return TopicField.PropertyNumber;
                     break;
             }
 
             if (column.IsText)
-                yield return TopicField.Description;
+                yield return TopicField.Text;
 
             if (!allowExclusiveTopicField)
             {
-                yield return TopicField.Owner;
+                yield return TopicField.PropertyText;
 
                 if (spList.IsExternalListsSupported)
                 {
@@ -289,27 +296,27 @@ namespace MMSharePointConnector.Utilities
         {
             if (IsStartDate(column))
             {
-                yield return TopicField.TimeframeBeginning;
+                yield return TopicField.StartDate;
                 yield return column.DisplayDateAndTime 
-                    ? TopicField.DateTaskFloating 
-                    : TopicField.DateTask;
+                    ? TopicField.PropertyDateTime 
+                    : TopicField.PropertyDate;
                 yield break;
             }
             
             if (IsDueDate(column))
             {
-                yield return TopicField.TimeframeEnd;
+                yield return TopicField.DueDate;
                 yield return column.DisplayDateAndTime
-                    ? TopicField.DateTaskFloating
-                    : TopicField.DateTask;
+                    ? TopicField.PropertyDateTime
+                    : TopicField.PropertyDate;
                 yield break;
             }
 
             yield return column.DisplayDateAndTime
-                ? TopicField.DateTaskFloating
-                : TopicField.DateTask;
-            yield return TopicField.TimeframeBeginning;
-            yield return TopicField.TimeframeEnd;
+                ? TopicField.PropertyDateTime
+                : TopicField.PropertyDate;
+            yield return TopicField.StartDate;
+            yield return TopicField.DueDate;
         }
 
         private static IEnumerable<TopicField> GetAvailableTopicFieldsForColumn(NumberBase column)
@@ -325,13 +332,13 @@ namespace MMSharePointConnector.Utilities
                 case Number c:
                     if (c.IsCustomCurrency)
                     {
-                        yield return TopicField.Currency;
+                        yield return TopicField.PropertyCurrency;
                         yield break;
                     }
 
                     if (c.Percentage)
                     {
-                        yield return TopicField.PercentNumber;
+                        yield return TopicField.PropertyPercentage;
                         if (isProgress)
                             break;
 
@@ -341,19 +348,19 @@ namespace MMSharePointConnector.Utilities
 
                     if (c.NumberOfDecimalPlaces == 0)
                     {
-                        yield return TopicField.Number;
+                        yield return TopicField.PropertyInteger;
                         break;
                     }
 
-                    yield return TopicField.NumberNotes;
+                    yield return TopicField.PropertyNumber;
                     break;
 
                 case Integer _:
-                    yield return TopicField.Number;
+                    yield return TopicField.PropertyInteger;
                     break;
 
                 case Currency _:
-                    yield return TopicField.Currency;
+                    yield return TopicField.PropertyCurrency;
                     break;
             }
         }
@@ -361,22 +368,22 @@ namespace MMSharePointConnector.Utilities
 
         private static IEnumerable<TopicField> GetAvailableTopicFieldsForColumn(MultipleText column)
         {
-            yield return TopicField.OwnerNotes;
-            yield return TopicField.Operator;
-            yield return TopicField.Description;
+            yield return TopicField.PropertyMultilineText;
+            yield return TopicField.Notes;
+            yield return TopicField.Text;
         }
 
         private static IEnumerable<TopicField> GetAvailableTopicFieldsForColumn(PersonOrGroup column)
         {
             if (column.SupportsMultipleAssignments)
             {
-                yield return TopicField.Owner;
+                yield return TopicField.PropertyText;
             }
             else
             {
-                yield return TopicField.Responsible;
+                yield return TopicField.PropertyList;
             }
-            yield return TopicField.Contact;
+            yield return TopicField.Resource;
         }
 
         private static IEnumerable<TopicField> GetAvailableTopicFieldsForColumn(Computed column)
@@ -384,27 +391,27 @@ namespace MMSharePointConnector.Utilities
             switch (column.ResultType)
             {
                 case "Boolean":
-                    yield return TopicField.Checkbox;
+                    yield return TopicField.PropertyBoolean;
                     yield break;
 
                 case "DateTime":
                     yield return column.Format == "DateTime"
-                        ? TopicField.DateTaskFloating
-                        : TopicField.DateTask;
+                        ? TopicField.PropertyDateTime
+                        : TopicField.PropertyDate;
 
                     if (column.Name.IndexOf("date", StringComparison.OrdinalIgnoreCase) >= 0)
                     {
                         if (column.Name.IndexOf("end", StringComparison.OrdinalIgnoreCase) >= 0 ||
                             column.Name.IndexOf("due", StringComparison.OrdinalIgnoreCase) >= 0)
                         {
-                            yield return TopicField.TimeframeEnd;
-                            yield return TopicField.TimeframeBeginning;
+                            yield return TopicField.DueDate;
+                            yield return TopicField.StartDate;
                             yield break;
                         }
                     }
 
-                    yield return TopicField.TimeframeBeginning;
-                    yield return TopicField.TimeframeEnd;
+                    yield return TopicField.StartDate;
+                    yield return TopicField.DueDate;
                     yield break;
 
                 case "Number":
@@ -413,21 +420,21 @@ namespace MMSharePointConnector.Utilities
                         if (column.Percentage.Equals("TRUE", StringComparison.OrdinalIgnoreCase) ||
                             column.Percentage.Equals("1"))
                         {
-                            yield return TopicField.PercentNumber;
-                            yield return TopicField.NumberNotes;
+                            yield return TopicField.PropertyPercentage;
+                            yield return TopicField.PropertyNumber;
                             yield break;
                         }
                     }
 
-                    yield return TopicField.NumberNotes;
+                    yield return TopicField.PropertyNumber;
                     yield break;
 
                 case "Currency":
-                    yield return TopicField.Currency;
+                    yield return TopicField.PropertyCurrency;
                     yield break;
             }
 
-            yield return TopicField.Owner;
+            yield return TopicField.PropertyText;
         }
     }
 }

@@ -32,7 +32,7 @@ namespace O365Comm.Columns
         public bool Hidden { get { return Data.Hidden; } }
         public bool Required { get { return Data.Required; } }
         public bool IsCalculated { get { return Data.Type == "Calculated"; } }
-        public bool IsText { get { return Data.Type == "Text" || Data.Type == "Note"; } }
+        public bool IsText { get { return Data.Type == "Text" || Data.Type == "Note" || Data.Type == "File"; } }
         public int LCID { get { return Data.LCID; } }
         /// <summary>For a calculated column: the column it shows (its display source), if any.</summary>
         public string DisplayNameSrcField { get { return Data.SourceField ?? string.Empty; } }
@@ -67,7 +67,8 @@ namespace O365Comm.Columns
             BaseColumn column;
             switch (data.Type)
             {
-                case "Text": column = new SingleText(); break;
+                case "Text":
+                case "File": column = new SingleText(); break;
                 case "Note": column = new MultipleText(); break;
                 case "Choice":
                 case "MultiChoice": column = new Choice(); break;

@@ -102,6 +102,8 @@ namespace O365Comm.Connectors
                 {
                     if (!((Site)ContainingList.Container).IsAuthorized)
                         throw new REST.SPException("401 Unauthorized: sign in first.", 401);
+                    if (SiteStore.ReadSite(ContainingList.Site.Uri)?.RefuseWrites == true)
+                        throw new REST.SPException("403 Forbidden: no permission to change items of " + ContainingList.DisplayName + ".", 403);
                     var text = values.ToDictionary(v => v.Key.Name, v => ToSPValue(v.Value));
                     var stored = new Item(ContainingList, ContainingList.StoreItem(itemId, text));
                     if (itemId != null)

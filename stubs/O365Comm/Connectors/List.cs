@@ -150,8 +150,19 @@ namespace O365Comm.Connectors
             });
         }
 
-        /// <summary>The list's items (folders hold theirs as sub-items) that the request's query lets through.</summary>
-        public Task<List<Item>> ReadItemsAsync(CancellationToken cancellationToken, RequestParams requestParams)
+        /// <summary>
+        /// The list's items (folders hold theirs as sub-items) that the request's query lets through. A read that
+        /// fails (the list or the view is gone, the query is bad) throws its SPException, which the caller reports.
+        /// </summary>
+        public async Task<List<Item>> ReadItemsAsync(CancellationToken cancellationToken, RequestParams requestParams)
+        {
+            List<Item> items = await readItemsAsync(cancellationToken, requestParams);
+            if (items == null)
+                throw LastException;
+            return items;
+        }
+
+        private Task<List<Item>> readItemsAsync(CancellationToken cancellationToken, RequestParams requestParams)
         {
             return run(cancellationToken, "Reading items", data =>
             {
@@ -162,7 +173,7 @@ namespace O365Comm.Connectors
                 Query query = requestParams?.Query;
                 var all = data.Items.Where(values => query == null || query.Matches(this, values)).ToList();
                 return itemsIn(all, data, null);
-            }, new List<Item>());
+            }, null);
         }
 
         public Task<Item> ReadItemAsync(CancellationToken cancellationToken, string itemId)
@@ -221,10 +232,19 @@ namespace O365Comm.Connectors
             Done(ex);
         }
 
+        // A read of items brings the schema and views along when they are not read yet or marked dirty.
         private void ensureSchema(ListData data)
         {
-            if (_schema == null)
+            if (_schema == null || IsSchemaDirty)
+            {
                 _schema = data.Columns.ToDictionary(c => c.Name, BaseColumn.Create, StringComparer.Ordinal);
+                IsSchemaDirty = false;
+            }
+            if (IsViewsDirty)
+            {
+                _views = data.Views.Select(v => new View(this, v)).ToList();
+                IsViewsDirty = false;
+            }
         }
 
         // Items directly in the folder (null: the list's root), each folder with its own items below it.

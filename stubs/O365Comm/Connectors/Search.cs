@@ -84,6 +84,8 @@ namespace O365Comm.Connectors
                 Done(new REST.SPException("401 Unauthorized: sign in to " + Uri.AbsoluteUri + " first.", 401));
                 return false;
             }
+            // The Completed event comes back on the caller's synchronization context (its UI thread), if it has one.
+            System.Threading.SynchronizationContext caller = System.Threading.SynchronizationContext.Current;
             Task.Run(() =>
             {
                 Report("Searching " + Uri.AbsoluteUri);
@@ -98,7 +100,10 @@ namespace O365Comm.Connectors
                 {
                     Done(ex);
                 }
-                completed();
+                if (caller != null)
+                    caller.Post(_ => completed(), null);
+                else
+                    completed();
             });
             return true;
         }

@@ -42,15 +42,21 @@ namespace O365Comm.Connectors
         public List<List> Lists { get; private set; } = new List<List>();
         public List<Site> SubSites { get; private set; } = new List<Site>();
 
-        /// <summary>Signs in: true when the site exists and lets the user in (the stand-in asks nothing).</summary>
-        public Task<bool> TestConnectionAsync(CancellationToken cancellationToken, IWin32Window parentWindow)
+        /// <summary>
+        /// Signs in: true when the site exists and lets the user in (the stand-in asks nothing). A site that is not
+        /// there or refuses the user throws its SPException, which the caller reports.
+        /// </summary>
+        public async Task<bool> TestConnectionAsync(CancellationToken cancellationToken, IWin32Window parentWindow)
         {
-            return run(cancellationToken, "Testing connection", site =>
+            bool connected = await run(cancellationToken, "Testing connection", site =>
             {
                 if (site.Refuse)
                     throw new REST.SPException("401 Unauthorized: access to " + Uri.AbsoluteUri + " is denied.", 401);
                 REST.AuthorizationsManager.SetAuthorization(Uri);
             });
+            if (!connected && LastException != null)
+                throw LastException;
+            return connected;
         }
 
         public Task<bool> GetInformationAsync(CancellationToken cancellationToken)

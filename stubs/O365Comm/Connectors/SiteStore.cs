@@ -23,6 +23,8 @@ namespace O365Comm.Connectors
         public string Description { get; set; }
         /// <summary>True: the site refuses every sign-in (401).</summary>
         public bool Refuse { get; set; }
+        /// <summary>True: the user may read the site but not write to it (item writes and creates get 403).</summary>
+        public bool RefuseWrites { get; set; }
         public List<MemberData> Members { get; set; } = new List<MemberData>();
         public List<MemberData> Groups { get; set; } = new List<MemberData>();
     }
@@ -54,7 +56,8 @@ namespace O365Comm.Connectors
 
     internal class ViewData
     {
-        public string Id { get; set; } = Guid.NewGuid().ToString("B");
+        /// <summary>A view written without an id gets one from its list and title (ListData.Complete).</summary>
+        public string Id { get; set; }
         public string Title { get; set; }
         public bool Default { get; set; }
         public List<string> Fields { get; set; } = new List<string>();
@@ -62,7 +65,8 @@ namespace O365Comm.Connectors
 
     internal class ListData
     {
-        public string Id { get; set; } = Guid.NewGuid().ToString("B");
+        /// <summary>A list written without an id gets one from its title (Complete).</summary>
+        public string Id { get; set; }
         public string Title { get; set; }
         public string Type { get; set; } = "Generic";
         public bool Hidden { get; set; }
@@ -70,6 +74,21 @@ namespace O365Comm.Connectors
         public List<ViewData> Views { get; set; } = new List<ViewData>();
         public List<Dictionary<string, string>> Items { get; set; } = new List<Dictionary<string, string>>();
         public int NextId { get; set; } = 1;
+
+        /// <summary>Gives a list and views written without ids lasting ones (the same on every read).</summary>
+        internal ListData Complete()
+        {
+            Id = Id ?? StableId(Title);
+            foreach (ViewData view in Views)
+                view.Id = view.Id ?? StableId(Id + "/" + view.Title);
+            return this;
+        }
+
+        private static string StableId(string name)
+        {
+            using (var md5 = System.Security.Cryptography.MD5.Create())
+                return new Guid(md5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(name ?? string.Empty))).ToString("D");
+        }
     }
 
     /// <summary>Reads and writes a site's folder. All file access goes through one lock.</summary>
@@ -133,7 +152,7 @@ namespace O365Comm.Connectors
         {
             lock (Sync)
             {
-                return File.Exists(file) ? JsonConvert.DeserializeObject<ListData>(File.ReadAllText(file)) : null;
+                return File.Exists(file) ? JsonConvert.DeserializeObject<ListData>(File.ReadAllText(file)).Complete() : null;
             }
         }
 

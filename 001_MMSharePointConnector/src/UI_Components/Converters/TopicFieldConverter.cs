@@ -22,16 +22,16 @@ namespace MMSharePointConnector.UI_Components.Converters
                 { TopicField.Tag, Properties.Resources.TopicFieldTag },
                 { TopicField.Icon, Properties.Resources.TopicFieldIcon },
                 { TopicField.Hyperlink, Properties.Resources.TopicFieldHyperlink },
-                { TopicField.PortablePropertyText, Properties.Resources.TopicFieldPropertyText },
-                { TopicField.PortablePropertyMultiLine, Properties.Resources.TopicFieldPropertyMultilineText },
-                { TopicField.PortablePropertyDate, Properties.Resources.TopicFieldPropertyDate },
-                { TopicField.PortablePropertyDateTime , Properties.Resources.TopicFieldPropertyDateTime },
-                { TopicField.PortablePropertyNumber, Properties.Resources.TopicFieldPropertyNumber },
-                { TopicField.PortablePropertyInteger, Properties.Resources.TopicFieldPropertyInteger },
-                { TopicField.PortablePropertyPercentage, Properties.Resources.TopicFieldPropertyPercentage },
-                { TopicField.PortablePropertyCurrency, Properties.Resources.TopicFieldPropertyCurrency },
-                { TopicField.PortablePropertyList, Properties.Resources.TopicFieldPropertyList },
-                { TopicField.PortablePropertyYesNo, Properties.Resources.TopicFieldPropertyBoolean },
+                { TopicField.PropertyText, Properties.Resources.TopicFieldPropertyText },
+                { TopicField.PropertyMultilineText, Properties.Resources.TopicFieldPropertyMultilineText },
+                { TopicField.PropertyDate, Properties.Resources.TopicFieldPropertyDate },
+                { TopicField.PropertyDateTime , Properties.Resources.TopicFieldPropertyDateTime },
+                { TopicField.PropertyNumber, Properties.Resources.TopicFieldPropertyNumber },
+                { TopicField.PropertyInteger, Properties.Resources.TopicFieldPropertyInteger },
+                { TopicField.PropertyPercentage, Properties.Resources.TopicFieldPropertyPercentage },
+                { TopicField.PropertyCurrency, Properties.Resources.TopicFieldPropertyCurrency },
+                { TopicField.PropertyList, Properties.Resources.TopicFieldPropertyList },
+                { TopicField.PropertyBoolean, Properties.Resources.TopicFieldPropertyBoolean },
                 { TopicField.Priority, Properties.Resources.TopicFieldPriority },
                 { TopicField.Progress, Properties.Resources.TopicFieldProgress },
                 { TopicField.StartDate, Properties.Resources.TopicFieldStartDate },
@@ -66,7 +66,7 @@ namespace MMSharePointConnector.UI_Components.Converters
 
             return index >= 0
                 ? TopicFieldNames.ElementAt(index).Key
-                : TopicField.PortablePropertyText;
+                : TopicField.PropertyText;
         }
 
         public override object ProvideValue(IServiceProvider serviceProvider)

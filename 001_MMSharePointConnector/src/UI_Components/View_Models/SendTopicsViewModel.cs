@@ -1331,7 +1331,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
                     }
 
                     // Reset MindManager field to semantically correct default based on SharePoint field type
-                    TopicField resetMapping = TopicField.TextProperty2; // Fallback
+                    TopicField resetMapping = TopicField.PropertyText; // Fallback
                     if (spList?.Schema != null && spList.Schema.TryGetValue(fieldMapping.SharePointFieldInternalName, out var spField))
                     {
                         // Get semantically correct mapping based on actual field type
