@@ -67,43 +67,19 @@ namespace DraraVan.WSSLists
 
     public delegate void GetListCollectionCompletedEventHandler(object sender, GetListCollectionCompletedEventArgs e);
 
-    public partial class GetListCollectionCompletedEventArgs : AsyncCompletedEventArgs
+    public partial class GetListCollectionCompletedEventArgs : XmlNodeCompletedEventArgs
     {
-        private object[] results;
-
-        internal GetListCollectionCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(exception, cancelled, userState)
+        internal GetListCollectionCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(results, exception, cancelled, userState)
         {
-            this.results = results;
-        }
-
-        public XmlNode Result
-        {
-            get
-            {
-                this.RaiseExceptionIfNecessary();
-                return ((XmlNode)(this.results[0]));
-            }
         }
     }
 
     public delegate void GetListCompletedEventHandler(object sender, GetListCompletedEventArgs e);
 
-    public partial class GetListCompletedEventArgs : AsyncCompletedEventArgs
+    public partial class GetListCompletedEventArgs : XmlNodeCompletedEventArgs
     {
-        private object[] results;
-
-        internal GetListCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(exception, cancelled, userState)
+        internal GetListCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(results, exception, cancelled, userState)
         {
-            this.results = results;
-        }
-
-        public XmlNode Result
-        {
-            get
-            {
-                this.RaiseExceptionIfNecessary();
-                return ((XmlNode)(this.results[0]));
-            }
         }
     }
 }

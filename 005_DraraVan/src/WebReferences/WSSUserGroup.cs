@@ -117,85 +117,37 @@ namespace DraraVan.WSSUserGroup
 
     public delegate void GetUserLoginFromEmailCompletedEventHandler(object sender, GetUserLoginFromEmailCompletedEventArgs e);
 
-    public partial class GetUserLoginFromEmailCompletedEventArgs : AsyncCompletedEventArgs
+    public partial class GetUserLoginFromEmailCompletedEventArgs : XmlNodeCompletedEventArgs
     {
-        private object[] results;
-
-        internal GetUserLoginFromEmailCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(exception, cancelled, userState)
+        internal GetUserLoginFromEmailCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(results, exception, cancelled, userState)
         {
-            this.results = results;
-        }
-
-        public XmlNode Result
-        {
-            get
-            {
-                this.RaiseExceptionIfNecessary();
-                return ((XmlNode)(this.results[0]));
-            }
         }
     }
 
     public delegate void GetAllUserCollectionFromWebCompletedEventHandler(object sender, GetAllUserCollectionFromWebCompletedEventArgs e);
 
-    public partial class GetAllUserCollectionFromWebCompletedEventArgs : AsyncCompletedEventArgs
+    public partial class GetAllUserCollectionFromWebCompletedEventArgs : XmlNodeCompletedEventArgs
     {
-        private object[] results;
-
-        internal GetAllUserCollectionFromWebCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(exception, cancelled, userState)
+        internal GetAllUserCollectionFromWebCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(results, exception, cancelled, userState)
         {
-            this.results = results;
-        }
-
-        public XmlNode Result
-        {
-            get
-            {
-                this.RaiseExceptionIfNecessary();
-                return ((XmlNode)(this.results[0]));
-            }
         }
     }
 
     public delegate void GetUserCollectionFromSiteCompletedEventHandler(object sender, GetUserCollectionFromSiteCompletedEventArgs e);
 
-    public partial class GetUserCollectionFromSiteCompletedEventArgs : AsyncCompletedEventArgs
+    public partial class GetUserCollectionFromSiteCompletedEventArgs : XmlNodeCompletedEventArgs
     {
-        private object[] results;
-
-        internal GetUserCollectionFromSiteCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(exception, cancelled, userState)
+        internal GetUserCollectionFromSiteCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(results, exception, cancelled, userState)
         {
-            this.results = results;
-        }
-
-        public XmlNode Result
-        {
-            get
-            {
-                this.RaiseExceptionIfNecessary();
-                return ((XmlNode)(this.results[0]));
-            }
         }
     }
 
     public delegate void GetGroupCollectionFromWebCompletedEventHandler(object sender, GetGroupCollectionFromWebCompletedEventArgs e);
 
-    public partial class GetGroupCollectionFromWebCompletedEventArgs : AsyncCompletedEventArgs
+    public partial class GetGroupCollectionFromWebCompletedEventArgs : XmlNodeCompletedEventArgs
     {
-        private object[] results;
-
-        internal GetGroupCollectionFromWebCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(exception, cancelled, userState)
+        internal GetGroupCollectionFromWebCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(results, exception, cancelled, userState)
         {
-            this.results = results;
-        }
-
-        public XmlNode Result
-        {
-            get
-            {
-                this.RaiseExceptionIfNecessary();
-                return ((XmlNode)(this.results[0]));
-            }
         }
     }
 }

@@ -67,43 +67,19 @@ namespace DraraVan.WSSWebs
 
     public delegate void GetWebCompletedEventHandler(object sender, GetWebCompletedEventArgs e);
 
-    public partial class GetWebCompletedEventArgs : AsyncCompletedEventArgs
+    public partial class GetWebCompletedEventArgs : XmlNodeCompletedEventArgs
     {
-        private object[] results;
-
-        internal GetWebCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(exception, cancelled, userState)
+        internal GetWebCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(results, exception, cancelled, userState)
         {
-            this.results = results;
-        }
-
-        public XmlNode Result
-        {
-            get
-            {
-                this.RaiseExceptionIfNecessary();
-                return ((XmlNode)(this.results[0]));
-            }
         }
     }
 
     public delegate void GetWebCollectionCompletedEventHandler(object sender, GetWebCollectionCompletedEventArgs e);
 
-    public partial class GetWebCollectionCompletedEventArgs : AsyncCompletedEventArgs
+    public partial class GetWebCollectionCompletedEventArgs : XmlNodeCompletedEventArgs
     {
-        private object[] results;
-
-        internal GetWebCollectionCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(exception, cancelled, userState)
+        internal GetWebCollectionCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState) : base(results, exception, cancelled, userState)
         {
-            this.results = results;
-        }
-
-        public XmlNode Result
-        {
-            get
-            {
-                this.RaiseExceptionIfNecessary();
-                return ((XmlNode)(this.results[0]));
-            }
         }
     }
 }
