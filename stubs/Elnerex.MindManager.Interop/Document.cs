@@ -31,7 +31,7 @@ namespace Elnerex.MindManager.Interop
     {
         internal readonly List<Topic> FloatingTopicList = new List<Topic>();
         internal readonly List<Relationship> RelationshipList = new List<Relationship>();
-        internal readonly Dictionary<string, CustomAttributes> AttributeStore = new Dictionary<string, CustomAttributes>();
+        internal readonly AttributeStore AttributeStore = new AttributeStore();
         internal readonly List<Transaction> TransactionLog = new List<Transaction>();
         private bool _closed;
 
@@ -81,21 +81,11 @@ namespace Elnerex.MindManager.Interop
         {
             get
             {
-                CustomAttributes attributes;
-                if (!AttributeStore.TryGetValue(attributesNamespace, out attributes))
-                {
-                    attributes = new CustomAttributes();
-                    AttributeStore[attributesNamespace] = attributes;
-                }
-                return attributes;
+                return AttributeStore.Get(attributesNamespace);
             }
         }
 
-        public bool HasAttributesNamespace(string attributesNamespace)
-        {
-            CustomAttributes attributes;
-            return AttributeStore.TryGetValue(attributesNamespace, out attributes) && attributes.Count > 0;
-        }
+        public bool HasAttributesNamespace(string attributesNamespace) { return AttributeStore.Has(attributesNamespace); }
 
         public bool IsEditableFor(MmContributorPermissions permissions) { return IsEditable; }
 

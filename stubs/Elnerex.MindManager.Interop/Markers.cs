@@ -63,7 +63,7 @@ namespace Elnerex.MindManager.Interop
     public class MapMarkerGroup : IMapMarkerGroup
     {
         internal readonly List<MapMarker> Items = new List<MapMarker>();
-        internal readonly Dictionary<string, CustomAttributes> AttributeStore = new Dictionary<string, CustomAttributes>();
+        internal readonly AttributeStore AttributeStore = new AttributeStore();
 
         internal MapMarkerGroup(MmMapMarkerGroupType type, string name)
         {
@@ -99,16 +99,7 @@ namespace Elnerex.MindManager.Interop
 
         public bool ContainsAttributesNamespace(string attributesNamespace) { return AttributeStore.ContainsKey(attributesNamespace); }
 
-        public CustomAttributes GetAttributes(string attributesNamespace)
-        {
-            CustomAttributes attributes;
-            if (!AttributeStore.TryGetValue(attributesNamespace, out attributes))
-            {
-                attributes = new CustomAttributes();
-                AttributeStore[attributesNamespace] = attributes;
-            }
-            return attributes;
-        }
+        public CustomAttributes GetAttributes(string attributesNamespace) { return AttributeStore.Get(attributesNamespace); }
 
         public IEnumerator GetEnumerator() { return Items.ToList().GetEnumerator(); }
     }

@@ -85,7 +85,7 @@ namespace Elnerex.MindManager.Interop
     {
         internal readonly List<Topic> SubTopicList = new List<Topic>();
         internal readonly List<Topic> CalloutList = new List<Topic>();
-        internal readonly Dictionary<string, CustomAttributes> AttributeStore = new Dictionary<string, CustomAttributes>();
+        internal readonly AttributeStore AttributeStore = new AttributeStore();
         internal readonly List<string> ControlStripTypes = new List<string>();
         internal string ImagePath;
         private Notes _notes;
@@ -163,21 +163,11 @@ namespace Elnerex.MindManager.Interop
         {
             get
             {
-                CustomAttributes attributes;
-                if (!AttributeStore.TryGetValue(attributesNamespace, out attributes))
-                {
-                    attributes = new CustomAttributes();
-                    AttributeStore[attributesNamespace] = attributes;
-                }
-                return attributes;
+                return AttributeStore.Get(attributesNamespace);
             }
         }
 
-        public bool HasAttributesNamespace(string attributesNamespace)
-        {
-            CustomAttributes attributes;
-            return AttributeStore.TryGetValue(attributesNamespace, out attributes) && attributes.Count > 0;
-        }
+        public bool HasAttributesNamespace(string attributesNamespace) { return AttributeStore.Has(attributesNamespace); }
 
         public string Xml { get { return MapXml.TopicXml(this); } }
 
@@ -443,6 +433,27 @@ namespace Elnerex.MindManager.Interop
         }
 
         public IEnumerator GetEnumerator() { return Items.ToList().GetEnumerator(); }
+    }
+
+    /// <summary>The attribute namespaces of a topic, a document or a marker group; a namespace is made on first use.</summary>
+    internal class AttributeStore : Dictionary<string, CustomAttributes>
+    {
+        internal CustomAttributes Get(string attributesNamespace)
+        {
+            CustomAttributes attributes;
+            if (!TryGetValue(attributesNamespace, out attributes))
+            {
+                attributes = new CustomAttributes();
+                this[attributesNamespace] = attributes;
+            }
+            return attributes;
+        }
+
+        internal bool Has(string attributesNamespace)
+        {
+            CustomAttributes attributes;
+            return TryGetValue(attributesNamespace, out attributes) && attributes.Count > 0;
+        }
     }
 
     /// <summary>Name/value attributes of one namespace on a topic, a document or a marker group.</summary>
