@@ -90,22 +90,19 @@ public class SiteTests : IDisposable
         int completions = 0;
         site.TestConnectionCompleted += s => completions++;
         var dialogs = new HashSet<Form>();
-        // answers each credentials dialog the login shows (again, until it is gone)
+        // answers each credentials dialog the login shows
         using (new System.Threading.Timer(_ =>
         {
             foreach (Form f in Application.OpenForms.Cast<Form>().ToArray())
-                if (f.Controls["password"] != null)
-                    try
-                    {
-                        f.BeginInvoke((Action)(() =>
-                        {
-                            f.Controls["user"].Text = @"CONTOSO\ann";
-                            f.Controls["password"].Text = "wrong";
-                            ((Button)f.Controls["ok"]).PerformClick();
-                        }));
-                        lock (dialogs) dialogs.Add(f);
-                    }
-                    catch (Exception) { } // closed meanwhile
+                if (f.Controls["password"] != null && f.IsHandleCreated)
+                    lock (dialogs)
+                        if (dialogs.Add(f)) // once a dialog: a second click could reach it after it has closed
+                            f.BeginInvoke((Action)(() =>
+                            {
+                                f.Controls["user"].Text = @"CONTOSO\ann";
+                                f.Controls["password"].Text = "wrong";
+                                ((Button)f.Controls["ok"]).PerformClick();
+                            }));
         }, null, 300, 300))
         {
             Run(h => site.TestConnectionCompleted += h, () => site.TestConnection());
