@@ -922,6 +922,12 @@ namespace MMSharePointConnector.Properties {
             }
         }
         
+        public static string ErrMsg_UnableToLoadFilter {
+            get {
+                return ResourceManager.GetString("ErrMsg_UnableToLoadFilter", resourceCulture);
+            }
+        }
+        
         public static string ErrMsg_UnableToLoadSitesErrorFormat {
             get {
                 return ResourceManager.GetString("ErrMsg_UnableToLoadSitesErrorFormat", resourceCulture);
@@ -1006,6 +1012,18 @@ namespace MMSharePointConnector.Properties {
             }
         }
         
+        public static string Filter_Keyword_Add {
+            get {
+                return ResourceManager.GetString("Filter_Keyword_Add", resourceCulture);
+            }
+        }
+        
+        public static string Filter_Priority_Any {
+            get {
+                return ResourceManager.GetString("Filter_Priority_Any", resourceCulture);
+            }
+        }
+        
         public static string Filter_YesNo_No {
             get {
                 return ResourceManager.GetString("Filter_YesNo_No", resourceCulture);
@@ -1021,6 +1039,18 @@ namespace MMSharePointConnector.Properties {
         public static string FilterColumnPlaceholder {
             get {
                 return ResourceManager.GetString("FilterColumnPlaceholder", resourceCulture);
+            }
+        }
+        
+        public static string FilterPriority_Title {
+            get {
+                return ResourceManager.GetString("FilterPriority_Title", resourceCulture);
+            }
+        }
+        
+        public static string FilterValue_Anyone {
+            get {
+                return ResourceManager.GetString("FilterValue_Anyone", resourceCulture);
             }
         }
         
@@ -1294,6 +1324,12 @@ namespace MMSharePointConnector.Properties {
             }
         }
         
+        public static string Operation_ConvertDescrToRTF {
+            get {
+                return ResourceManager.GetString("Operation_ConvertDescrToRTF", resourceCulture);
+            }
+        }
+        
         public static string Operation_GetSiteLists {
             get {
                 return ResourceManager.GetString("Operation_GetSiteLists", resourceCulture);
@@ -1321,6 +1357,18 @@ namespace MMSharePointConnector.Properties {
         public static string Operation_RefreshMapPart {
             get {
                 return ResourceManager.GetString("Operation_RefreshMapPart", resourceCulture);
+            }
+        }
+        
+        public static string Operation_RetrieveMembers {
+            get {
+                return ResourceManager.GetString("Operation_RetrieveMembers", resourceCulture);
+            }
+        }
+        
+        public static string Operation_RetrievingSPViews {
+            get {
+                return ResourceManager.GetString("Operation_RetrievingSPViews", resourceCulture);
             }
         }
         
