@@ -1551,6 +1551,8 @@ namespace MMSharePointConnector
                 {
                     var listItemType = importWindow.ViewModel.CurrentList.CurrentList;
                     bool includeSubTopics = importWindow.ViewModel.IncludeSubTopics;
+                    var fieldMappings = importWindow.ViewModel.SelectedFieldMappings.Select(fm => new SPFieldMapping
+                        { InternalName = fm.SharePointFieldInternalName, DisplayName = fm.SharePointFieldName, TopicField = fm.MindManagerField }).ToList();
                     var errors = new CommandErrors();
 
 
@@ -1564,7 +1566,7 @@ namespace MMSharePointConnector
                         foreach (var selectedTopic in selectedTopics)
                         {
                             Utils.DebugWriteLine("SEND " + MMHelpers.MMTopic.GetTopicTitle(selectedTopic));
-                            commandQueue.AddToSendQueue(selectedTopic, includeSubTopics, listItemType);
+                            commandQueue.AddToSendQueue(selectedTopic, includeSubTopics, listItemType, fieldMappings);
                         }
 
                         Commands.ExecutionFinishedEventHandler sendFinishedHandler = null;

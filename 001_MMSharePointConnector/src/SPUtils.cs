@@ -292,6 +292,90 @@ namespace MMSharePointConnector
 			}
 		}
 
+		/// <summary>
+		/// The keywords of a query that a filter shows: with exclude, those with a leading minus
+		/// sign (the sign dropped), else the others; each in double quotes, e.g. "a" "b c".
+		/// </summary>
+		public static string GetKeywordSet(string keywords, bool exclude)
+		{
+			StringBuilder keywordSet = new StringBuilder();
+			// A keyword is a word or a quoted phrase, each with or without a leading minus sign.
+			foreach (Match keyword in Regex.Matches(keywords ?? string.Empty, "(-?)(?:\"([^\"]*)\"|([^\\s\"]+))"))
+			{
+				bool excluded = keyword.Groups[1].Length > 0;
+				string value = keyword.Groups[2].Success ? keyword.Groups[2].Value.Trim() : keyword.Groups[3].Value;
+				if (excluded == exclude && !Utils.IsBlank(value))
+				{
+					keywordSet.Append(" \"").Append(value).Append('"');
+				}
+			}
+			return keywordSet.ToString().Trim();
+		}
+
+		/// <summary>
+		/// A keyword must hold more than blanks and be no longer than a filter keyword field; unless
+		/// silent, the user is told why one is refused.
+		/// </summary>
+		public static bool IsValidKeyword(string keyword, bool silent)
+		{
+			bool valid = !string.IsNullOrWhiteSpace(keyword) && keyword.Length <= Utils.MaxFilterKeywordFieldLength;
+			if (!valid && !silent)
+			{
+				UIMessaging.ShowErrorMsg(Utils.StringFormat(Resources.ErrMsg_InvalidKeyword, Utils.MaxFilterKeywordFieldLength.ToString()));
+			}
+			return valid;
+		}
+
+		/// <summary>
+		/// The entry a person filter shows for the current user.
+		/// </summary>
+		public static string GetMeDisplay(SPColumnName columnName)
+		{
+			return MeFilterKeyword;
+		}
+
+		/// <summary>
+		/// The entry a person filter shows for no restriction.
+		/// </summary>
+		public static string GetAnyoneDisplay(SPColumnName columnName)
+		{
+			return Resources.FilterValue_Anyone;
+		}
+
+		/// <summary>
+		/// The column a filter on a field stands for, with the SharePoint type of that field.
+		/// </summary>
+		public static BaseColumn GetBaseColumn(SPColumnName columnName)
+		{
+			string columnType = "Text";
+			switch (columnName)
+			{
+				case SPColumnName.Author:
+				case SPColumnName.AssignedTo:
+				case SPColumnName.Editor:
+				case SPColumnName.CheckoutUser:
+					columnType = "User";
+					break;
+				case SPColumnName.Category:
+				case SPColumnName.Status:
+				case SPColumnName.Priority:
+					columnType = "Choice";
+					break;
+				case SPColumnName.StartDate:
+				case SPColumnName.EndDate:
+				case SPColumnName.EventDate:
+				case SPColumnName.DueDate:
+				case SPColumnName.Modified:
+				case SPColumnName.Created:
+					columnType = "DateTime";
+					break;
+				case SPColumnName.PercentComplete:
+					columnType = "Number";
+					break;
+			}
+			return new BaseColumn(columnName.ToString(), columnType);
+		}
+
 		#region Misc utilities 
 
 		public static string CreateQualifiedServerID( string listID, Item spItem)
@@ -608,6 +692,33 @@ namespace MMSharePointConnector
 			// Default to contains, use equals, or just take the first.
 			return availableComparisons.Contains( Predicate.Comparisons.Contains ) ? Predicate.Comparisons.Contains :
 				availableComparisons.Contains( Predicate.Comparisons.Eq ) ? Predicate.Comparisons.Eq : availableComparisons.FirstOrDefault();
+		}
+
+		/// <summary>
+		/// The display text of a comparison for a data type (the labels of ComparisonsConverter);
+		/// a comparison the type does not offer gives an empty string.
+		/// </summary>
+		public static string ComparisonToText( GeneralDataType dataType, Predicate.Comparisons comparison )
+		{
+			return new UI_Components.Converters.ComparisonsConverter().Convert( comparison, dataType );
+		}
+
+		/// <summary>
+		/// The comparison whose display text this is, whatever its data type (the labels differ
+		/// between types); other text gives Unspecified.
+		/// </summary>
+		public static Predicate.Comparisons TextToComparison( string text )
+		{
+			UI_Components.Converters.ComparisonsConverter converter = new UI_Components.Converters.ComparisonsConverter();
+			foreach( GeneralDataType dataType in Enum.GetValues( typeof( GeneralDataType ) ) )
+			{
+				Predicate.Comparisons comparison = (Predicate.Comparisons)converter.ConvertBack( text, typeof( Predicate.Comparisons ), dataType, null );
+				if( comparison != Predicate.Comparisons.Unspecified )
+				{
+					return comparison;
+				}
+			}
+			return Predicate.Comparisons.Unspecified;
 		}
 
 		#endregion

@@ -1,9 +1,9 @@
 // Stand-in for a SharePoint server's SOAP web services that 005 DraraVan calls: Lists.asmx (GetListCollection,
-// GetList), Webs.asmx (GetWeb, GetWebCollection) and UserGroup.asmx (GetUserLoginFromEmail,
-// GetAllUserCollectionFromWeb, GetUserCollectionFromSite, GetGroupCollectionFromWeb), plus a plain GET of a
-// site's page. It listens on 127.0.0.1 at the given port and answers from a site store filled through its
-// methods (webs, lists with fields, users, groups). Every request needs the credentials (HTTP Basic, user as
-// "DOMAIN\name") of a store user that has a password; others get 401.
+// GetList), Views.asmx (GetViewCollection), Webs.asmx (GetWeb, GetWebCollection) and UserGroup.asmx
+// (GetUserLoginFromEmail, GetAllUserCollectionFromWeb, GetUserCollectionFromSite, GetGroupCollectionFromWeb), plus a
+// plain GET of a site's page. It listens on 127.0.0.1 at the given port and answers from a site store filled through
+// its methods (webs, lists with fields and views, users, groups). Every request needs the credentials (HTTP Basic,
+// user as "DOMAIN\name") of a store user that has a password; others get 401.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -19,7 +19,12 @@ namespace SharePointSoapServer
     {
         public class User { public int ID; public string LoginName, Name, Email, Password; public bool IsSiteAdmin; }
         public class Field { public string Name, DisplayName, Type; }
-        public class SiteList { public string ID, Title, Description; public int ServerTemplate; public List<Field> Fields = new List<Field>(); }
+        public class SiteList
+        {
+            public string ID, Title, Description; public int ServerTemplate; public List<Field> Fields = new List<Field>();
+            /// <summary>The views' display names, the default view first; a new list has SharePoint's "All Items".</summary>
+            public List<string> Views = new List<string> { "All Items" };
+        }
         public class SiteGroup { public int ID; public string Name, Description; public List<User> Members = new List<User>(); }
         public class Web
         {
@@ -220,15 +225,14 @@ namespace SharePointSoapServer
                     result = new XElement(ns + "Lists", web.Lists.Select(l => ListElement(web, l)));
                     break;
                 case "lists.asmx GetList":
-                    string listName = (string)call.Element(ns + "listName");
-                    SiteList list = web.Lists.FirstOrDefault(l => string.Equals(l.ID, listName, StringComparison.OrdinalIgnoreCase) || string.Equals(l.Title, listName, StringComparison.OrdinalIgnoreCase));
-                    if (list == null)
-                    {
-                        throw new InvalidOperationException("List does not exist: " + listName);
-                    }
+                    SiteList list = FindList(web, (string)call.Element(ns + "listName"));
                     result = ListElement(web, list);
                     result.Add(new XElement(ns + "Fields", list.Fields.Select(f => new XElement(ns + "Field",
                         new XAttribute("Name", f.Name), new XAttribute("DisplayName", f.DisplayName ?? f.Name), new XAttribute("Type", f.Type)))));
+                    break;
+                case "views.asmx GetViewCollection":
+                    result = new XElement(ns + "Views", FindList(web, (string)call.Element(ns + "listName")).Views.Select((v, i) =>
+                        new XElement(ns + "View", new XAttribute("DisplayName", v), new XAttribute("DefaultView", i == 0 ? "TRUE" : "FALSE"))));
                     break;
                 case "webs.asmx GetWeb":
                     Web asked = FindWeb(new Uri((string)call.Element(ns + "webUrl")).AbsolutePath);
@@ -271,6 +275,16 @@ namespace SharePointSoapServer
                     throw new InvalidOperationException("Unknown operation " + operation + " of " + service);
             }
             return Envelope(new XElement(ns + operation + "Response", new XElement(ns + operation + "Result", result)));
+        }
+
+        static SiteList FindList(Web web, string listName)
+        {
+            SiteList list = web.Lists.FirstOrDefault(l => string.Equals(l.ID, listName, StringComparison.OrdinalIgnoreCase) || string.Equals(l.Title, listName, StringComparison.OrdinalIgnoreCase));
+            if (list == null)
+            {
+                throw new InvalidOperationException("List does not exist: " + listName);
+            }
+            return list;
         }
 
         XElement ListElement(Web web, SiteList l)

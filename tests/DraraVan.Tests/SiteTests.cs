@@ -36,7 +36,7 @@ public class SiteTests : IDisposable
         team.Users.Add(ann);
         m_server.AddGroup(team, "Team Members", "Those who work here", bob);
         m_server.AddList(team, "Documents", 101, new Field { Name = "FileLeafRef", Type = "File" });
-        m_server.AddList(team, "Tasks", 107, new Field { Name = "Title", Type = "Text" }, new Field { Name = "DueDate", Type = "DateTime" });
+        m_server.AddList(team, "Tasks", 107, new Field { Name = "Title", Type = "Text" }, new Field { Name = "DueDate", Type = "DateTime" }).Views.Add("Late");
         foreach (string web in new[] { "projects/", "projects/alpha/", "projects/alpha/beta/", "wiki/" })
         {
             m_server.AddWeb("/sites/team/" + web, web.TrimEnd('/').Split('/').Last().ToUpperInvariant(), "");
@@ -146,6 +146,33 @@ public class SiteTests : IDisposable
         Assert.Equal(new[] { "Tasks" }, read);
         Assert.Equal(new[] { "Title:Text", "DueDate:DateTime" }, site.Lists[1].Columns.Select(c => c.Name + ":" + c.Type));
         Assert.Empty(site.Lists[0].Columns);
+    }
+
+    [Fact]
+    public void ReadViews_OfAList()
+    {
+        Site site = Connect();
+        Run(h => site.GetListsCompleted += h, site.GetLists);
+        List tasks = site.Lists[1];
+        Run(h => tasks.ReadViewsCompleted += h, tasks.ReadViews);
+        Assert.True(tasks.Success, tasks.Message);
+        Assert.Equal(new[] { "All Items", "Late" }, tasks.Views);
+    }
+
+    [Fact]
+    public void ConvertDescriptionToDescriptionRtf_ReportsTheRichText()
+    {
+        Site site = Connect();
+        Run(h => site.GetListsCompleted += h, site.GetLists);
+        var row = new System.Xml.XmlDocument();
+        row.LoadXml("<row ows_ID='4' ows_Title='Plan' ows_Body='&lt;p&gt;Do &lt;b&gt;{it}&lt;/b&gt; &amp;amp; café&lt;/p&gt;Then' />");
+        var item = new Item(null, site.Lists[1], row.DocumentElement);
+        object updated = null;
+        item.DescriptionRtfUpdated += s => updated = s;
+        Assert.True(item.ConvertDescriptionToDescriptionRtf() && item.Success);
+        Assert.Same(item, updated);
+        Assert.StartsWith(@"{\rtf1", item.DescriptionRtf);
+        Assert.Contains(@"\b \{it\}", item.DescriptionRtf);
     }
 
     [Fact]

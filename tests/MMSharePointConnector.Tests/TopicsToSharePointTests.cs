@@ -95,7 +95,10 @@ namespace MMSharePointConnector.Tests
         /// the site and reads its lists through SiteConnectionViewModel, the list picked goes to the send queue, and the
         /// progress window runs the queue through its view model. Answers the view model's result and its error summary.
         /// </summary>
-        private Tuple<bool, string> Send(params Topic[] topics)
+        private Tuple<bool, string> Send(params Topic[] topics) => Send(null, topics);
+
+        /// <summary>As above, with the field mapping chosen in the window (null: the window's choice left out).</summary>
+        private Tuple<bool, string> Send(List<Data.SPFieldMapping> fieldMappings, params Topic[] topics)
         {
             var site = new SiteConnectionViewModel(AppSiteConnections.Connections.Items.Single(), new SPConnector.SPConnector());
             Task<List<O365Comm.Connectors.List>> lists = site.AuthenticateAsync(false, new string[0], CancellationToken.None, null)
@@ -107,7 +110,7 @@ namespace MMSharePointConnector.Tests
             using (var progress = new SendTopicsProgressViewModel(queue))
             {
                 foreach (Topic topic in topics)
-                    queue.AddToSendQueue(topic, false, lists.Result.Single());
+                    queue.AddToSendQueue(topic, false, lists.Result.Single(), fieldMappings);
                 Task<bool> sent = progress.StartAsync();
                 Pump(() => sent.IsCompleted && progress.IsCompleted);
                 return Tuple.Create(sent.Result, progress.ErrorsSummary);
@@ -136,6 +139,22 @@ namespace MMSharePointConnector.Tests
                 Items.Select(i => string.Join("|", new[] { "ID", "Title", "StartDate", "DueDate", "Priority" }.Select(c => (string)i[c]))));
             Assert.Equal(SPLinkedBusinessTopic.GetSPAIResultBusinessTopicUri(), plan.BusinessTopic.BusinessTypeUri);
             Assert.Equal(_teamUrl + "Lists/Plans/DispForm.aspx?ID=2", MMTopic.GetTopicAttrVal(book, MMTopic.TopicAttrs.ItemViewUrl));
+        }
+
+        [Fact]
+        public void SendTopics_WithTheChosenFieldMapping_WritesOnlyTheChosenFields()
+        {
+            Topic plan = AddTopic("Plan the launch");
+            plan.Task.StartDate = new DateTime(2025, 3, 1);
+            plan.Task.DueDate = new DateTime(2025, 3, 14);
+
+            var chosen = new List<Data.SPFieldMapping> {
+                new Data.SPFieldMapping { InternalName = "Title", DisplayName = "Title", TopicField = Elnerex.RemoteData.TopicField.Text },
+                new Data.SPFieldMapping { InternalName = "DueDate", DisplayName = "DueDate", TopicField = Elnerex.RemoteData.TopicField.DueDate } };
+            Assert.True(Send(chosen, plan).Item1);
+
+            JToken item = Items.Single();
+            Assert.Equal(new[] { "Plan the launch", null, "2025-03-14T00:00:00Z" }, new[] { "Title", "StartDate", "DueDate" }.Select(c => (string)item[c]));
         }
 
         [Fact]

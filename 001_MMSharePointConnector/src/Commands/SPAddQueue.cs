@@ -36,12 +36,12 @@ namespace MMSharePointConnector.Commands
         /// out of the recursion, which keeps a topic that is both selected and below another
         /// selected topic from being queued twice when each selected topic is passed in on its own.
         /// </summary>
-        public void AddToSendQueue(Topic topic, bool includeSubTopics, O365Comm.Connectors.List targetList)
+        public void AddToSendQueue(Topic topic, bool includeSubTopics, O365Comm.Connectors.List targetList, List<SPFieldMapping> fieldMappings = null)
         {
             if (!MMTopic.IsBusinessTopic(topic))
             {
                 Utils.DebugWriteLine("ADDTOSEND " + MMTopic.GetTopicTitle(topic) + " is a non bus topic");
-                addItemCreationToQueue(topic, targetList);
+                addItemCreationToQueue(topic, targetList, fieldMappings);
                 if (includeSubTopics)
                 {
                     ITopics subTopics = topic.SubTopics;
@@ -49,7 +49,7 @@ namespace MMSharePointConnector.Commands
                     {
                         if (!subTopic.IsSelected)
                         {
-                            AddToSendQueue(subTopic, includeSubTopics, targetList);
+                            AddToSendQueue(subTopic, includeSubTopics, targetList, fieldMappings);
                         }
                     }
                 }
@@ -60,12 +60,12 @@ namespace MMSharePointConnector.Commands
 
         #region private methods
 
-        private void addItemCreationToQueue(Topic aTopic, O365Comm.Connectors.List targetList)
+        private void addItemCreationToQueue(Topic aTopic, O365Comm.Connectors.List targetList, List<SPFieldMapping> fieldMappings)
         {
-            addItemCreationToQueue(MMUtils.GetMapIdentifierFromTopic(aTopic), aTopic.Guid, MMTopic.GetTopicTitle(aTopic), targetList);
+            addItemCreationToQueue(MMUtils.GetMapIdentifierFromTopic(aTopic), aTopic.Guid, MMTopic.GetTopicTitle(aTopic), targetList, fieldMappings);
         }
 
-        private void addItemCreationToQueue(string mapIdentifier, string topicGuid, string topicName, O365Comm.Connectors.List targetList)
+        private void addItemCreationToQueue(string mapIdentifier, string topicGuid, string topicName, O365Comm.Connectors.List targetList, List<SPFieldMapping> fieldMappings)
         {
             // The key combines the map identifier, topic GUID and UpdateItem operation, so the
             // same topic in two maps gets distinct keys.
@@ -74,7 +74,7 @@ namespace MMSharePointConnector.Commands
             Utils.DebugWriteLine("Adding topic " + qualifiedKey + " to updatequeue for SP ITEM CREATION");
             Logging.Log("Creating item updater");
             SPItemUpdater spItemUpdater = new SPItemUpdater(mapIdentifier, topicGuid, qualifiedKey, topicName, targetList, 
-                                                            SPItemUpdater.ExecutionMode.Create, _errors);
+                                                            SPItemUpdater.ExecutionMode.Create, _errors) { FieldMappings = fieldMappings };
             Logging.Log("Adding item updater '" + spItemUpdater.Key + "' to command queue");
             this.addToCommandQueue(spItemUpdater);
         }

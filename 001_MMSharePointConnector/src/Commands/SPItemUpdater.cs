@@ -95,6 +95,9 @@ namespace MMSharePointConnector.Commands
 
         internal List SPList { get; private protected set; }
 
+        // the fields chosen in the send window, for a created item; null sends the list's default mapping
+        internal List<SPFieldMapping> FieldMappings { get; set; }
+
 
         //Item
         internal Item SPItem => _spItem;
@@ -697,7 +700,7 @@ namespace MMSharePointConnector.Commands
             // create Mappings based on MM Topic Mapped Properties
             // use spMapping if there is one on the map
             List<SPFieldMapping> mappings = _executionMode == ExecutionMode.Create
-                ? MMSPTranslator.CreateDefaultMapping(spList, _topicMap, true)
+                ? FieldMappings ?? MMSPTranslator.CreateDefaultMapping(spList, _topicMap, true)
                 : MMUtils.GetOrCreateMappings(spList, _itemTopic, _topicMap);
 
             // Sets which columns the server returns after the write, so that the returned item

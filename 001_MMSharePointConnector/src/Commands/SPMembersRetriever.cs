@@ -5,9 +5,7 @@ using System.Windows.Forms;
 using DraraVan.Connectors;
 
 using MMSharePointConnector.Data;
-using MMSharePointConnector.Exceptions;
-using MMSharePointConnector.ConnectionEngine;
-using MMSharePointConnector.Resources;
+using MMSharepointConnector = MMSharePointConnector.Properties.Resources;
 using MMSharePointConnector.ErrorsAndReporting;
 
 namespace MMSharePointConnector.Commands

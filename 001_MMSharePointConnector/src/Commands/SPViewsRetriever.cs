@@ -2,7 +2,7 @@ using System;
 
 using DraraVan.Connectors;
 
-using MMSharePointConnector.Resources;
+using MMSharepointConnector = MMSharePointConnector.Properties.Resources;
 
 namespace MMSharePointConnector.Commands
 {

@@ -130,6 +130,26 @@ namespace MMSharePointConnector.Data
         }
 
         /// <summary>
+        /// The context of a DraraVan site or list (the older commands read them over SharePoint's SOAP services).
+        /// </summary>
+        public SharePointContext(DraraVan.Connectors.BaseConnector spConnector)
+        {
+            DraraVan.Connectors.List spList = spConnector as DraraVan.Connectors.List;
+            DraraVan.Connectors.BaseConnector spSite = (spList != null) ? spList.Container : spConnector;
+            if (spSite != null)
+            {
+                _server = spSite.Uri.Host;
+                _siteName = spSite.DisplayName;
+                _siteURL = spSite.Uri.AbsoluteUri;
+            }
+            if (spList != null)
+            {
+                _listID = spList.ID;
+                _listName = spList.DisplayName;
+            }
+        }
+
+        /// <summary>
         /// The site infos created from an O365Comm site tree.
         /// </summary>
         public SortedList<string, SPPartialSiteInfo> SiteInfos

@@ -5,8 +5,9 @@ namespace MMSharePointConnector.ErrorsAndReporting
 {
     /// <summary>
     /// Hands O365Comm's activity (the "TWSS" messages) on to two callbacks: one for activity, one for errors.
+    /// DraraVan's connectors (the older commands) take it as their reporter too.
     /// </summary>
-    public class SubReporter : IActivityReporter, IDisposable
+    public class SubReporter : IActivityReporter, DraraVan.Connectors.IActivityReporter, IDisposable
     {
         private Action<string> _reportActivity;
         private Action<string> _reportError;

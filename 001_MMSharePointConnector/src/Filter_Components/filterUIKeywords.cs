@@ -2,7 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 
-using DraraVan.Connectors;
+using O365Comm.Connectors;
+using MMSharepointConnector = MMSharePointConnector.Properties.Resources;
 
 namespace MMSharePointConnector.Filter_Components
 {

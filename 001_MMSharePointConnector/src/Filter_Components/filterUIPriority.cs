@@ -3,7 +3,8 @@ using System.Collections.Generic;
 using System.Windows.Forms;
 
 using DraraVan.Columns;
-using DraraVan.Connectors;
+using O365Comm.Connectors;
+using MMSharepointConnector = MMSharePointConnector.Properties.Resources;
 
 namespace MMSharePointConnector.Filter_Components
 {
@@ -30,7 +31,7 @@ namespace MMSharePointConnector.Filter_Components
 			Predicate predicateValue = null;
 			// The column is built from the Priority name with type Choice, not taken from the base
 			// field.
-			DraraVan.Columns.BaseColumn theBaseColumn = new DraraVan.Columns.BaseColumn(SPUtils.SPColumnName.Priority.ToString(), "Choice");
+			O365Comm.Columns.BaseColumn theBaseColumn = new O365Comm.Columns.BaseColumn(SPUtils.SPColumnName.Priority.ToString(), "Choice");
 
 			// When Any is checked, no predicate is added and the query stays unrestricted by
 			// priority.

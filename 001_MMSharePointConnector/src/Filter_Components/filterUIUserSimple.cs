@@ -6,6 +6,9 @@ using System.Windows.Forms;
 using MMSharePointConnector.Commands;
 
 using DraraVan.Connectors;
+using Query = O365Comm.Connectors.Query;
+using Predicate = O365Comm.Connectors.Predicate;
+using MMSharepointConnector = MMSharePointConnector.Properties.Resources;
 
 namespace MMSharePointConnector.Filter_Components
 {

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 
-using DraraVan.Connectors;
+using O365Comm.Connectors;
 
 namespace MMSharePointConnector.Filter_Components
 {

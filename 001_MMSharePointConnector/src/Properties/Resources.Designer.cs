@@ -298,6 +298,12 @@ namespace MMSharePointConnector.Properties {
             }
         }
         
+        public static string ComparisonChooseRange {
+            get {
+                return ResourceManager.GetString("ComparisonChooseRange", resourceCulture);
+            }
+        }
+        
         public static string ComparisonDateEquals {
             get {
                 return ResourceManager.GetString("ComparisonDateEquals", resourceCulture);
@@ -499,6 +505,12 @@ namespace MMSharePointConnector.Properties {
         public static string DeleteCommandName {
             get {
                 return ResourceManager.GetString("DeleteCommandName", resourceCulture);
+            }
+        }
+        
+        public static string Dialog_CreateFolder_Title {
+            get {
+                return ResourceManager.GetString("Dialog_CreateFolder_Title", resourceCulture);
             }
         }
         
@@ -715,6 +727,12 @@ namespace MMSharePointConnector.Properties {
         public static string ErrMsg_InitializingOptions {
             get {
                 return ResourceManager.GetString("ErrMsg_InitializingOptions", resourceCulture);
+            }
+        }
+        
+        public static string ErrMsg_InvalidKeyword {
+            get {
+                return ResourceManager.GetString("ErrMsg_InvalidKeyword", resourceCulture);
             }
         }
         
@@ -1054,6 +1072,12 @@ namespace MMSharePointConnector.Properties {
             }
         }
         
+        public static string FilterValue_AnyTime {
+            get {
+                return ResourceManager.GetString("FilterValue_AnyTime", resourceCulture);
+            }
+        }
+        
         public static string FormSCEdit_Caption {
             get {
                 return ResourceManager.GetString("FormSCEdit_Caption", resourceCulture);
@@ -1303,6 +1327,12 @@ namespace MMSharePointConnector.Properties {
         public static string NoDataLabel {
             get {
                 return ResourceManager.GetString("NoDataLabel", resourceCulture);
+            }
+        }
+        
+        public static string NoFoundLists {
+            get {
+                return ResourceManager.GetString("NoFoundLists", resourceCulture);
             }
         }
         
@@ -1774,6 +1804,12 @@ namespace MMSharePointConnector.Properties {
             }
         }
         
+        public static string SPListViewBrowser_ListPromptWithType {
+            get {
+                return ResourceManager.GetString("SPListViewBrowser_ListPromptWithType", resourceCulture);
+            }
+        }
+        
         public static string SPListViewBrowser_Prompt {
             get {
                 return ResourceManager.GetString("SPListViewBrowser_Prompt", resourceCulture);
@@ -2095,6 +2131,12 @@ namespace MMSharePointConnector.Properties {
         public static string Wiz_SelectMultipleSites_AddNew {
             get {
                 return ResourceManager.GetString("Wiz_SelectMultipleSites_AddNew", resourceCulture);
+            }
+        }
+        
+        public static string Wiz_SelectMultipleSites_EnterNewAddress {
+            get {
+                return ResourceManager.GetString("Wiz_SelectMultipleSites_EnterNewAddress", resourceCulture);
             }
         }
         

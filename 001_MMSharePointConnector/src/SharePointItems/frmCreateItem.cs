@@ -5,8 +5,9 @@ namespace MMSharePointConnector.SharePointItems
   using System.ComponentModel;
   using System.Linq;
   using System.Windows.Forms;
-  using MindManager8;
-  using MindManager.IO;
+  using View = System.Windows.Forms.View;
+  using MMSharePointConnector;
+  using DraraVan.Utilities;
   using MMSharePointConnector.Commands;
   using MMSharePointConnector.Properties;
   using MMSharePointConnector.SiteConnections;
@@ -196,7 +197,7 @@ namespace MMSharePointConnector.SharePointItems
         ListViewItem newItem = new ListViewItem();
         if (_listTypes.Count == 1)
         {
-          newItem.Text = Utils.StringFormat(Resources.NoFoundLists, SPUtils.GetItemTypeDisplay(_listTypes[0]));
+          newItem.Text = Utils.StringFormat(Resources.NoFoundLists, SPUtils.GetListTypeDisplay(_listTypes[0]));
         }
         else
         {
@@ -571,7 +572,7 @@ namespace MMSharePointConnector.SharePointItems
       // With exactly one list type, the prompt names that type.
       if ((_listTypes != null) && (_listTypes.Count == 1))
       {
-        string listType = SPUtils.GetItemTypeDisplay(_listTypes[0]);
+        string listType = SPUtils.GetListTypeDisplay(_listTypes[0]);
         lblListPrompt.Text = Utils.StringFormat(Resources.SPListViewBrowser_ListPromptWithType, listType);
       }
       else

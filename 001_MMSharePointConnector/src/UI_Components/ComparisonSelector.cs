@@ -2,8 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Windows.Forms;
-using O365Comm.Connectors.Predicate;
-using SPUtils = MMSharePointConnector.SharePointUtilities;
+using static O365Comm.Connectors.Predicate;
+using SharePointUtilities = MMSharePointConnector.SPUtils;
 using MMSharePointConnector.UIUtils;
 
 namespace MMSharePointConnector.UI_Components

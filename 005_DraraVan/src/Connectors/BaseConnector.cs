@@ -86,6 +86,11 @@ namespace DraraVan.Connectors
         public string DisplayName { get { return mDisplayName; } }
         public string Description { get { return mDescription; } }
         public BaseConnector Container { get; set; }
+        public IActivityReporter ActivityReporter
+        {
+            get { return mActivityReporter; }
+            set { mActivityReporter = value; }
+        }
 
         public string Message { get; set; }
         public ErrorCodes ErrorCode { get; set; }

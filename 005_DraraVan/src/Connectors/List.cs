@@ -6,15 +6,18 @@ using System.Xml;
 using DraraVan.Columns;
 using DraraVan.Utilities;
 using DraraVan.WSSLists;
+using DraraVan.WSSViews;
 
 namespace DraraVan.Connectors
 {
     /// <summary>
     /// A list (or library) of a site, built from a &lt;List&gt; entry of the site's list collection. ReadSchema
-    /// fetches its definition and fills Columns.
+    /// fetches its definition and fills Columns; ReadViews fetches its views and fills Views.
     /// </summary>
     public class List : BaseConnector
     {
+        protected const string cWSSViewsASMX = "_vti_bin/Views.asmx";
+
         public enum ListTypes
         {
             Any,
@@ -30,10 +33,13 @@ namespace DraraVan.Connectors
         }
 
         public event DraraVanSharePointCallback ReadSchemaCompleted;
+        public event DraraVanSharePointCallback ReadViewsCompleted;
 
         public string ID { get; private set; }
         public ListTypes ListType { get; private set; }
         public List<BaseColumn> Columns { get; } = new List<BaseColumn>();
+        /// <summary>The display names of the list's views, the default view first as the server gives it.</summary>
+        public List<string> Views { get; } = new List<string>();
 
         /// <summary>The list lives in the site at siteUri, whose services it calls.</summary>
         public List(IActivityReporter activityReporter, LoginTypes loginType, Uri siteUri, XmlNode n) : base(activityReporter, loginType, siteUri)
@@ -127,6 +133,71 @@ namespace DraraVan.Connectors
             if (ReadSchemaCompleted != null)
             {
                 ReadSchemaCompleted(this);
+            }
+            if (mSuccess)
+            {
+                Message = cDone;
+            }
+        }
+
+        public bool ReadViews()
+        {
+            Message = "Read Views";
+
+            initializeCallStates();
+
+            WSSViews.Views v = new WSSViews.Views();
+            setAuthentication(v);
+            v.Url = mUri + cWSSViewsASMX;
+            v.Proxy = generateProxy();
+            v.GetViewCollectionCompleted += new GetViewCollectionCompletedEventHandler(callback_GetViewCollectionCompleted);
+            try
+            {
+                v.GetViewCollectionAsync(ID, getSiteAsyncID());
+                return (true);
+            }
+            catch (Exception ex)
+            {
+                Logger.LogException(mUri, ex);
+                return (false);
+            }
+            finally
+            {
+                v.Dispose();
+            }
+        }
+
+        private void callback_GetViewCollectionCompleted(object sender, GetViewCollectionCompletedEventArgs e)
+        {
+            try
+            {
+                Views.Clear();
+                foreach (XmlNode v in e.Result.SelectNodes("*[local-name()='View']"))
+                {
+                    Views.Add(attribute(v, "DisplayName"));
+                }
+            }
+            catch (Exception ex)
+            {
+                mSuccess = false;
+                if (ex.InnerException is WebException)
+                {
+                    Message = ex.InnerException.Message;
+                    Logger.LogException(ex.InnerException);
+                    if (IsNotAuthorizedException(ex.InnerException as WebException))
+                    {
+                        mIsAuthorized = false;
+                    }
+                }
+                else
+                {
+                    Message = ex.Message;
+                    Logger.LogException(mUri, ex);
+                }
+            }
+            if (ReadViewsCompleted != null)
+            {
+                ReadViewsCompleted(this);
             }
             if (mSuccess)
             {

@@ -22,6 +22,16 @@ namespace O365Comm.Columns
             "FilenameMenuNoLink", "FilenameNoLink", "URLNoMenu", "URLwMenu", "URLwMenu2", "Edit", "SelectTitle"
         };
 
+        public BaseColumn()
+        {
+        }
+
+        /// <summary>A column known only by its internal name and SharePoint type (as a filter names it).</summary>
+        public BaseColumn(string name, string type)
+        {
+            Data = new ColumnData { Name = name, Type = type };
+        }
+
         internal ColumnData Data { get; private set; }
 
         public string Name { get { return Data.Name; } }

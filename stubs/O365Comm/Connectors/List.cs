@@ -60,6 +60,11 @@ namespace O365Comm.Connectors
         public bool Hidden { get; }
         /// <summary>The list's root folder, server-relative ("/sites/team/Lists/Tasks").</summary>
         public string FolderRelativeUrl { get; }
+        /// <summary>The page that makes a new item: a library's upload page, a list's new-item form.</summary>
+        public Uri CreateUri
+        {
+            get { return new Uri(Uri, ListType == ListTypes.DocumentLibrary || ListType == ListTypes.PictureLibrary ? "Forms/Upload.aspx" : "NewForm.aspx"); }
+        }
 
         public bool IsSchemaDirty { get; private set; } = true;
         public bool IsViewsDirty { get; private set; } = true;
@@ -128,6 +133,12 @@ namespace O365Comm.Connectors
         {
             IsSchemaDirty = true;
             IsViewsDirty = true;
+        }
+
+        /// <summary>ReadSchemaAsync, waited for.</summary>
+        public bool ReadSchema()
+        {
+            return ReadSchemaAsync(CancellationToken.None).GetAwaiter().GetResult();
         }
 
         public Task<bool> ReadSchemaAsync(CancellationToken cancellationToken)

@@ -24,8 +24,8 @@ namespace O365Comm.Connectors
         /// <summary>The comparisons; the library's callers use two names for some of them (same values).</summary>
         public enum Comparisons
         {
-            None = 0,
-            Eq, Equals = Eq,
+            None = 0, Unspecified = None,
+            Eq, Equals = Eq, EqualTo = Eq,
             NotEq, NotEquals = NotEq,
             Lt, LessThan = Lt,
             Lte, LessThanEquals = Lte,
@@ -45,6 +45,12 @@ namespace O365Comm.Connectors
             Comparison = comparison;
             Value = value ?? string.Empty;
             IsTemporal = isTemporal;
+        }
+
+        /// <summary>A filter on a column's text value.</summary>
+        public Predicate(BaseColumn column, Comparisons comparison, string value)
+            : this(column.Name, column.Type, comparison, value, false)
+        {
         }
 
         /// <summary>A filter on a date.</summary>
@@ -163,6 +169,12 @@ namespace O365Comm.Connectors
         public void AddPredicate(Conjunctions conjunction, Predicate predicate)
         {
             _conditions.Add(new Condition(_conditions.Count == 0 ? Conjunctions.FirstPredicate : conjunction, predicate));
+        }
+
+        /// <summary>Appends keywords as given (the caller puts the separating space or minus sign before each).</summary>
+        public void AddKeywords(string keywords)
+        {
+            Keywords = (Keywords ?? string.Empty) + keywords;
         }
 
         public void RemoveAllPredicates()

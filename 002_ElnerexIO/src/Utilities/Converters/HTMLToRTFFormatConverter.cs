@@ -7,7 +7,7 @@ using System.Text;
 
 namespace Elnerex.IO.Utilities.Converters
 {
-    internal class HTMLToRTFFormatConverter : IFormatConverter
+    public class HTMLToRTFFormatConverter : IFormatConverter
     {
         /// <summary>
         /// Used to decode the HTML read from Input. The default is UTF-8.
