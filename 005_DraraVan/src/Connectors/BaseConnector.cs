@@ -114,6 +114,26 @@ namespace DraraVan.Connectors
             mHttpStatusCode = HttpStatusCode.OK;
         }
 
+        /// <summary>Ends a call whose answer could not be read: its message is kept, and a 401 marks the connector not authorized.</summary>
+        protected void failCall(Exception ex)
+        {
+            mSuccess = false;
+            if (ex.InnerException is WebException)
+            {
+                Message = ex.InnerException.Message;
+                Logger.LogException(ex.InnerException);
+                if (IsNotAuthorizedException(ex.InnerException as WebException))
+                {
+                    mIsAuthorized = false;
+                }
+            }
+            else
+            {
+                Message = ex.Message;
+                Logger.LogException(mUri, ex);
+            }
+        }
+
         #region asynchronous operations
 
         protected object getSiteAsyncID()

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Net;
 using System.Xml;
 
 using DraraVan.Columns;
@@ -114,21 +113,7 @@ namespace DraraVan.Connectors
             }
             catch (Exception ex)
             {
-                mSuccess = false;
-                if (ex.InnerException is WebException)
-                {
-                    Message = ex.InnerException.Message;
-                    Logger.LogException(ex.InnerException);
-                    if (IsNotAuthorizedException(ex.InnerException as WebException))
-                    {
-                        mIsAuthorized = false;
-                    }
-                }
-                else
-                {
-                    Message = ex.Message;
-                    Logger.LogException(mUri, ex);
-                }
+                failCall(ex);
             }
             if (ReadSchemaCompleted != null)
             {
@@ -179,21 +164,7 @@ namespace DraraVan.Connectors
             }
             catch (Exception ex)
             {
-                mSuccess = false;
-                if (ex.InnerException is WebException)
-                {
-                    Message = ex.InnerException.Message;
-                    Logger.LogException(ex.InnerException);
-                    if (IsNotAuthorizedException(ex.InnerException as WebException))
-                    {
-                        mIsAuthorized = false;
-                    }
-                }
-                else
-                {
-                    Message = ex.Message;
-                    Logger.LogException(mUri, ex);
-                }
+                failCall(ex);
             }
             if (ReadViewsCompleted != null)
             {
