@@ -6,7 +6,6 @@ namespace MMSharePointConnector.SharePointItems
   using System.Linq;
   using System.Windows.Forms;
   using View = System.Windows.Forms.View;
-  using MMSharePointConnector;
   using DraraVan.Utilities;
   using MMSharePointConnector.Commands;
   using MMSharePointConnector.Properties;
