@@ -268,6 +268,10 @@ namespace CloudStorageServer
             var query = request.QueryString;
             var target = endPoint.Substring("storage".Length);
             var item = m_items.FirstOrDefault(i => i.Uuid == target.Trim('/'));
+            if (item == null && Guid.TryParse(target.Trim('/'), out _))
+            {
+                throw new StorageException(404, "not_found", $"No item {target.Trim('/')}.");
+            }
             if (item != null && !CanRead(item, user))
             {
                 throw new StorageException(403, "access_denied", "The item is not shared with you.");

@@ -86,11 +86,13 @@ namespace Elnerex.MindManager.Interop
             return command;
         }
 
-        /// <summary>Finds a command by its caption, ignoring the '&amp;' accelerator marks and case.</summary>
+        /// <summary>Finds a command that a user sees by its caption, ignoring the '&amp;' accelerator marks and case
+        /// (a command hidden from its dynamic menu is not shown there).</summary>
         public Command FindByCaption(string caption)
         {
             Func<string, string> plain = s => (s ?? string.Empty).Replace("&", string.Empty).Trim().TrimEnd('.');
-            return Items.FirstOrDefault(c => string.Equals(plain(c.Caption), plain(caption), StringComparison.OrdinalIgnoreCase));
+            return Items.FirstOrDefault(c => (c.DynamicMenu == MmDynamicMenu.mmDynamicMenuNone || c.VisibleInDynamicMenu)
+                && string.Equals(plain(c.Caption), plain(caption), StringComparison.OrdinalIgnoreCase));
         }
 
         public IEnumerator GetEnumerator() { return Items.ToList().GetEnumerator(); }

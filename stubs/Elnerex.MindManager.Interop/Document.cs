@@ -192,7 +192,7 @@ namespace Elnerex.MindManager.Interop
 
         public int Count { get { return _items.Count; } }
         public DocumentObject this[int index] { get { return _items[index - 1]; } }
-        public Topic PrimaryTopic { get { return _items.OfType<Topic>().FirstOrDefault(); } }
+        public Topic PrimaryTopic { get { return _items.OfType<Topic>().LastOrDefault(); } }
         internal bool Contains(DocumentObject o) { return _items.Contains(o); }
         internal void Remove(DocumentObject o) { _items.Remove(o); }
 

@@ -72,6 +72,7 @@ namespace Elnerex.MindManager.Interop
                     w.WriteAttributeString("From", r.ConnectedObject1.Guid);
                     w.WriteAttributeString("To", r.ConnectedObject2.Guid);
                     if (r.IsDependency) w.WriteAttributeString("Dependency", r.DependencyType.ToString());
+                    WriteTopics(w, "Callouts", r.CalloutList);
                     w.WriteEndElement();
                 }
                 w.WriteEndElement();
@@ -206,6 +207,7 @@ namespace Elnerex.MindManager.Interop
                     relationship.IsDependency = true;
                     relationship.DependencyType = (MmDependencyType)Enum.Parse(typeof(MmDependencyType), r.GetAttribute("Dependency"));
                 }
+                foreach (XmlElement c in r.SelectNodes("ap:Callouts/ap:Topic", ns)) ReadTopic(c, ns, relationship.UnfilteredCalloutTopics.Add(string.Empty));
             }
         }
 

@@ -150,7 +150,7 @@ internal static class Program
     private static void Click(Application app, string caption)
     {
         Command command = app.Commands.FindByCaption(caption);
-        if (command == null) throw new ArgumentException("No command with the caption: " + caption);
+        if (command == null) throw new ArgumentException("No command shown with the caption: " + caption);
         bool enabled, isChecked;
         command.FireUpdateState(out enabled, out isChecked);
         Console.WriteLine("[command] " + command.Caption + ": enabled=" + enabled + " checked=" + isChecked);
@@ -319,7 +319,8 @@ internal static class Program
         PrintTopic(document.CentralTopic, "  ");
         foreach (Topic floating in document.AllFloatingTopics) PrintTopic(floating, "  (floating) ");
         foreach (Relationship r in document.Relationships)
-            Console.WriteLine("  relationship: " + Text(r.ConnectedObject1) + " -> " + Text(r.ConnectedObject2));
+            Console.WriteLine("  relationship: " + Text(r.ConnectedObject1) + " -> " + Text(r.ConnectedObject2)
+                + string.Concat(r.UnfilteredCalloutTopics.Cast<Topic>().Select(c => " (" + c.Text + ")")));
     }
 
     private static string Text(DocumentObject o) { return (o as Topic)?.Text ?? o.Type.ToString(); }

@@ -97,6 +97,23 @@ namespace Mm8Browser.Tests
         }
 
         [Fact]
+        public void OpenAttachmentExternallyActsOnTheTopicSelectedLast()
+        {
+            string[] files = new[] { "viewer-first.txt", "viewer-last.txt" }.Select(n => Path.Combine(Path.GetTempPath(), n)).ToArray();
+            foreach (string file in files) File.WriteAllText(file, "notes");
+            Topic first = _doc.CentralTopic.AddSubTopic("Sources");
+            Attachment firstAttachment = first.Attachments.Add(files[0]);
+            Topic last = _doc.CentralTopic.AddSubTopic("Other");
+            Attachment lastAttachment = last.Attachments.Add(files[1]);
+            _doc.Selection.Set(first);
+            _doc.Selection.Add(last);
+
+            _app.Commands.FindByCaption("Open Attachment Externally : viewer-last.txt").FireClick();
+            Assert.Equal(1, lastAttachment.OpenCount);
+            Assert.Equal(0, firstAttachment.OpenCount);
+        }
+
+        [Fact]
         public void GrabUrlAddsATopicWithTheCurrentLink()
         {
             Topic topic = _doc.CentralTopic.AddSubTopic("Research");
