@@ -262,9 +262,9 @@ namespace GraphServer
                     return Entity("users", MeId);
                 if (s.Length == 2 && s[0] == "users" && method == "GET")
                     return Entity("users", s[1]);
-                if (route == "me/memberOf/microsoft.graph.group" && method == "GET")
+                if (route == "me/memberOf/graph.group" && method == "GET")
                     return Page(route, query, m_members.Where(m => m.Value.Contains(MeId)).Select(m => Get("groups", m.Key)));
-                if (s.Length == 4 && s[0] == "groups" && s[2] == "members" && s[3] == "microsoft.graph.user" && method == "GET")
+                if (s.Length == 4 && s[0] == "groups" && s[2] == "members" && s[3] == "graph.user" && method == "GET")
                     return m_members.TryGetValue(s[1], out var members)
                         ? Page(route, query, members.Select(m => Get("users", m)))
                         : NotFound("group", s[1]);

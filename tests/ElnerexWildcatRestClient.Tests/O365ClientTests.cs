@@ -193,6 +193,23 @@ public sealed class O365ClientTests : IDisposable
     }
 
     [Fact]
+    public async Task Planner_LoadsTheGroupsOfTheUserAndTheUsersOfAGroup()
+    {
+        var bob = m_server.AddUser("Bob Stone", "bob@example.com");
+        var team = m_server.AddGroup("Team", bob, m_server.AddUser("Cleo Hart", "cleo@example.com"));
+        m_server.AddGroup("Board", m_server.AddUser("Dan Roe", "dan@example.com"));
+        var client = Connect<PlannerDataClient>(new PlannerDataSourceType(m_host), EmjRemoteConnectionType.OnRoad);
+
+        var groups = await client.LoadGroupsMemberOf(null, CancellationToken.None);
+        Assert.Equal(new[] { "Team", "Board" }, groups.Select(g => g.DisplayName));
+
+        var users = await client.LoadUsersAsync(groups.First().Id, null, CancellationToken.None);
+        Assert.Equal(new[] { ("Ann Lee", "ann@example.com"), ("Bob Stone", "bob@example.com"), ("Cleo Hart", "cleo@example.com") },
+            users.Select(u => (u.DisplayName, u.Mail)));
+        Assert.Equal(bob, users.ElementAt(1).Id);
+    }
+
+    [Fact]
     public async Task GraphErrors_EndInTheClientsErrorPath()
     {
         var client = Connect<TodoDataClient>(new TodoDataSourceType(m_host), EmjRemoteConnectionType.SendTo);
