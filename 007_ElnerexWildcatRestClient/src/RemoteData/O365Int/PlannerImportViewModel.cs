@@ -572,7 +572,7 @@ public class PlannerImportViewModel : BaseImportViewModel<IPlannerDataClient, Pl
         StartPreviewCommand = new RelayCommand(DoStartPreviewCommand, CanStartPreviewCommand);
         StopPreviewCommand = new RelayCommand(DoStopPreviewCommand, CanStopPreviewCommand);
 
-        BuildDateCriteriaItems();
+        DateCriteriaItems = new ObservableCollection<DateCriteriaItem>(BuildDateCriteriaItems());
     }
 
     private protected override void SubscribeCurrentQueryEvents()
@@ -805,7 +805,8 @@ public class PlannerImportViewModel : BaseImportViewModel<IPlannerDataClient, Pl
         CurrentQuery.BuildPrieviewSelection(previewItems, false);
     }
 
-    private void BuildDateCriteriaItems()
+    /// <summary>The date range choices of the start and due date filters; the To Do dialog lists them too.</summary>
+    internal static List<DateCriteriaItem> BuildDateCriteriaItems()
     {
         var items = new List<DateCriteriaItem>
         {
@@ -873,6 +874,6 @@ public class PlannerImportViewModel : BaseImportViewModel<IPlannerDataClient, Pl
             }
         };
 
-        DateCriteriaItems = new ObservableCollection<DateCriteriaItem>(items);
+        return items;
     }
 }

@@ -41,18 +41,6 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
 			DialogResult = e.DialogResult;
 		}
 
-        /// <summary>
-        /// A context button opens its menu on a plain click.
-        /// </summary>
-        private void OnMenuButtonClick(object sender, RoutedEventArgs e)
-        {
-            if (sender is FrameworkElement button && button.ContextMenu != null)
-            {
-                button.ContextMenu.PlacementTarget = button;
-                button.ContextMenu.IsOpen = true;
-            }
-        }
-
         public void ShowErrorMessage(string message, Exception e = null)
         {
             // CancelText is null so the popup offers only the confirm button; Details stays null

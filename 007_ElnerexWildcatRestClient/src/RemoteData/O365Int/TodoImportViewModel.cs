@@ -86,21 +86,7 @@ public class TodoImportViewModel : BaseImportViewModel<ITodoDataClient, TodoQuer
     /// <summary>
     /// The choices of the start and due date filters, as the Planner dialog lists them (Custom, the picked range, last).
     /// </summary>
-    public IEnumerable<DateCriteriaItem> DateCriteriaItems { get; } = new[]
-    {
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.Today, Display = Properties.Resources.TodayLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.ThisWeek, Display = Properties.Resources.ThisWeekLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.NextWeek, Display = Properties.Resources.NextWeekLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.Next2Weeks, Display = Properties.Resources.Next2WeeksLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.LastWeek, Display = Properties.Resources.LastWeekLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.Last2Weeks, Display = Properties.Resources.Last2WeeksLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.ThisMonth, Display = Properties.Resources.ThisMonthLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.LastMonth, Display = Properties.Resources.LastMonthLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.ThisYear, Display = Properties.Resources.ThisYearLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.NextYear, Display = Properties.Resources.NextYearLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.LastYear, Display = Properties.Resources.LastYearLabel },
-        new DateCriteriaItem { Value = EmjDateTimeCriteria.Custom, Display = Properties.Resources.CustomRangeLabel },
-    };
+    public IEnumerable<DateCriteriaItem> DateCriteriaItems { get; } = PlannerImportViewModel.BuildDateCriteriaItems();
 
     public bool HasCurrentTaskList => !string.IsNullOrEmpty(CurrentQuery?.Model.TaskListId);
 

@@ -177,18 +177,6 @@ public partial class TodoImportWindow : BaseWindow, IBaseImportDialogService<Tod
     }
 
     /// <summary>
-    /// A context button opens its menu on a plain click.
-    /// </summary>
-    private void OnMenuButtonClick(object sender, RoutedEventArgs e)
-    {
-        if (sender is FrameworkElement button && button.ContextMenu != null)
-        {
-            button.ContextMenu.PlacementTarget = button;
-            button.ContextMenu.IsOpen = true;
-        }
-    }
-
-    /// <summary>
     /// Order matters: ViewModel must be set and subscribed before InitializeComponent, and the
     /// keeper resource only exists after it, so the keeper and DataContext are assigned last.
     /// </summary>

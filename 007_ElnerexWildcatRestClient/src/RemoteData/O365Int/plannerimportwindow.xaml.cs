@@ -183,18 +183,6 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                 box.Text = box.NumberFormatter?.FormatInt(count) ?? string.Empty;
             }
         }
-
-        /// <summary>
-        /// A context button opens its menu on a plain click.
-        /// </summary>
-        private void OnMenuButtonClick(object sender, RoutedEventArgs e)
-        {
-            if (sender is FrameworkElement button && button.ContextMenu != null)
-            {
-                button.ContextMenu.PlacementTarget = button;
-                button.ContextMenu.IsOpen = true;
-            }
-        }
         #endregion Event handling
         #region private methods 
         private void Init(PlannerImportViewModel viewModel)

@@ -73,6 +73,18 @@ namespace Elnerex.UI.WPF.Controls
 		}
 
 		/// <summary>
+		/// A context button's handler: its menu opens on a plain click.
+		/// </summary>
+		protected void OnContextMenuButtonClick(object sender, RoutedEventArgs e)
+		{
+			if (sender is FrameworkElement button && button.ContextMenu != null)
+			{
+				button.ContextMenu.PlacementTarget = button;
+				button.ContextMenu.IsOpen = true;
+			}
+		}
+
+		/// <summary>
 		/// Owner is a native window handle; a zero handle leaves the window unowned and not
 		/// centred.
 		/// </summary>
