@@ -83,6 +83,11 @@ public class TodoImportViewModel : BaseImportViewModel<ITodoDataClient, TodoQuer
         }
     }
 
+    /// <summary>
+    /// The choices of the start and due date filters, as the Planner dialog lists them (Custom, the picked range, last).
+    /// </summary>
+    public IEnumerable<DateCriteriaItem> DateCriteriaItems { get; } = PlannerImportViewModel.BuildDateCriteriaItems();
+
     public bool HasCurrentTaskList => !string.IsNullOrEmpty(CurrentQuery?.Model.TaskListId);
 
     public bool HasPreviewItems => CurrentQuery?.PrieviewSelection?.Any() == true;
