@@ -757,7 +757,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Delete connection {0}....
+        ///   Looks up a localized string similar to Delete connection {0} (queries: {1})....
         /// </summary>
         internal static string DeleteConnectionDetailsFormat {
             get {
@@ -949,7 +949,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Access Denied.
+        ///   Looks up a localized string similar to You do not have permission to do this..
         /// </summary>
         internal static string ErrorAcessDenied {
             get {
@@ -958,7 +958,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Activity Limit Reached.
+        ///   Looks up a localized string similar to Too many requests were sent. Please wait a moment and try again..
         /// </summary>
         internal static string ErrorActivityLimitReached {
             get {
@@ -967,7 +967,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Authentication Cancelled.
+        ///   Looks up a localized string similar to Sign-in was cancelled..
         /// </summary>
         internal static string ErrorAuthenticationCancelled {
             get {
@@ -976,7 +976,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Authentication Failure.
+        ///   Looks up a localized string similar to Sign-in failed..
         /// </summary>
         internal static string ErrorAuthenticationFailure {
             get {
@@ -985,7 +985,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Checkout by other user.
+        ///   Looks up a localized string similar to The file is checked out by another user..
         /// </summary>
         internal static string ErrorCheckedOutByOtherUser {
             get {
@@ -994,7 +994,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Conflict.
+        ///   Looks up a localized string similar to An item with the same name already exists..
         /// </summary>
         internal static string ErrorConflict {
             get {
@@ -1003,7 +1003,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Create Folder.
+        ///   Looks up a localized string similar to The folder could not be created..
         /// </summary>
         internal static string ErrorCreateFolder {
             get {
@@ -1012,7 +1012,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Delete File.
+        ///   Looks up a localized string similar to The file could not be deleted..
         /// </summary>
         internal static string ErrorDeleteFile {
             get {
@@ -1021,7 +1021,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Delete Folder.
+        ///   Looks up a localized string similar to The folder could not be deleted..
         /// </summary>
         internal static string ErrorDeleteFolder {
             get {
@@ -1030,7 +1030,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Duplicate File.
+        ///   Looks up a localized string similar to A file with this name already exists..
         /// </summary>
         internal static string ErrorDuplicateFile {
             get {
@@ -1039,7 +1039,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Duplicate Name.
+        ///   Looks up a localized string similar to This name is already used..
         /// </summary>
         internal static string ErrorDuplicateName {
             get {
@@ -1048,7 +1048,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Email Unverified.
+        ///   Looks up a localized string similar to Your email address is not verified yet. Please verify it and try again..
         /// </summary>
         internal static string ErrorEmailUnverified {
             get {
@@ -1066,7 +1066,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error General Exception.
+        ///   Looks up a localized string similar to An unexpected error occurred..
         /// </summary>
         internal static string ErrorGeneralException {
             get {
@@ -1075,7 +1075,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Invalid Path.
+        ///   Looks up a localized string similar to The path is not valid..
         /// </summary>
         internal static string ErrorInvalidPath {
             get {
@@ -1084,7 +1084,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Invalid Request.
+        ///   Looks up a localized string similar to The request is not valid..
         /// </summary>
         internal static string ErrorInvalidRequest {
             get {
@@ -1093,7 +1093,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Invalid Type.
+        ///   Looks up a localized string similar to Only files can be moved..
         /// </summary>
         internal static string ErrorInvalidType {
             get {
@@ -1102,7 +1102,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Item Not Found.
+        ///   Looks up a localized string similar to The item was not found..
         /// </summary>
         internal static string ErrorItemNotFound {
             get {
@@ -1111,7 +1111,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira All Resources Connected.
+        ///   Looks up a localized string similar to All the Jira sites of your account are already connected..
         /// </summary>
         internal static string ErrorJiraAllResourcesConnected {
             get {
@@ -1129,7 +1129,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira Invalid License.
+        ///   Looks up a localized string similar to A valid Jira subscription is required..
         /// </summary>
         internal static string ErrorJiraInvalidLicense {
             get {
@@ -1138,7 +1138,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira Invalid NonPriority.
+        ///   Looks up a localized string similar to The topic has no priority, but this Jira issue needs one..
         /// </summary>
         internal static string ErrorJiraInvalidNonPriority {
             get {
@@ -1147,7 +1147,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira Invalid PriorityValue.
+        ///   Looks up a localized string similar to The priority of the topic cannot be set on this Jira issue..
         /// </summary>
         internal static string ErrorJiraInvalidPriorityValue {
             get {
@@ -1156,7 +1156,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira Issue Info.
+        ///   Looks up a localized string similar to The Jira issue data could not be read..
         /// </summary>
         internal static string ErrorJiraIssueData {
             get {
@@ -1165,7 +1165,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira No Accessible Resources.
+        ///   Looks up a localized string similar to Your account has no Jira sites that you can access..
         /// </summary>
         internal static string ErrorJiraNoAccessibleResources {
             get {
@@ -1183,7 +1183,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira SignIn General Error.
+        ///   Looks up a localized string similar to Signing in to Jira failed. Please try again..
         /// </summary>
         internal static string ErrorJiraSignInGeneralError {
             get {
@@ -1192,7 +1192,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira SignIn Invalid Data.
+        ///   Looks up a localized string similar to The answer from the Jira sign-in was not valid. Please sign in again..
         /// </summary>
         internal static string ErrorJiraSignInInvalidData {
             get {
@@ -1201,7 +1201,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Jira StartTrial Failed.
+        ///   Looks up a localized string similar to The trial could not be started. Please try again later..
         /// </summary>
         internal static string ErrorJiraStartTrialFailed {
             get {
@@ -1219,7 +1219,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Max File Size exceeded.
+        ///   Looks up a localized string similar to The file is too large..
         /// </summary>
         internal static string ErrorMaxFileSizeExceeded {
             get {
@@ -1228,7 +1228,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Max Item count exceeded.
+        ///   Looks up a localized string similar to There are too many items..
         /// </summary>
         internal static string ErrorMaxItemCountExceeded {
             get {
@@ -1237,7 +1237,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Mount Folder.
+        ///   Looks up a localized string similar to The folder could not be connected..
         /// </summary>
         internal static string ErrorMountFolder {
             get {
@@ -1246,7 +1246,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Move File.
+        ///   Looks up a localized string similar to The file could not be moved..
         /// </summary>
         internal static string ErrorMoveFile {
             get {
@@ -1255,7 +1255,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Move Folder.
+        ///   Looks up a localized string similar to The folder could not be moved..
         /// </summary>
         internal static string ErrorMoveFolder {
             get {
@@ -1264,7 +1264,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Name Already Exists.
+        ///   Looks up a localized string similar to A file with this name already exists. Do you want to replace it?.
         /// </summary>
         internal static string ErrorNameAlreadyExists {
             get {
@@ -1273,7 +1273,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Not Allowed.
+        ///   Looks up a localized string similar to This action is not allowed..
         /// </summary>
         internal static string ErrorNotAllowed {
             get {
@@ -1282,7 +1282,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Not Supported.
+        ///   Looks up a localized string similar to This action is not supported..
         /// </summary>
         internal static string ErrorNotSupported {
             get {
@@ -1291,7 +1291,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Planner Connect Site.
+        ///   Looks up a localized string similar to This Planner account is already connected..
         /// </summary>
         internal static string ErrorPlannerSiteAlreadyConnected {
             get {
@@ -1300,7 +1300,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Planner Query Duplicate Name.
+        ///   Looks up a localized string similar to A query with this name already exists..
         /// </summary>
         internal static string ErrorQueryDuplicateName {
             get {
@@ -1309,7 +1309,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Quota Limit Reached.
+        ///   Looks up a localized string similar to Your storage is full..
         /// </summary>
         internal static string ErrorQuotaLimitReached {
             get {
@@ -1318,7 +1318,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Rename File.
+        ///   Looks up a localized string similar to The file could not be renamed..
         /// </summary>
         internal static string ErrorRenameFile {
             get {
@@ -1327,7 +1327,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Rename Folder.
+        ///   Looks up a localized string similar to The folder could not be renamed..
         /// </summary>
         internal static string ErrorRenameFolder {
             get {
@@ -1336,7 +1336,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Service Not Available.
+        ///   Looks up a localized string similar to The service is not available right now. Please try again later..
         /// </summary>
         internal static string ErrorServiceNotAvailable {
             get {
@@ -1345,7 +1345,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Share File.
+        ///   Looks up a localized string similar to The file could not be shared..
         /// </summary>
         internal static string ErrorShareFile {
             get {
@@ -1354,7 +1354,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Timeout.
+        ///   Looks up a localized string similar to The server took too long to answer. Please try again..
         /// </summary>
         internal static string ErrorTimeout {
             get {
@@ -1363,7 +1363,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Planner Connect Site.
+        ///   Looks up a localized string similar to This To Do account is already connected..
         /// </summary>
         internal static string ErrorTodoSiteAlreadyConnected {
             get {
@@ -1372,7 +1372,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Unauthenticated.
+        ///   Looks up a localized string similar to You are not signed in, or your session has expired. Please sign in again..
         /// </summary>
         internal static string ErrorUnauthenticated {
             get {
@@ -1381,7 +1381,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Error Upload Session Failed.
+        ///   Looks up a localized string similar to The upload failed. Please try again..
         /// </summary>
         internal static string ErrorUploadSessionFailed {
             get {
@@ -3002,7 +3002,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to {0}_{1}.
+        ///   Looks up a localized string similar to Query {0}.
         /// </summary>
         internal static string QueryNameFormat {
             get {
@@ -3411,7 +3411,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to WaitingOnOthers.
+        ///   Looks up a localized string similar to Waiting on others.
         /// </summary>
         internal static string StatusWaitingOnOthersLabel {
             get {
