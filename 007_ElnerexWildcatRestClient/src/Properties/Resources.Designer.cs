@@ -1870,7 +1870,7 @@ namespace Elnerex.Wildcat.RestClient.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to No data yet&quot;.
+        ///   Looks up a localized string similar to No data yet.
         /// </summary>
         internal static string JiraNoDataYetLabel {
             get {
