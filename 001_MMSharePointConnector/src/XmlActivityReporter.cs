@@ -264,7 +264,10 @@ namespace MMSharePointConnector
 		private void nestedActivityReporter_MessageAdded(String parentKey, String key, String message, ReporterMessageType messageType, 
 														DateTime timeStamp, bool startTimed)
 		{
-			this.AddMessage(parentKey, key, message, messageType, timeStamp);
+			// Commands report from the thread pool too: one message at a time, under the lock Save takes.
+			__mutex.WaitOne();
+			try { this.AddMessage(parentKey, key, message, messageType, timeStamp); }
+			finally { __mutex.ReleaseMutex(); }
 		}
 
 		/// <summary>
@@ -281,7 +284,9 @@ namespace MMSharePointConnector
 		private void nestedActivityReporter_MessageUpdated(String parentKey, String key, String message, ReporterMessageType messageType, 
 															DateTime start, DateTime end, TimeSpan duration, bool append)
 		{
-			this.UpdateMessage( parentKey, key, message, messageType, start, end, duration );
+			__mutex.WaitOne();
+			try { this.UpdateMessage( parentKey, key, message, messageType, start, end, duration ); }
+			finally { __mutex.ReleaseMutex(); }
 		}
 
 		/// <summary>
