@@ -15,7 +15,7 @@ using System.Xml.Linq;
 
 namespace SharePointSoapServer
 {
-    public class SharePointServer : IDisposable
+    public class SharePointServer : StandIns.StandInServer
     {
         public class User { public int ID; public string LoginName, Name, Email, Password; public bool IsSiteAdmin; }
         public class Field { public string Name, DisplayName, Type; }
@@ -38,18 +38,13 @@ namespace SharePointSoapServer
         static readonly XNamespace SP = "http://schemas.microsoft.com/sharepoint/soap/";
         static readonly XNamespace DirectoryNs = "http://schemas.microsoft.com/sharepoint/soap/directory/";
 
-        private readonly HttpListener m_listener = new HttpListener();
         private readonly List<Web> m_webs = new List<Web>();
         private readonly List<User> m_users = new List<User>();
         private int m_nextId;
 
-        public SharePointServer(int port)
+        public SharePointServer(int port) : base(port)
         {
-            Address = new Uri($"http://127.0.0.1:{port}/");
-            m_listener.Prefixes.Add(Address.ToString());
         }
-
-        public Uri Address { get; }
 
         public static void Main(string[] args)
         {
@@ -62,26 +57,6 @@ namespace SharePointSoapServer
                 Console.WriteLine("Press Enter to stop.");
                 Console.ReadLine();
             }
-        }
-
-        public void Start()
-        {
-            m_listener.Start();
-            new Thread(Listen) { IsBackground = true }.Start();
-        }
-
-        public void Stop()
-        {
-            if (m_listener.IsListening)
-            {
-                m_listener.Stop();
-            }
-        }
-
-        public void Dispose()
-        {
-            Stop();
-            m_listener.Close();
         }
 
         #region Store
@@ -120,51 +95,27 @@ namespace SharePointSoapServer
 
         #endregion
 
-        void Listen()
+        protected override void Handle(HttpListenerContext context)
         {
-            while (m_listener.IsListening)
+            int status = 200;
+            string body;
+            try
             {
-                HttpListenerContext context;
-                try
+                lock (m_webs)
                 {
-                    context = m_listener.GetContext();
-                }
-                catch (Exception) // stopped
-                {
-                    return;
-                }
-                var response = context.Response;
-                int status = 200;
-                string body;
-                try
-                {
-                    lock (m_webs)
-                    {
-                        body = Handle(context.Request, ref status);
-                    }
-                }
-                catch (Exception e)
-                {
-                    status = 500;
-                    body = Envelope(new XElement(Soap + "Fault", new XElement("faultcode", "soap:Server"), new XElement("faultstring", e.Message)));
-                }
-                try
-                {
-                    response.StatusCode = status;
-                    if (status == 401)
-                    {
-                        response.AddHeader("WWW-Authenticate", "Basic realm=\"SharePoint\"");
-                    }
-                    response.ContentType = body.StartsWith("<html>") ? "text/html" : "text/xml; charset=utf-8";
-                    byte[] bytes = Encoding.UTF8.GetBytes(body);
-                    response.ContentLength64 = bytes.Length;
-                    response.OutputStream.Write(bytes, 0, bytes.Length);
-                    response.Close();
-                }
-                catch (Exception) // client went away
-                {
+                    body = Handle(context.Request, ref status);
                 }
             }
+            catch (Exception e)
+            {
+                status = 500;
+                body = Envelope(new XElement(Soap + "Fault", new XElement("faultcode", "soap:Server"), new XElement("faultstring", e.Message)));
+            }
+            if (status == 401)
+            {
+                context.Response.AddHeader("WWW-Authenticate", "Basic realm=\"SharePoint\"");
+            }
+            Write(context.Response, status, Encoding.UTF8.GetBytes(body), body.StartsWith("<html>") ? "text/html" : "text/xml; charset=utf-8");
         }
 
         User SignedIn(HttpListenerRequest request)
