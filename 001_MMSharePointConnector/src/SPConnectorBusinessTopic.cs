@@ -325,16 +325,17 @@ namespace MMSharePointConnector
             var events = (IBusinessTypeEvents_Event)_spaiConnectorBizType;
             events.BusinessTopicAdded += _spConnectorType_BusinessTopicAdded;
             events.Refresh += SPConnectorTypeRefresh;
-            _commandGetErrorDetails = createCommand(app, Resources.Cmd_GetErrorDetails_Title, _command_Click, _command_UpdateState, _command_UpdateCommand);
-            _commandCancel = createCommand(app, Resources.Cmd_Cancel_Refresh, _commandCancel_Click, _commandCancel_UpdateState, _commandCancel_UpdateCommand);
-            _commandDisconnectFromSP = createCommand(app, Resources.LinkedTopicContext_Disconnect, _disconnectFromSP_Click, _disconnectFromSP_UpdateState, _command_UpdateCommand);
+            _commandGetErrorDetails = CreateCommand(app, Resources.Cmd_GetErrorDetails_Title, _command_Click, _command_UpdateState, _command_UpdateCommand);
+            _commandCancel = CreateCommand(app, Resources.Cmd_Cancel_Refresh, _commandCancel_Click, _commandCancel_UpdateState, _commandCancel_UpdateCommand);
+            _commandDisconnectFromSP = CreateCommand(app, Resources.LinkedTopicContext_Disconnect, _disconnectFromSP_Click, _disconnectFromSP_UpdateState, _command_UpdateCommand);
         }
 
-        /// <summary>A command of the map part topics (error details, cancel sync, disconnect), with its events hooked.</summary>
-        private static Command createCommand(Application app, string caption, ICommandEvents_ClickEventHandler click,
-            ICommandEvents_UpdateStateEventHandler updateState, ICommandEvents_UpdateCommandEventHandler updateCommand)
+        /// <summary>A command of the map part topics (error details, cancel sync, disconnect) or of the control strip
+        /// (its internal name prefixed), with its events hooked.</summary>
+        internal static Command CreateCommand(Application app, string caption, ICommandEvents_ClickEventHandler click,
+            ICommandEvents_UpdateStateEventHandler updateState, ICommandEvents_UpdateCommandEventHandler updateCommand, string namePrefix = "")
         {
-            Command command = app.Commands.Add(SPConnectorAddIn.AddInProgId, MMUtils.GetInternalCommandName(caption));
+            Command command = app.Commands.Add(SPConnectorAddIn.AddInProgId, MMUtils.GetInternalCommandName(namePrefix + caption));
             command.Caption = caption;
             var events = (ICommandEvents_Event)command;
             events.Click += click;

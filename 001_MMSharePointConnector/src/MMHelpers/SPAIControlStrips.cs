@@ -28,21 +28,8 @@ namespace MMSharePointConnector.MMHelpers
             registerExternalSPControlStrip();
             Logging.Log("Setting control strip friendly name.");
             _spControlStripType.FriendlyName = Properties.Resources.ControlStripIcon_ToolTip;
-            _cmdGotoViewLink = addCommand(app, Properties.Resources.OptionPane_OpenModeView, _cmdGotoViewLink_Click, _cmdGotoViewLink_UpdateState, _cmdGotoViewLink_UpdateCommand);
-            _cmdGotoEditLink = addCommand(app, Properties.Resources.OptionPane_OpenModeEdit, _cmdGotoEditLink_Click, _cmdGotoEditLink_UpdateState, _cmdGotoEditLink_UpdateCommand);
-        }
-
-        /// <summary>A command of the strip (go to the item's view or edit form), hooked to its handlers.</summary>
-        private static Command addCommand(Application app, string caption, ICommandEvents_ClickEventHandler click,
-            ICommandEvents_UpdateStateEventHandler updateState, ICommandEvents_UpdateCommandEventHandler updateCommand)
-        {
-            Command command = app.Commands.Add(SPConnectorAddIn.AddInProgId, MMUtils.GetInternalCommandName(SPExternalStripQualifier + caption));
-            command.Caption = caption;
-            ICommandEvents_Event events = (ICommandEvents_Event)command;
-            events.Click += click;
-            events.UpdateState += updateState;
-            events.UpdateCommand += updateCommand;
-            return command;
+            _cmdGotoViewLink = SPConnectorBusinessTopic.CreateCommand(app, Properties.Resources.OptionPane_OpenModeView, _cmdGotoViewLink_Click, _cmdGotoViewLink_UpdateState, _cmdGotoViewLink_UpdateCommand, SPExternalStripQualifier);
+            _cmdGotoEditLink = SPConnectorBusinessTopic.CreateCommand(app, Properties.Resources.OptionPane_OpenModeEdit, _cmdGotoEditLink_Click, _cmdGotoEditLink_UpdateState, _cmdGotoEditLink_UpdateCommand, SPExternalStripQualifier);
         }
 
         public void UpdateTooltip(Topic aTopic)
