@@ -134,6 +134,31 @@ public sealed class O365ClientTests : IDisposable
     }
 
     [Fact]
+    public async Task ToDo_FiltersSwitchedOnByTheImportWindowsCheckBoxes_KeepTheMatchingTasksWithAllAndWithAny()
+    {
+        var list = m_server.AddTodoList("Shop");
+        foreach (var (title, due) in new[] { ("Buy milk", "2025-05-09"), ("Buy bread", "2025-07-01"), ("Call Bob", "2025-05-10") })
+            m_server.AddTodoTask(list, Json(@"{ title: '" + title + "', dueDateTime: { dateTime: '" + due + "T00:00:00.0000000', timeZone: 'UTC' } }"));
+        var client = Connect<TodoDataClient>(new TodoDataSourceType(m_host), EmjRemoteConnectionType.SendTo);
+
+        // The query as the import window leaves it: a title and a due range typed, and their check boxes ticked.
+        var query = new TodoQuery { Name = "Shop", TaskListId = list, Mappings = Mappings(("title", TF.Default)) };
+        query.Options.TitleContains = "buy";
+        query.Options.DueDateTimeCriteria = new BaseDateTimeRangeCriteria { Criteria = EmjDateTimeCriteria.Custom, From = new DateTime(2025, 5, 1), To = new DateTime(2025, 5, 31) };
+        query.TitleContainsEnabled = true;
+        query.DueDateEnabled = true;
+
+        async Task<IEnumerable<string>> Titles(EmjMatchCriteria match)
+        {
+            query.Options.MatchCriteria = match;
+            var tree = await client.RefreshQueryAsync(JObject.FromObject(query), CancellationToken.None);
+            return tree["subtopics"].Select(t => (string)Values(t, "text", "title")[0]);
+        }
+        Assert.Equal(new[] { "Buy milk" }, await Titles(EmjMatchCriteria.All));
+        Assert.Equal(new[] { "Buy milk", "Buy bread", "Call Bob" }, await Titles(EmjMatchCriteria.Any));
+    }
+
+    [Fact]
     public async Task Planner_ImportsAPlanByBucket_RefreshesAndWritesEditsBack()
     {
         var bob = m_server.AddUser("Bob Stone", "bob@example.com");
