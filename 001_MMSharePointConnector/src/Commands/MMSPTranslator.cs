@@ -1732,10 +1732,9 @@ namespace MMSharePointConnector.Commands
                 double dblVal = NumberBase.SPNumberToDouble(spInt, 0);
                 try
                 {
-                    // Convert.ToInt16 limits the result to -32768..32767 and rounds halves to
-                    // even, so 2.5 becomes 2 and 3.5 becomes 4. A value such as 40000 overflows
-                    // and yields -1.
-                    val = Convert.ToInt16(dblVal);
+                    // Convert.ToInt32 rounds halves to even, so 2.5 becomes 2 and 3.5 becomes 4.
+                    // A value outside the int range overflows and yields -1.
+                    val = Convert.ToInt32(dblVal);
                 }
                 catch (OverflowException) { val = -1; }
             }
