@@ -313,12 +313,11 @@ namespace MMSharePointConnector.Commands
         private void handleException(Exception ex, string details)
         {
             string mapPartName = string.Empty;
-            // The topic is never looked up, so every exception goes to the general message box and
-            // the map-part-specific message below is not reached.
-            Topic spaiMapPartTopic = null;
+            // When the map part topic cannot be found, the exception goes to the general message box
+            // and the map-part-specific message below is not reached.
+            Topic spaiMapPartTopic = getMapPart();
             if (spaiMapPartTopic == null)
             {
-                // _mapPartGuid does not exist as a member variable
                 UIMessaging.ShowEx(ex, Resources.ErrMsg_RefreshingMapPartGeneral);
                 return;
             }
