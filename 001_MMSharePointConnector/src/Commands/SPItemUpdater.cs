@@ -601,6 +601,7 @@ namespace MMSharePointConnector.Commands
             this.CancellationToken.ThrowIfCancellationRequested();
 
             bool res = true;
+            bool createRefused = false;
             // A create always counts as needing a topic refresh, so that the new item ID is
             // written back to the topic.
             bool updateRequired = _executionMode == ExecutionMode.Create;
@@ -646,6 +647,7 @@ namespace MMSharePointConnector.Commands
                     if (Utils.IsBlank(_spItem.ID))
                     {
                         res = false;
+                        createRefused = true;
                         handleAndSaveTopicErrorMessage(CommandErrors.SPOperation.CreateItem, CommandErrors.ErrorCode.InsufficientAccess, string.Empty);
                     }
                 }
@@ -658,7 +660,7 @@ namespace MMSharePointConnector.Commands
             {
                 if (_spItem != null)
                 {
-                    res = await updateTopicAsync();
+                    res = await updateTopicAsync() && !createRefused;
                 }
             }
 
@@ -682,7 +684,7 @@ namespace MMSharePointConnector.Commands
                     res = false;
                     handleAndSaveTopicErrorMessage(spList);
                 }
-                else
+                else if (!createRefused)
                 {
                     endExecution(CommandResult.Successful);
                 }
