@@ -1114,10 +1114,9 @@ namespace MMSharePointConnector.Commands
                 if (mapPartTopic != null)
                 {
                     reportRefreshActivity("Adding SPAI map part to busy list .  Map Part name = '" + mapPartTopic + "'.");
-                    // The busy key uses the UpdateItem operation, but isMapPartBusy is checked
-                    // with RefreshMapPart keys, so two keys for the same topic match only if the
-                    // key format ignores the operation.
-                    addToBusyList(MMTopic.CreateQualifiedTopicKey(mapPartTopic, CommandErrors.SPOperation.UpdateItem));
+                    // The busy key uses the RefreshMapPart operation, the same operation that
+                    // isMapPartBusy is checked with.
+                    addToBusyList(MMTopic.CreateQualifiedTopicKey(mapPartTopic, CommandErrors.SPOperation.RefreshMapPart));
                 }
             }
             finally
