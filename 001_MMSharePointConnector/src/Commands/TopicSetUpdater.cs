@@ -247,9 +247,12 @@ namespace MMSharePointConnector.Commands
 			}
 			finally
 			{
-				// The parent is released here even when it is _spaiMapPart itself, which is later
-				// released again by disposeSpaiMapPart.
-				ComUtilities.Release(parentTopic);
+				// The parent is released here unless it is _spaiMapPart itself, which is
+				// released by disposeSpaiMapPart.
+				if (!ReferenceEquals(parentTopic, _spaiMapPart))
+				{
+					ComUtilities.Release(parentTopic);
+				}
 
 			}
 			return success;
@@ -509,9 +512,8 @@ namespace MMSharePointConnector.Commands
 			}
 			catch (System.Exception e)
 			{
-				// success stays true on an exception here, so Execute reports success even after
-				// this error was handled.
-				success = true;
+				// An exception here marks the update as failed.
+				success = false;
 
 				this.handleError(Properties.Resources.ErrMsg_UpdatingTopicsFromSP + "  " + e.Message, _spContext, true, false);
 			}
