@@ -269,25 +269,24 @@ namespace MMSharePointConnector.Data
         }
 
         /// <summary>
-        /// Throws when _siteListView is null (the default constructor, the site and search-result
-        /// constructors, a clone, or after deserialization), and when the collections are null
-        /// after deserialization.
+        /// When _siteListView or the collections are null (the default constructor, the site and
+        /// search-result constructors, a clone, or after deserialization), they are shown as empty.
         /// </summary>
         public override string ToString()
         {
             SimpleTextBuilder stb = new SimpleTextBuilder();
             stb.addTextLine("SITEURLS:", 1);
-            foreach (String url in _availableSiteUrls)
+            foreach (String url in _availableSiteUrls ?? new List<String>())
                 stb.addTextLine(url, 1, 5);
             stb.addTextLine("LISTIDS:", 1);
-            foreach (SPSiteListView siteListView in _siteListViews)
+            foreach (SPSiteListView siteListView in _siteListViews ?? new List<SPSiteListView>())
                 stb.addTextLine(siteListView.ListID, 1, 5);
             stb.addTextLine("Server: " + _server, 1);
             stb.addTextLine("SiteName: " + _siteName, 1);
             stb.addTextLine("SiteURL: " + _siteURL, 1);
             stb.addTextLine("SiteID: " + _siteID, 1);
             stb.addTextLine("SiteIDTree: " + _siteIDTree, 1);
-            stb.addTextLine("SiteListView: " + _siteListView.SiteUrl + ":" + _siteListView.ListID, 1);
+            stb.addTextLine("SiteListView: " + (_siteListView != null ? _siteListView.SiteUrl + ":" + _siteListView.ListID : ""), 1);
             stb.addTextLine("ListURL: " + _listURL, 1);
             stb.addTextLine("ListName: " + _listName, 1);
             stb.addTextLine("ItemID: " + _itemID, 1);
