@@ -148,10 +148,10 @@ namespace MMSharePointConnector.Filter_Components
 				if (item.Selected)
 				{
 					item.Remove();
-				}
 
-				// signal keyword removed event even if it wasn't added
-				fireKeywordRemoved(item.Text);
+					// signal keyword removed event
+					fireKeywordRemoved(item.Text);
+				}
 			}
 		}
 
@@ -229,6 +229,11 @@ namespace MMSharePointConnector.Filter_Components
 			else
 			{
 				excludeChar = " ";
+			}
+
+			if (keyWord.Trim().IndexOf(' ') >= 0)
+			{
+				keyWord = "\"" + keyWord.Trim() + "\"";
 			}
 
 			spQuery.AddKeywords(excludeChar + keyWord);
