@@ -97,10 +97,10 @@ namespace MMSharePointConnector
                     // Open file if exists, otherwise create it.
                     FileStream file = null;
 
-                    // FileMode.Open starts writing at offset 0, so new entries overwrite the
-                    // existing content from the start of the file.
+                    // FileMode.Append starts writing at the end, so new entries follow the
+                    // existing content of the file.
                     if (File.Exists(sPath))
-                        file = File.Open(sPath, FileMode.Open);
+                        file = File.Open(sPath, FileMode.Append, FileAccess.Write);
                     else
                         file = File.Create(sPath);
 
