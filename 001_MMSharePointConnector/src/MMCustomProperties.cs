@@ -59,7 +59,7 @@ namespace MMSharePointConnector
 
             foreach (MM8.CustomProperty prop in customProps.CustomPropertyCollection)
             {
-                if (prop.Uri.Equals(propUri))
+                if (propUri.Equals(prop.Uri))
                     propExists = true;
 
                 Elnerex.ComUtilities.Release(prop);
@@ -105,7 +105,7 @@ namespace MMSharePointConnector
                 {
                     // Properties are matched by URI, never by display name, so two properties may
                     // share a display name without colliding.
-                    if (prop.Uri.Equals(propUri))
+                    if (propUri.Equals(prop.Uri))
                     {
                         foundProp = prop;
                         break;
@@ -173,7 +173,7 @@ namespace MMSharePointConnector
                 {
                     if( formatType == MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeCurrency ||
                         formatType == MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypePercentage ||
-                        formatType == MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeCurrency)
+                        formatType == MM8.MmCustomPropertyFormatType.mmCustomPropertyFormatTypeReal)
                     {
                         OMC.NumberBase tempChoice = column as OMC.NumberBase;
 
