@@ -145,13 +145,13 @@ namespace MMSharePointConnector.MMHelpers
         private void urlChanged(string url)
         {
             // A blank page is treated as the browser closing, and refreshes only in the
-            // BrowserClose mode. Site URLs collected in that mode are not cleared here, so they
-            // build up until the next form save.
+            // BrowserClose mode. Site URLs collected in that mode are cleared after that refresh.
             if (url.Contains("about:blank"))
             {
                 if (_refreshGesture == RefreshGesture.BrowserClose)
                 {
                     updateQueryMapParts(_modifiedSiteUrls);
+                    _modifiedSiteUrls.Clear();
                 }
             }
             else
@@ -177,10 +177,10 @@ namespace MMSharePointConnector.MMHelpers
                     if (_modifiedSiteUrls != null && _modifiedSiteUrls.Count > 0 && _refreshGesture == RefreshGesture.URLChanged)
                     {
                         updateQueryMapParts(_modifiedSiteUrls);
+                        // Cleared after each save only in URLChanged mode; BrowserClose keeps the
+                        // sites until the close.
+                        _modifiedSiteUrls.Clear();
                     }
-                    // Cleared after each save in both modes, so BrowserClose only refreshes sites
-                    // from the last form left before the close.
-                    _modifiedSiteUrls.Clear();
                 }
             }
             _lastUrl = url;
