@@ -796,12 +796,12 @@ namespace MMSharePointConnector.MMHelpers
 
             // If the preferred link already exists, the method returns early and the view URL
             // attribute is not refreshed.
-            if (DoesTopicHaveHyperlink(aTopic, linkUrl))
+            if (!Utils.IsBlank(linkUrl) && DoesTopicHaveHyperlink(aTopic, linkUrl))
                 return;
 
             //We need to get rid of the last link
             var oldLinkUrl = SPUtils.GetItemURL(itemListType, spItem, !Settings.Default.DefaultItemURLIsEdit);
-            if (DoesTopicHaveHyperlink(aTopic, oldLinkUrl))
+            if (!Utils.IsBlank(oldLinkUrl) && DoesTopicHaveHyperlink(aTopic, oldLinkUrl))
                 RemoveHyperLink(aTopic, oldLinkUrl);
 
             var viewUrl = SPUtils.GetItemURL(spItem, SPUtils.SPItemUriType.ViewUri);
