@@ -100,18 +100,18 @@ namespace MMSharePointConnector.MMHelpers
             var hasInitState = initialTaskInfo != null;
 
             var startMapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.StartDate);
-            // A cleared date compares unequal to the snapshot, yet it is sent as DateTime's
-            // default value because the column value is built with GetValueOrDefault.
+            // A cleared date compares unequal to the snapshot and is sent as the host's null
+            // date, which is written as SharePoint's empty date.
             if (startMapping != null && schema.TryGetValue(startMapping.InternalName, out BaseColumn mappedColumn) &&
                 ((!hasInitState && currTaskInfo.StartDate != null)
                 || (hasInitState && currTaskInfo.StartDate != initialTaskInfo.StartDate)))
-                yield return new ColumnValue(mappedColumn, currTaskInfo.StartDate.GetValueOrDefault(), startMapping.TopicField);
+                yield return new ColumnValue(mappedColumn, currTaskInfo.StartDate ?? MMUtils.GetMMNullDate(), startMapping.TopicField);
 
             var dueDateMapping = mappings.FirstOrDefault(item => item.TopicField == TopicField.DueDate);
             if (dueDateMapping != null && schema.TryGetValue(dueDateMapping.InternalName, out mappedColumn) &&
                 ((!hasInitState && currTaskInfo.DueDate != null)
                 || (hasInitState && currTaskInfo.DueDate != initialTaskInfo.DueDate)))
-                yield return new ColumnValue(mappedColumn, currTaskInfo.DueDate.GetValueOrDefault(), dueDateMapping.TopicField);
+                yield return new ColumnValue(mappedColumn, currTaskInfo.DueDate ?? MMUtils.GetMMNullDate(), dueDateMapping.TopicField);
 
             // For the remaining fields the change test runs first and the mapping lookup only
             // afterwards, so unchanged fields never touch the mappings.
