@@ -1059,8 +1059,8 @@ namespace MMSharePointConnector
 
         /// <summary>
         /// Orders topics for a refresh: ordinary topics come before map parts, and among ordinary
-        /// topics a topic that lists another as an outgoing dependency is placed before it;
-        /// everything else falls back to title order.
+        /// topics a topic that lists another as an outgoing dependency, directly or through
+        /// others, is placed before it; the rest go by dependency depth, then by title.
         /// </summary>
         public static List<Topic> SortTopicsForRefreshing( IEnumerable<Topic> topics )
         {
@@ -1076,6 +1076,15 @@ namespace MMSharePointConnector
                     depsDictionary.Add( mmTopic.Guid, MMHelpers.MMTopic.GetOutgoingDependencies( mmTopic, true ) );
                 else
                     depsDictionary.Add( mmTopic.Guid, new List<Topic>() );
+
+            // Dependency depth gives every topic a fixed rank, so the order stays consistent
+            // across all pairs; the pass count bounds the work when dependencies form a cycle.
+            var depthByGuid = depsDictionary.Keys.ToDictionary( g => g, g => 0 );
+            for ( int pass = 0; pass < unsortedTopics.Count; pass++ )
+                foreach ( var entry in depsDictionary )
+                    foreach ( var dep in entry.Value )
+                        if ( depthByGuid.ContainsKey( dep.Guid ) && depthByGuid[dep.Guid] <= depthByGuid[entry.Key] )
+                            depthByGuid[dep.Guid] = depthByGuid[entry.Key] + 1;
 
             unsortedTopics.Sort( ( t1, t2 ) =>
             {
@@ -1093,6 +1102,8 @@ namespace MMSharePointConnector
                     result = -1;
                 else if ( depsDictionary[t2.Guid].FirstOrDefault( t => t.Guid == t1.Guid ) != null )
                     result = 1;
+                else if ( depthByGuid[t1.Guid] != depthByGuid[t2.Guid] )
+                    result = depthByGuid[t1.Guid].CompareTo( depthByGuid[t2.Guid] );
                 else
                     result = MMHelpers.MMTopic.GetTopicTitle( t1 ).CompareTo( MMHelpers.MMTopic.GetTopicTitle( t2 ) );
 
@@ -1642,7 +1653,8 @@ namespace MMSharePointConnector
                     connectionList.Append(connection.DisplayName + delim);
                 }
                 // Remove the extra ', ' that was added on the end.
-                connectionList.Remove(connectionList.Length - delim.Length, delim.Length);
+                if (connectionList.Length >= delim.Length)
+                    connectionList.Remove(connectionList.Length - delim.Length, delim.Length);
             }
 
             return connectionList.ToString();
