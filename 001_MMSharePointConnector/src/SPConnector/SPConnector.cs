@@ -99,21 +99,33 @@ namespace MMSharePointConnector.SPConnector
                 // final wait covers 11 and 12.
                 if (++crtRequests == maxParallelRequests)
                 {
-                    _ = await Task
-                        .WhenAll(tasks)
-                        .ConfigureAwait(false);
+                    try
+                    {
+                        _ = await Task
+                            .WhenAll(tasks)
+                            .ConfigureAwait(false);
+                    }
+                    catch (Exception) when (!cancellationToken.IsCancellationRequested)
+                    {
+                    }
                     crtRequests = 0;
                 }
             }
-            _ = await Task
-                .WhenAll(tasks)
-                .ConfigureAwait(false);
+            try
+            {
+                _ = await Task
+                    .WhenAll(tasks)
+                    .ConfigureAwait(false);
+            }
+            catch (Exception) when (!cancellationToken.IsCancellationRequested)
+            {
+            }
 
             cancellationToken.ThrowIfCancellationRequested();
             // Index i of tasks lines up with element i of spLists, so the input must enumerate the
             // same way each time.
             return tasks
-                .Select((task, index) => (!task.IsFaulted && task.Result) ? spLists.ElementAt(index) : default)
+                .Select((task, index) => (task.Status == TaskStatus.RanToCompletion && task.Result) ? spLists.ElementAt(index) : default)
                 .Where(l => l != default(List))
                 .ToList();
         }
