@@ -60,7 +60,7 @@ namespace MMSharePointConnector
             // Set the tooltip of the custom icon for business topic
             btValiation.ToolTip = tooltip;
             // adding custom icon with the same path didn't work, so we needed dummy icon group to workaround the issue
-            string dummyPath = TopicVariation.GetSPAIMapPartIconPath(variation, true /* useCache */, true /* worker */);
+            string dummyPath = TopicVariation.GetSPAIMapPartIconPath(variation, false /* useCache */, true /* worker */);
             if (dummyPath != path)
             {
                 using (var dummyIconsWrap = ComUtilities.CreateComObjectWrapper(btValiation.BusinessIcons))
