@@ -1064,9 +1064,12 @@ namespace MMSharePointConnector
 						var wasProcessed = downloadedImage.ContainsKey(match.Groups[1].Value.ToLowerInvariant());
 						if (!wasProcessed)
 						{
-							// The captured source must be an absolute URI; a relative one makes
-							// the Uri constructor throw.
-							var fileUrl = new Uri(match.Groups[1].Value);
+							// The captured source must be an absolute URI; a relative one is
+							// skipped and keeps its original tag.
+							if (!Uri.TryCreate(match.Groups[1].Value, UriKind.Absolute, out var fileUrl))
+							{
+								continue;
+							}
 							var ext = Path.GetExtension(match.Groups[1].Value);
 							var tempFile = Path.Combine(tempFiles.TempDir, Path.GetRandomFileName() + ext);
 							if (DownloadFile(spItem, fileUrl, tempFile))
