@@ -112,7 +112,7 @@ namespace MMSharePointConnector.SharePointItems
 								// these levels.
 								//
 								sb.Remove(sb.Length - (folderName.Length + 1), folderName.Length + 1);
-								parentSite = getSite(sites, sb.ToString());
+								parentSite = getSite(sites, sb.ToString()) ?? getSite(sites, sb.ToString().TrimEnd('/'));
 							}
 						}
 					}
