@@ -218,6 +218,8 @@ namespace MMSharePointConnector.SharePointItems
         SPListsRetriever listRetriever = Sender as SPListsRetriever;
         // The handler detaches itself once the retrieval finishes.
         listRetriever.ExecutionFinished -= _listRetriever_ExecutionFinished;
+        if (!listRetriever.Success && !listRetriever.Cancelled && listRetriever.Key == _lastSiteUri)
+          _lastSiteUri = string.Empty;
         if (listRetriever.Success)
         {
           populateLists(listRetriever);
@@ -302,6 +304,7 @@ namespace MMSharePointConnector.SharePointItems
         {
           SPListsRetriever listRetriever = _listRetrievers[SPUtils.GetSiteUriString(_selectedSite)];
           lstListItems.Items.Clear();
+          btnOK.Enabled = false;
 
           if (listRetriever.Success)
           {
@@ -611,6 +614,8 @@ namespace MMSharePointConnector.SharePointItems
           if (_listRetrievers.ContainsKey(siteUri))
           {
             listRetriever = _listRetrievers[siteUri];
+            listRetriever.ExecutionFinished -= _listRetriever_ExecutionFinished;
+            listRetriever.ExecutionFinished += _listRetriever_ExecutionFinished;
           }
           else
           {
