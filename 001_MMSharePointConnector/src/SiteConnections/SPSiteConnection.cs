@@ -225,8 +225,9 @@ namespace MMSharePointConnector.SiteConnections
 			}
 			catch (Exception ex)
 			{
-				// On failure _isAuthenticating stays true, so later Authenticate or
-				// AuthenticateAsync calls return false at once.
+				// On failure _isAuthenticating is cleared, so later Authenticate or
+				// AuthenticateAsync calls can start again.
+				_isAuthenticating = false;
 				UIMessaging.ShowEx(ex, Resources.ErrMsg_AuthenticatingSite);
 				_siteSync?.Dispose();
 				_updateNameOnAuthentication = false;
