@@ -50,7 +50,7 @@ namespace MMSharePointConnector.SiteConnections
 
             SPSiteConnection sc = new SPSiteConnection(displayName, URL);
             sc.UpdateNameOnNextConnection = retrieveNameOnConnection;
-            AddSiteConnection(sc);
+            returnVal = AddSiteConnection(sc);
 
             return returnVal;
         }
