@@ -69,8 +69,8 @@ namespace MMSharePointConnector.UI_Components
             var result = openFileDialog1.ShowDialog(this);
             if (result == DialogResult.OK)
             {
-                // The box receives the full chosen file name, not its containing folder.
-                txtLogFile.Text = openFileDialog1.FileName;
+                // The box receives the folder that contains the chosen file.
+                txtLogFile.Text = System.IO.Path.GetDirectoryName(openFileDialog1.FileName);
             }
         }
 
