@@ -34,6 +34,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
         private bool m_currentSiteConnectionFailed = false;
         private bool m_hasSelectedList = false;
         private bool m_isCancelling = false;
+        private int m_fieldMappingsLoadVersion = 0;
         private ObservableCollection<SiteConnectionViewModel> m_allSites = new ObservableCollection<SiteConnectionViewModel>();
         private ObservableCollection<ListMappingViewModel> m_availableLists = new ObservableCollection<ListMappingViewModel>();
         private ObservableCollection<FieldMappingItemViewModel> m_fieldMappings = new ObservableCollection<FieldMappingItemViewModel>();
@@ -442,6 +443,7 @@ namespace MMSharePointConnector.UI_Components.View_Models
 
         private async void LoadFieldMappings()
         {
+            var loadVersion = ++m_fieldMappingsLoadVersion;
             // This is async void and called from a property-changed handler. Every failure must be
             // caught inside, because nothing awaits it.
             if (CurrentList?.CurrentList == null)
@@ -479,6 +481,13 @@ namespace MMSharePointConnector.UI_Components.View_Models
                 finally
                 {
                     EndAsyncTask();
+                }
+
+                // A newer load has started meanwhile, so this result is stale and discarded
+                if (loadVersion != m_fieldMappingsLoadVersion)
+                {
+                    Logging.Log($"LoadFieldMappings: Discarding stale result for '{spList.DisplayName}'");
+                    return;
                 }
 
                 // Get the set of field internal names that are in the default view
