@@ -197,6 +197,7 @@ namespace MMSharePointConnector.Utilities
             }
             catch (Exception ex)
             {
+                m_completedEvent.Set();
                 handleError(ex);
             }
         }
