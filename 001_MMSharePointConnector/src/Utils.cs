@@ -278,9 +278,8 @@ namespace MMSharePointConnector
 		public static string StripNonNumeric(string s)
 		{
 			string strOut = string.Empty;
-			// Each match is a digit plus the one character before it, so "a1b2" gives "a1b2" and a
-			// digit at the very start of the string is only matched as the second half of a pair.
-			string strReg = @"(.[0-9])";
+			// Each match is a single digit, so "a1b2" gives "12".
+			string strReg = @"([0-9])";
 
 			MatchCollection matches = Regex.Matches(s, strReg);
 			foreach(Match m in matches)
@@ -345,9 +344,24 @@ namespace MMSharePointConnector
 		/// <returns>Returns the icon as an image object</returns>
 		public static Image IconToImage(Icon icon)
 		{
-			Image image = Image.FromHbitmap(icon.ToBitmap().GetHbitmap());
+			Image image;
+			using (Bitmap bitmap = icon.ToBitmap())
+			{
+				IntPtr hBitmap = bitmap.GetHbitmap();
+				try
+				{
+					image = Image.FromHbitmap(hBitmap);
+				}
+				finally
+				{
+					DeleteObject(hBitmap);
+				}
+			}
 			return image;
 		}
+
+		[DllImport("gdi32.dll")]
+		private static extern bool DeleteObject(IntPtr hObject);
 
 		/// <summary>
 		/// Set the input date value to the min value of a date which is consider null
