@@ -40,6 +40,7 @@ namespace MMSharePointConnector
 		String _filePath = "";
 		int _maxLogFilesToCreate = 5 ;
 		bool _saveOnEveryUpdate = false;
+		String _currentLogPath = "";
 
 		#endregion
 
@@ -64,6 +65,7 @@ namespace MMSharePointConnector
 		public void Reset()
 		{
 			this._doc = new XmlDocument();
+			this._currentLogPath = "";
 		}
 
 		/// <summary>
@@ -72,8 +74,11 @@ namespace MMSharePointConnector
 		/// <returns>Whether the file could be written.</returns>
 		public bool Save()
 		{
-			String pathToSaveTo = getFilePath();
-			return this.Save( pathToSaveTo ) ;
+			if(Utils.IsBlank(this._currentLogPath))
+			{
+				this._currentLogPath = getFilePath();
+			}
+			return this.Save( this._currentLogPath ) ;
 		}
 
 		/// <summary>
