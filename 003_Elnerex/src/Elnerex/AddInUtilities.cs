@@ -192,7 +192,7 @@ namespace Elnerex
         /// ERROR_INVALID_PARAMETER = Incorrect parameter
         /// ERROR_INVALID_FLAGS = Invalid flags parameter passed to the CredUIPromptForCredentials method
         /// </returns>
-        [DllImport("credui", EntryPoint = "CredUIPromptForCredentials")]
+        [DllImport("credui", EntryPoint = "CredUIPromptForCredentials", CharSet = CharSet.Unicode)]
          public static extern CredUIReturnCodes CredUIPromptForCredentials(ref CREDUI_INFO creditUR, StringBuilder targetName, IntPtr reserved1, int iError, StringBuilder userName, int maxUserName, StringBuilder password, int maxPassword, [MarshalAs(UnmanagedType.Bool)] ref bool pfSave, CREDUI_FLAGS flags);
         #endregion
 
