@@ -49,8 +49,8 @@ namespace Elnerex.Wildcat.RestClient
 
 			var bw = new FileDownloadBackgroundWorker(response.Content, _filePath);
 			bw.RunWorkerCompleted += OnFileDownloadCompleted;
-			// Success is set before the copy runs, and the completion handler always reports
-			// completion, even if the download failed.
+			// Success is set before the copy runs; the completion handler clears it if the
+			// download failed.
 			IsSuccessful = true;
 			bw.RunWorkerAsync();
 		}
@@ -63,6 +63,9 @@ namespace Elnerex.Wildcat.RestClient
 		private void OnFileDownloadCompleted(object sender, RunWorkerCompletedEventArgs e)
 		{
 			_response.Dispose();
+			if (e.Error != null) {
+				IsSuccessful = false;
+			}
 			Callback.OnRequestComplete();
 			OnResponseProcessingEnded();
 		}
