@@ -64,11 +64,15 @@ namespace Elnerex.Wildcat.RestClient
         }
 
         /// <summary>
-        /// Runs after the background copy finishes. e.Error is not checked, so the callback is told
-        /// the request completed even when the copy failed.
+        /// Runs after the background copy finishes. If the copy failed, the request is marked
+        /// unsuccessful before the callback is told the request completed.
         /// </summary>
         private void OnFileDownloadCompleted(object sender, System.ComponentModel.RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null)
+            {
+                IsSuccessful = false;
+            }
             _response.Dispose();
             Callback.OnRequestComplete();
             OnResponseProcessingEnded();
