@@ -33,8 +33,8 @@ namespace Elnerex.Wildcat.RestClient
         #region private methods
 
         /// <summary>
-        /// Write errors are swallowed, so a failed download can leave a partial or empty file
-        /// without any signal. FileMode.Create overwrites an existing file.
+        /// Write errors are rethrown and reported through the completed event, though a failed
+        /// download can leave a partial or empty file. FileMode.Create overwrites an existing file.
         /// </summary>
         private void DoDownload(object sender, System.ComponentModel.DoWorkEventArgs e)
         {
@@ -43,9 +43,6 @@ namespace Elnerex.Wildcat.RestClient
             {
                 fileStream = new FileStream(_filePath, System.IO.FileMode.Create);
                 _content.WriteTo(fileStream);
-            }
-            catch (Exception)
-            {
             }
             finally
             {
