@@ -67,10 +67,11 @@ namespace Elnerex.Wildcat.RestClient
                 // contents are replaced.
                 fileStream = new FileStream(pathname, FileMode.Create, FileAccess.Write, FileShare.None);
                 // The continuation runs whether the copy succeeds or fails, so the file handle is
-                // always released. A copy error stays on the inner task and is not passed on.
+                // always released. A copy error is rethrown after the close, so the returned task faults.
                 return content.CopyToAsync(fileStream).ContinueWith(copyTask =>
                 {
                     fileStream.Close();
+                    copyTask.GetAwaiter().GetResult();
                 });
             }
             catch
