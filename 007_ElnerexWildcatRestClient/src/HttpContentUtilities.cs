@@ -27,8 +27,8 @@ namespace Elnerex.Wildcat.RestClient
                 jsonContent = JsonConvert.SerializeObject(source);
             }
             // A new UTF8Encoding() writes no byte order mark. StringContent labels the body as
-            // text/plain with utf-8.
-            return new StringContent(jsonContent, new UTF8Encoding());
+            // application/json with utf-8.
+            return new StringContent(jsonContent, new UTF8Encoding(), "application/json");
         }
         
         #endregion
