@@ -447,7 +447,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                // the return value checks.
                if (!Tokens.IsAccessTokenValid & canShowUi)
                {
-                  this.ShowLoginUi();
+                  if (!this.ShowLoginUi())
+                  {
+                     return false;
+                  }
                }
             }
 
@@ -1285,6 +1288,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             }
             var query = (queryObject as JObject) != null && queryObject.Children().Any() ? queryObject.ToObject<JiraQuery>() : null;
             queryObject = null;
+            if (query == null)
+            {
+               return jsonUsers;
+            }
             var filterId = string.Empty;
             var groupId = string.Empty;
             // The query's resource mode picks the user source. None gives an empty array,
