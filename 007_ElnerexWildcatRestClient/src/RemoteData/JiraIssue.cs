@@ -217,7 +217,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                     else
                     {
                         // Check if this is a change in value.
-                        if (((originalField != null) != (field.Value != null)) ||
+                        if (((originalField?.Value != null) != (field.Value != null)) ||
                             ((field.Value != null) && (field.Value.ToString() != originalField.Value.ToString())))
                         {
                             // Set field
