@@ -148,7 +148,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                     case "icons":
 
                         issueField.Value = (string)(value as JObject)?["text"];
-                        issueField.IconUrl = (value as JObject)?["url"].ToString();
+                        issueField.IconUrl = (value as JObject)?["url"]?.ToString();
                         break;
                     default:
                         break;
