@@ -102,13 +102,11 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         private Dictionary<string, List<PlannerTask>> GroupTasksByField(IEnumerable<PlannerTask> tasks, string groupByFieldId)
         {
             var grouped = new Dictionary<string, List<PlannerTask>>();
-            // Grouping resolves bucket, category and plan names against the first plan only. Tasks
-            // from other plans therefore fall into the "no bucket" group or get that first plan's
-            // title.
-            var plan = Plans?.FirstOrDefault();
 
             foreach (var task in tasks)
             {
+                // Grouping resolves bucket, category and plan names against the task's own plan.
+                var plan = Plans?.FirstOrDefault(p => p.Id == task.PlanId);
                 // Categories and assignments can place one task in several groups, so a task can
                 // appear more than once. The group counts then add up to more than the number of
                 // tasks.
@@ -210,7 +208,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             switch (groupByFieldId)
             {
                 case PlannerKeys.Priority:
-                    return MapToText(task.Priority);
+                    return MapToText(task.Priority) ?? Resources.UngroupedLabel;
 
                 case PlannerKeys.BucketId:
                     return (plan?.Buckets ?? Enumerable.Empty<PlannerBucket>()).FirstOrDefault(b => b.Id == task.BucketId)?.Name ?? Resources.NoBucketLabel;
@@ -275,8 +273,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             // Priority: Urgent > Important > Medium > Low
             if (groupByFieldId == PlannerKeys.Priority)
             {
-                // Ranks follow c_priority. A null priority gives a null key, which matches none of
-                // these ranks and sorts with rank 0.
+                // Ranks follow c_priority. A task with no priority gets the ungrouped key, which
+                // matches none of these ranks and sorts with rank 0.
                 if (groupKey == MapToText(EmjPlannerPriority.Urgent)) return 1;
                 if (groupKey == MapToText(EmjPlannerPriority.Important)) return 2;
                 if (groupKey == MapToText(EmjPlannerPriority.Medium)) return 3;
@@ -799,7 +797,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             // Assignee IDs with no matching user are dropped. When none remain, a
                             // single null value is added so the field is still emitted with an
                             // empty value instead of being removed.
-                            values = translator.TranslateUsers(task.Assignments.Select(uid => users.FirstOrDefault(u => u.Id == uid)).Where(u => u != null));
+                            values = translator.TranslateUsers((task.Assignments ?? Enumerable.Empty<string>()).Select(uid => users.FirstOrDefault(u => u.Id == uid)).Where(u => u != null));
                             // Without this placeholder, values.Any() would be false and the
                             // Resource field would disappear for unassigned tasks.
                             if (!values.Any())
