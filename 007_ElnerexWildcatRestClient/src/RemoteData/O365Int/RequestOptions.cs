@@ -435,7 +435,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         /// Serialized as the enum name through the converter.
         /// </summary>
         [DataMember(Name = TodoConstants.WellknownListName)]
-        [System.Text.Json.Serialization.JsonConverter(typeof(StringEnumConverterWithDefault<EmjTodoWellKnownListName>))]
+        [JsonConverter(typeof(StringEnumConverterWithDefault<EmjTodoWellKnownListName>))]
         public EmjTodoWellKnownListName? WellKnownListName
         {
             get => m_wellKnownListName;
