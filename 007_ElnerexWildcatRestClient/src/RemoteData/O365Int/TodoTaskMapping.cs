@@ -366,16 +366,16 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                     else if (mapping.TopicField == TopicField.Step ||
                         mapping.TopicField == TopicField.ComboProperty)
                     {
-                        // Every property with a value becomes a check item, not only step
-                        // properties.
+                        // Every step-labelled property with a value becomes a check item.
                         foreach (var prop in topic.Properties)
                         {
                             if (!prop.HasValue) continue;
                             var stepName = prop.Name ?? string.Empty;
                             var stepPrefix = Resources.StepLabel + ": ";
+                            if (!stepName.StartsWith(stepPrefix, System.StringComparison.Ordinal)) continue;
                             // Strips the step label prefix added by MapCheckItemToTopicField, so a
                             // name such as "<StepLabel>: Buy milk" goes back to "Buy milk".
-                            var displayName = stepName.StartsWith(stepPrefix, System.StringComparison.Ordinal) ? stepName.Substring(stepPrefix.Length) : stepName;
+                            var displayName = stepName.Substring(stepPrefix.Length);
                             var checkItem = new TodoCheckItem { DisplayName = displayName };
                             if (mapping.TopicField == TopicField.Step)
                             {
@@ -432,7 +432,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             {
                 {"id", TodoTopicUtilities.BuildFieldId(todoTaskFieldId)},
                 {"name", todoTaskFieldName},
-                {"readOnly", variant.IsReadOnly},
+                {"readOnly", variant?.IsReadOnly ?? true},
                 {"multipleValues", false},
                 {"type", "string"},
             };
@@ -460,7 +460,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
                             jTopicData["multipleValues"] = true;
                             // Tags are multi-valued, and each category is also offered as an
                             // allowed value.
-                            jValues.AddRange(todoTask.Categories.Select(c => MapToText(c)));
+                            if (todoTask.Categories != null) jValues.AddRange(todoTask.Categories.Select(c => MapToText(c)));
                             jAllowedValues.AddRange(jValues);
                             break;
                         case TopicField.Property:
@@ -577,7 +577,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             {
                 {"id", TodoTopicUtilities.BuildCheckItemFieldId(todoCheckItemFieldId, todoCheckItem.Id)},
                 {"name", $"{Resources.StepLabel}: {todoCheckItemText}"},
-                {"readOnly", variant.IsReadOnly},
+                {"readOnly", variant?.IsReadOnly ?? true},
                 {"multipleValues", false},
                 {"type", "string"},
             };
@@ -958,8 +958,8 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
         #region Preinitialized instance ----------------------------------------------------------------------------------------------------------------------------
 
         /// <summary>
-        /// Field ids with no entry here make FindFieldVariants return null. Every field id passed
-        /// to the mapping methods needs an entry.
+        /// Field ids with no entry here make FindFieldVariants return null, and their topic fields
+        /// read-only.
         /// </summary>
         internal static readonly Lazy<IEnumerable<MappingVariant>> c_variants = new Lazy<IEnumerable<MappingVariant>>(() =>
             /// The task field mapping variants default used when field mappings list is new,
