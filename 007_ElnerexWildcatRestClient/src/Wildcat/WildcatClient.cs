@@ -174,7 +174,11 @@ namespace Elnerex.Wildcat.RestClient.Wildcat
             // Uses empty callbacks because the result is handled in
             // OnConnectRequestProcessingEnded and not by any caller.
             var request = new WildcatConnectRequest(_userId, _password, new RestRequestCallbacks());
-            QueueRequest(request);
+            if (!QueueRequest(request))
+            {
+                Reconnecting = false;
+                return false;
+            }
             return true;
         }
 
@@ -422,6 +426,7 @@ namespace Elnerex.Wildcat.RestClient.Wildcat
                 {
                     WildcatClientNotifications.OnFailedToReauthenticate();
                 }
+                Reconnecting = false;
                 // A failed connect, including a failed reconnect, ends the session.
                 Terminate();
             }
