@@ -57,11 +57,11 @@ namespace Elnerex.Wildcat.RestClient
         public bool Execute(string fileId, string description)
         {
             _fileId = fileId;
-            // The stored description is already escaped, and ResendInternal passes it back through
-            // Execute, so a resend escapes it a second time.
-            _description = JsonUtilities.ConvertSpecialCharacters(description);
+            // The stored description is unescaped, and ResendInternal passes it back through
+            // Execute, so a resend escapes it only once.
+            _description = description;
             var relativeUrl = VersionRequestsUrls.GetFileVersionUrl(_fileId);
-            var version = CreateVersionDescriptionContent(_description);
+            var version = CreateVersionDescriptionContent(JsonUtilities.ConvertSpecialCharacters(_description));
 
             return SendPostRequest(relativeUrl, version);
         }
@@ -102,11 +102,11 @@ namespace Elnerex.Wildcat.RestClient
         {
             _fileId = fileId;
             _versionId = versionId;
-            // As with create, a resend escapes the stored, already escaped description again.
-            _description = JsonUtilities.ConvertSpecialCharacters(description);
+            // As with create, the stored description is unescaped, so a resend escapes it once.
+            _description = description;
 
             var relativeUrl = VersionRequestsUrls.BasePath;
-            var content = CreateVersionDescriptionContent(_fileId, _versionId, _description);
+            var content = CreateVersionDescriptionContent(_fileId, _versionId, JsonUtilities.ConvertSpecialCharacters(_description));
 
             return SendPutRequest(relativeUrl, content);
         } 
