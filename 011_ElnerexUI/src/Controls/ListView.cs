@@ -494,6 +494,7 @@ namespace Elnerex.UI.Controls
 			CreateToolTip();
 
 			//----- Add tool for each sub-item tooltip area
+			int toolId = 0;
 			foreach (var pair in m_subItemToolTips)
 			{
 				ListViewItem item = pair.Key.Item1;
@@ -514,9 +515,8 @@ namespace Elnerex.UI.Controls
 				toolInfo.cbSize = Marshal.SizeOf(typeof(WinApi.TOOLINFO));
 				toolInfo.uFlags = WinApi.TTF_TRANSPARENT | WinApi.TTF_SUBCLASS; // For automatically handling tooltip control messages
 				toolInfo.hwnd = Handle;
-				// Example: item 1, sub-item 2 gives the id (1+1)*(2+1)=6, but item 2, sub-item 1
-				// also gives 6, so two cells can share an id.
-				toolInfo.id = new IntPtr((index.Item1 + 1) * (index.Item2 + 1));
+				// Each tool gets the next number of a running count, so no two cells share an id.
+				toolInfo.id = new IntPtr(++toolId);
 				toolInfo.rect = new WinApi.RECT { Left = bounds.Left, Top = bounds.Top, Right = bounds.Right, Bottom = bounds.Bottom };
 				toolInfo.text = pair.Value;
 
