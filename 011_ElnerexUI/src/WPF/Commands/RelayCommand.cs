@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Input;
+using System.Threading;
 using System.Threading.Tasks;
 
 namespace Elnerex.UI.WPF.Commands
@@ -135,7 +136,7 @@ namespace Elnerex.UI.WPF.Commands
                     m_executeCount--;
                     // This requery lets bound controls re-enable once the asynchronous run ends.
                     RaiseCanExecuteChanged();
-                });
+                }, SynchronizationContext.Current != null ? TaskScheduler.FromCurrentSynchronizationContext() : TaskScheduler.Current);
             }
         }
 
