@@ -67,9 +67,10 @@ namespace Elnerex.UI.WPF.Controls
 			this.SetResourceReference(StyleProperty, typeof(BaseWindow));
 
 			this.Loaded += OnLoaded;
-			// ThreadIdle is static, so this subscription keeps the window reachable and raising
-			// Idle after it closes, since it is never removed.
+			// ThreadIdle is static, so this subscription is removed when the window closes to
+			// keep the window from staying reachable and raising Idle.
 			System.Windows.Interop.ComponentDispatcher.ThreadIdle += OnRunIdle;
+			this.Closed += (s, args) => System.Windows.Interop.ComponentDispatcher.ThreadIdle -= OnRunIdle;
 		}
 
 		/// <summary>
