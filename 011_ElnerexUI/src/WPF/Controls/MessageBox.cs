@@ -59,8 +59,8 @@ namespace Elnerex.UI.WPF.Controls
 
 			var msgResult = MessageBoxResult.None;
 
-			// The close button gives None, which is returned as is, so Cancel or No from the close
-			// button shows up to callers as None, never as Cancel or No.
+			// The close button gives None, which is mapped to Cancel or No when the close button
+			// carries that choice.
 			switch (result)
 			{
 				case wpfui.MessageBoxResult.Primary:
@@ -72,6 +72,9 @@ namespace Elnerex.UI.WPF.Controls
 					msgResult = buttons == MessageBoxButton.YesNo || buttons == MessageBoxButton.YesNoCancel ? MessageBoxResult.No : MessageBoxResult.Cancel;
 					break;
 				case wpfui.MessageBoxResult.None:
+					msgResult = buttons == MessageBoxButton.YesNo ? MessageBoxResult.No
+						: buttons == MessageBoxButton.OKCancel || buttons == MessageBoxButton.YesNoCancel ? MessageBoxResult.Cancel
+						: MessageBoxResult.None;
 					break;
 			}
 
