@@ -62,7 +62,10 @@ namespace Elnerex.UI.WPF.Controls
         {
             Action closeWndAction = () =>
             {
-                this.DialogResult = true;
+                if (!IsClosed)
+                {
+                    this.DialogResult = true;
+                }
             };
 
             Action act = () =>
