@@ -24,8 +24,8 @@ namespace Elnerex.UI.WPF.Converters
 
 		public virtual object Convert(object value, Type targetType, object parameter, CultureInfo culture)
 		{
-			// A null source value throws here, because Equals is called on it.
-			return value.Equals(OptionValue);
+			// A null source value is compared safely, because the static Equals is used.
+			return object.Equals(value, OptionValue);
 		}
 
 		/// <summary>
@@ -59,7 +59,7 @@ namespace Elnerex.UI.WPF.Converters
 		/// </summary>
 		public override object Convert(object value, Type targetType, object parameter, CultureInfo culture)
 		{
-			return !value.Equals(OptionValue);
+			return !object.Equals(value, OptionValue);
 		}
 
 		public override object ConvertBack(object isChecked, Type targetType, object parameter, CultureInfo culture)
