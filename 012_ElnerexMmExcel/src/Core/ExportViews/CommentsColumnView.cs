@@ -5,6 +5,7 @@ using Elnerex.MmExcel.Properties;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using System.Net;
 
 namespace Elnerex.MmExcel.Core.ExportViews
 {
@@ -68,8 +69,8 @@ namespace Elnerex.MmExcel.Core.ExportViews
 
         internal static string FormatHtmlComments(IEnumerable<TopicData.Comment> comments)
         {
-            // Author and text are inserted without HTML escaping.
-            var htmlComments = comments.Select(c => $"<b>{c.Author} {c.Date?.ToString("g", CultureInfo.CurrentCulture) ?? string.Empty}</b><br/>{c.Text}").ToList();
+            // Author and text are HTML-escaped before they are inserted.
+            var htmlComments = comments.Select(c => $"<b>{WebUtility.HtmlEncode(c.Author)} {c.Date?.ToString("g", CultureInfo.CurrentCulture) ?? string.Empty}</b><br/>{WebUtility.HtmlEncode(c.Text)}").ToList();
             // Entries are separated by two line breaks, and the whole result is wrapped in a body
             // element.
             return $"<body>{string.Join("<br/><br/>", htmlComments)}</body>";
