@@ -271,7 +271,7 @@ namespace Elnerex.IO.Grid.Excel
         /// </summary>
         internal static string BuildCustomCurrencyFormat(Elnerex.AddInLibrary.Data.CurrencyFormat format)
         {
-            string value = "0." + new string('0', format.DecimalPaces);
+            string value = format.DecimalPaces == 0 ? "0" : "0." + new string('0', format.DecimalPaces);
             var positiveFormat = BuildCurrencyPositiveSectionFormat(format.PositiveRepresentation, format.Symbol, value);
             var negativeFormat = BuildCurrencyNegativeSectionFormat(format.NegativeRepresentation, format.Symbol, value);
             return positiveFormat + ";" + negativeFormat;
