@@ -54,6 +54,21 @@ namespace ElnerexIO.Tests
         }
 
         [Fact]
+        public async Task ExcelWriterShowsWholeCurrencyAmountsWithoutADecimalPoint()
+        {
+            var path = TestFiles.Path("currency.xlsx");
+            using (var writer = WriterFactory.BuildWriter(WriteFormat.Excel, path, null))
+            {
+                writer.Initialize("Map", false);
+                Assert.True(writer.SetCellCurrencyValue(0, 0, 12, new CurrencyFormat { Symbol = "$", DecimalPaces = 0 }));
+                Assert.True(await writer.FinalizeAsync(CancellationToken.None));
+            }
+
+            using (var workbook = new ClosedXML.Excel.XLWorkbook(path))
+                Assert.Equal("$12", workbook.Worksheet(1).Cell(1, 1).GetFormattedString());
+        }
+
+        [Fact]
         public async Task CsvWriterQuotesEveryValueWithItsSeparatorAndBom()
         {
             var path = TestFiles.Path("output.csv");
