@@ -77,6 +77,17 @@ namespace ElnerexMmExcel.Tests
         }
 
         [Fact]
+        public void ExportsCommentsWithMarkupCharactersIntoTheCellNoteAsWritten()
+        {
+            Document doc = _app.Documents.Add("Review");
+            doc.CentralTopic.AddSubTopic("Design").Comments.Add("Ann", "ann@127.0.0.1", new DateTime(2024, 1, 3), "Use <b> if 1 < 2 & 3 > 2");
+            string path = Export("Export to Excel", "comments.xlsx");
+
+            using (var workbook = new ClosedXML.Excel.XLWorkbook(path))
+                Assert.EndsWith("Use <b> if 1 < 2 & 3 > 2", workbook.Worksheet(1).CellsUsed().Single(c => c.HasComment).GetComment().Text);
+        }
+
+        [Fact]
         public void ExportsAMapToCsvWithQuotedValuesAndTextPercentages()
         {
             BuildMap();
