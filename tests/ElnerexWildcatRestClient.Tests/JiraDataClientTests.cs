@@ -178,6 +178,12 @@ public sealed class JiraDataClientTests : IDisposable
         // Unchanged, nothing is sent.
         topic = (JObject)await client.RefreshItemAsync("10002", Query("10000"), CancellationToken.None);
         Assert.False((bool)await client.EditItemAsync(topic, Query("10000"), CancellationToken.None));
+
+        // An issue without a due date gets one.
+        var undated = (JObject)await client.RefreshItemAsync("10001", Query("10000"), CancellationToken.None);
+        undated["dueDate"] = new JArray(topic["dueDate"][0]);
+        Assert.True((bool)await client.EditItemAsync(undated, Query("10000"), CancellationToken.None));
+        Assert.Equal("2031-04-01", (string)m_server.FindIssue("DEMO-1").Fields["duedate"]);
     }
 
     [Fact]
