@@ -196,6 +196,27 @@ public sealed class O365ClientTests : IDisposable
     }
 
     [Fact]
+    public async Task Planner_GroupsTheTasksOfAllMyPlansByTheBucketsOfTheirOwnPlan()
+    {
+        var team = m_server.AddGroup("Team");
+        foreach (var (planTitle, bucket, title) in new[] { ("Launch", "Press", "Press kit"), ("Fair", "Stand", "Booth") })
+        {
+            var plan = m_server.AddPlan(team, planTitle);
+            m_server.AddPlannerTask(plan, m_server.AddBucket(plan, bucket), Json($@"{{ title: '{title}', assignments: {{ '{m_server.MeId}': {{ orderHint: ' !' }} }} }}"));
+        }
+        var client = Connect<PlannerDataClient>(new PlannerDataSourceType(m_host), EmjRemoteConnectionType.OnRoad);
+        var query = JObject.FromObject(new PlannerQuery
+        {
+            Name = "My tasks", PlanId = PlannerPlanUtilities.c_dynamicPlanMyTasksId, GroupByEnabled = true, GroupByFieldId = "bucketId",
+            Mappings = Mappings(("title", TF.Text)),
+        });
+
+        var tree = await client.RefreshQueryAsync(query, CancellationToken.None);
+        Assert.Equal(new[] { "Bucket: Press: Press kit", "Bucket: Stand: Booth" },
+            tree["subtopics"].Select(b => (string)b["text"][0]["values"][0] + ": " + string.Join(", ", b["subtopics"].Select(t => (string)Values(t, "text", "title")[0]))));
+    }
+
+    [Fact]
     public async Task Planner_SendsTopicsToAPlan()
     {
         var plan = m_server.AddPlan(m_server.AddGroup("Team"), "Launch");
