@@ -253,5 +253,37 @@ namespace MMSharePointConnector.Tests
                 settings.Reset();
             }
         }
+
+        [Fact]
+        public void XmlActivityLog_EachRunKeepsOneFileOfItsOwn()
+        {
+            var settings = (ApplicationSettingsBase)typeof(SPConnectorAddIn).Assembly.GetType("MMSharePointConnector.Properties.Settings")
+                .GetProperty("Default").GetValue(null);
+            settings["LogActivityToXmlFile"] = true;
+            try
+            {
+                string logFolder = null;
+                foreach (string run in new[] { "First", "Second" })
+                {
+                    Connect();
+                    logFolder = MMUtils.GetPath(MMUtils.SPAIDirectory.Logging);
+                    // Each sync saves the log as SyncManager does when it ends; disconnecting saves it once more.
+                    foreach (string sync in new[] { "sync 1", "sync 2" })
+                    {
+                        MMAppContext.Instance.AddInReporter.AddMessage(string.Empty, run + sync, run + " run, " + sync, ReporterMessageType.Standard, false);
+                        MMUtils.SaveXMLLog();
+                    }
+                    Disconnect();
+                }
+
+                Assert.Equal(new[] { "First run, sync 1 First run, sync 2", "Second run, sync 1 Second run, sync 2" },
+                    Directory.GetFiles(logFolder, "SyncActivity*.xml").Select(f => string.Join(" ",
+                        System.Xml.Linq.XDocument.Load(f).Root.Elements().Select(m => m.Value))).OrderBy(t => t));
+            }
+            finally
+            {
+                settings.Reset();
+            }
+        }
     }
 }
