@@ -217,6 +217,26 @@ namespace MMSharePointConnector.Tests
                 + "\n  report.pdf | link=~/Shared%20Documents/report.pdf", Tree(docs));
         }
         [Fact]
+        public void NumberColumns_GiveTheirValueAndDecimalPlacesToTheProperties()
+        {
+            JObject list = JObject.Parse(File.ReadAllText(_tasksFile));
+            ((JArray)list["Columns"]).Add(JObject.Parse(@"{""Name"":""Visitors"",""Type"":""Integer""}"));
+            ((JArray)list["Columns"]).Add(JObject.Parse(@"{""Name"":""Weight"",""Type"":""Number"",""Decimals"":1}"));
+            list["Items"][0]["Visitors"] = "40000";
+            list["Items"][0]["Weight"] = "2.5";
+            File.WriteAllText(_tasksFile, list.ToString());
+            Connect();
+            SyncDefinition query = TasksQuery("Urgent", "(1) High");
+            query.SiteListViews.Single().FieldMappings = new List<SPFieldMapping> { new SPFieldMapping { InternalName = "Title", TopicField = TopicField.Text },
+                new SPFieldMapping { InternalName = "Visitors", TopicField = TopicField.PropertyInteger }, new SPFieldMapping { InternalName = "Weight", TopicField = TopicField.PropertyNumber } };
+
+            Topic report = NewPart(query).SubTopics[1];
+            Assert.StartsWith("Write report | Visitors=40000 | Weight=2.5 |", Tree(report));
+            CustomProperty weight = report.DataContainer.CustomProperties.CustomPropertyCollection.Cast<CustomProperty>().Single(p => p.CustomPropertyName.EndsWith("/Weight"));
+            Assert.Equal(1, weight.CustomPropertyFormat.DecimalPlaces);
+        }
+
+        [Fact]
         public void RefreshSelected_UpdatesChangedItemsAndRemovesOrMarksGoneOnesAsTopicDeletorDoes()
         {
             Connect();
