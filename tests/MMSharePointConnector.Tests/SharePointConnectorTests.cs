@@ -135,6 +135,10 @@ namespace MMSharePointConnector.Tests
             Directory.CreateDirectory(Path.GetDirectoryName(ConnectionsFile));
             File.WriteAllText(ConnectionsFile, "<?xml version=\"1.0\"?><SPSiteConnections><Items><SPSiteConnection><Key>k1</Key>"
                 + "<DisplayName>Team</DisplayName><SiteUrl>" + TeamUrl + "</SiteUrl></SPSiteConnection></Items></SPSiteConnections>");
+            // An earlier session's log: the new entries follow it.
+            string logs = Path.Combine(Path.GetDirectoryName(ConnectionsFile), "logs"), earlier = "An earlier session's entry" + Environment.NewLine;
+            Directory.CreateDirectory(logs);
+            File.WriteAllText(logs + "\\MMSharepointConnector.log", earlier);
 
             Connect();
 
@@ -163,7 +167,8 @@ namespace MMSharePointConnector.Tests
             Assert.Empty(_app.Events.Cast<Event>());
             Assert.Equal(0, _app.OptionPanes.Count);
             Assert.Null(MMAppContext.Instance.MMApp);
-            Assert.True(new FileInfo(log).Length > 0);
+            Assert.StartsWith(earlier, File.ReadAllText(log));
+            Assert.True(new FileInfo(log).Length > earlier.Length);
         }
 
         [Fact]
