@@ -301,6 +301,20 @@ namespace MMSharePointConnector.Tests
         }
 
         [Fact]
+        public void PeriodicRefresh_WaitsWhileATopicOfTheMapPartIsEdited()
+        {
+            Settings.Default.PeriodicRefreshEnabled = true;
+            Settings.Default.PeriodicRefreshInterval = 300;
+            Connect();
+            Topic part = NewPart(TasksQuery("Urgent", "(1) High"));
+            EditItems(items => items[2]["Title"] = "Call Bob now");
+            part.SubTopics[1].Text = "Write long report";
+            DateTime end = DateTime.Now.AddSeconds(2);
+            Pump(() => DateTime.Now > end);
+            Assert.Equal("Call Bob", part.SubTopics[2].Text);
+        }
+
+        [Fact]
         public void MapPartCommands_CancelSyncShowErrorDetailsAndDisconnect()
         {
             Connect();
