@@ -126,6 +126,7 @@ namespace O365Comm.Connectors
             switch (value)
             {
                 case null: return string.Empty;
+                case DateTime d when d == DateTime.MaxValue: return string.Empty; // the library's empty date
                 case string s: return s;
                 case DateTime d: return (d.Kind == DateTimeKind.Local ? d.ToUniversalTime() : d).ToString("yyyy-MM-ddTHH:mm:ssZ", CultureInfo.InvariantCulture);
                 case bool b: return b ? "1" : "0";
