@@ -182,6 +182,20 @@ namespace MMSharePointConnector.Tests
         }
 
         [Fact]
+        public void ClearedDueDate_ClearsTheItemsColumn()
+        {
+            Topic plan = AddTopic("Plan the launch");
+            plan.Task.DueDate = new DateTime(2025, 3, 14);
+            Assert.True(Send(plan).Item1);
+
+            // The host's "no date" clears the due date.
+            plan.Task.DueDate = new DateTime(1899, 12, 30);
+            Pump(() => (string)Items[0]["DueDate"] != "2025-03-14T00:00:00Z");
+
+            Assert.Equal(string.Empty, (string)Items.Single()["DueDate"]);
+        }
+
+        [Fact]
         public void GoToItem_OpensItsViewOrEditFormInTheViewer()
         {
             Topic item = AddTopic("Plan the launch");
