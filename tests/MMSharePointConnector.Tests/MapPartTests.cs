@@ -237,6 +237,18 @@ namespace MMSharePointConnector.Tests
         }
 
         [Fact]
+        public void QueryWindow_AListWhoseSchemaReadFails_LeavesTheOtherListsOffered()
+        {
+            // Two columns of one name: reading this list's schema throws.
+            File.WriteAllText(Path.Combine(Path.GetDirectoryName(_tasksFile), "broken.json"), @"{""Title"":""Broken"",""Type"":""Tasks"",
+  ""Columns"":[{""Name"":""Title"",""Type"":""Text""},{""Name"":""Title"",""Type"":""Text""}],""Views"":[{""Title"":""All"",""Default"":true,""Fields"":[""Title""]}]}");
+            Connect();
+            var signIn = AppSiteConnections.Connections.Items.Single().AuthenticateAsync(false, new string[0], CancellationToken.None, null);
+            Pump(() => signIn.IsCompleted);
+            QueryWindow(QueryFilterType.MsLists, "Tasks");
+        }
+
+        [Fact]
         public void RefreshSelected_UpdatesChangedItemsAndRemovesOrMarksGoneOnesAsTopicDeletorDoes()
         {
             Connect();
