@@ -276,6 +276,19 @@ namespace MMSharePointConnector.Tests
         }
 
         [Fact]
+        public void RichNotesWithARelativeImage_StillFillTheWholeTopic()
+        {
+            JObject list = JObject.Parse(File.ReadAllText(_tasksFile));
+            list["Columns"][1]["TextType"] = "RichText";
+            list["Items"][0]["Body"] = "<div>Two pages <img src=\"chart.png\" /></div>";
+            File.WriteAllText(_tasksFile, list.ToString());
+            Connect();
+            Assert.Equal("Urgent | SPSiteConnections=Team"
+                + "\n  Write report | notes=Two pages | start=05-05 | due=05-09 | priority=1 | resources=Ann Lee | tag=Red | tag=Blue | Cost=12.5 | link=~/Lists/Tasks/DispForm.aspx?ID=1"
+                + "\n  Call Bob | priority=1 | Cost= | link=~/Lists/Tasks/DispForm.aspx?ID=3", Tree(NewPart(TasksQuery("Urgent", "(1) High"))));
+        }
+
+        [Fact]
         public void SearchMapPart_FillsFromTheSearchResults()
         {
             Connect();
