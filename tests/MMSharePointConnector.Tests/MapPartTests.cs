@@ -24,7 +24,7 @@ using WinForms = System.Windows.Forms;
 
 namespace MMSharePointConnector.Tests
 {
-    /// <summary>Map parts (issue 12): made from a query, refreshed from the stand-in's site folder into topics.</summary>
+    /// <summary>Map parts: made from a query, refreshed from the stand-in's site folder into topics.</summary>
     public class MapPartTests : IDisposable
     {
         private const string TeamUrl = "https://fabrikam.example/sites/team/";

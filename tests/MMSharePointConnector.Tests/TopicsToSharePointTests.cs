@@ -17,7 +17,7 @@ using Resources = MMSharePointConnector.Properties.Resources;
 
 namespace MMSharePointConnector.Tests
 {
-    /// <summary>Topics back to SharePoint (issue 13): send, two-way sync, go to item, a refused write.</summary>
+    /// <summary>Topics back to SharePoint: send, two-way sync, go to item, a refused write.</summary>
     public class TopicsToSharePointTests : IDisposable
     {
         // A site of its own for each test: the add-in keeps the sites and lists it has read for the whole process.
