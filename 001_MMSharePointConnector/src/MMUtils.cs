@@ -3303,7 +3303,7 @@ namespace MMSharePointConnector
 
             // A map part that was not requested is then tested as a synchronized topic in the
             // branch below.
-            if (MMHelpers.MMTopic.IsSPAIMapPart(aTopic) && ((spMapTopicType & MapSpTopicType.MapPart) != (MapSpTopicType)0))
+            if (MMHelpers.MMTopic.IsSPAIMapPart(aTopic) && ((spMapTopicType & MapSpTopicType.MapPart) != 0))
             {
                 if (!(spTopics.Any(t => t.Guid == aTopic.Guid)))
                         spTopics.Add(aTopic);
@@ -3329,9 +3329,9 @@ namespace MMSharePointConnector
                 }
 
                 if (
-                    (isStandAlone && ((spMapTopicType & MapSpTopicType.Standalone) != (MapSpTopicType)0))
+                    (isStandAlone && ((spMapTopicType & MapSpTopicType.Standalone) != 0))
                     ||
-                    (!isStandAlone && ((spMapTopicType & MapSpTopicType.MapPartSub) != (MapSpTopicType)0))
+                    (!isStandAlone && ((spMapTopicType & MapSpTopicType.MapPartSub) != 0))
                    )
                 {
                     if ( ! ( spTopics.Any( t => t.Guid == aTopic.Guid ) ) )

@@ -32,7 +32,7 @@ namespace MMSharePointConnector
                 {
                     // The array is matched to the delegate's parameters by position, so its order
                     // and types must stay in step with the form's method signature.
-                    object[] pList = { parentKey, key, message, (ReporterMessageType)messageType, timeStamp };
+                    object[] pList = { parentKey, key, message, messageType, timeStamp };
                     _frmReporter.BeginInvoke(_frmReporter.AddMessage, pList);
                 }
                 else

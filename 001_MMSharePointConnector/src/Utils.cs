@@ -701,7 +701,7 @@ namespace MMSharePointConnector
 		{	// Taking in a reference date, find the first day of the Week :
 			// If the FirstDayOfWeek is Sunday and Monday for example is the 1st, then Sunday is 1 - 2 and the result should be Sunday the 30th
 			// Thus, Sunday's enum value i.e. 0, minus Monday's enum value or 1 equals 1 - 2 = -1.  This is added to Monday to equal the first day of week i.e. Sunday
-			double offsetNum = (int) (FirstDayOfWeek - referenceDate.DayOfWeek);
+			double offsetNum = FirstDayOfWeek - referenceDate.DayOfWeek;
 			return referenceDate.AddDays(offsetNum);
 		}
 
@@ -714,7 +714,7 @@ namespace MMSharePointConnector
 		{	// Taking in a reference date, find the last day of the Week :
 			// If the FirstDayOfWeek is Sunday and Monday for example is the 1st, then Saturday is 0 - 1 and the result should be Saturday.
 			// Thus, Saturday's enum value i.e. 6, minus Monday's enum value or 1 equals 1 - 2 = 5.  This is added to Monday to equal the last day of week i.e. Saturday
-			double offsetNum = (int) (LastDayOfWeek - referenceDate.DayOfWeek);
+			double offsetNum = LastDayOfWeek - referenceDate.DayOfWeek;
 			return referenceDate.AddDays(offsetNum);
 		}
 

@@ -42,7 +42,7 @@ namespace MmAddInUI.Tests
 		public async Task AnAsyncRunKeepsTheCommandExecutingUntilItsTaskEnds()
 		{
 			var work = new TaskCompletionSource<bool>();
-			var command = new RelayCommand(p => (Task)work.Task);
+			var command = new RelayCommand(p => work.Task);
 
 			command.Execute(null);
 			Assert.True(command.IsExecuting);

@@ -1286,7 +1286,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
             {
                return jsonUsers;
             }
-            var query = (queryObject as JObject) != null && queryObject.Children().Any() ? queryObject.ToObject<JiraQuery>() : null;
+            var query = queryObject != null && queryObject.Children().Any() ? queryObject.ToObject<JiraQuery>() : null;
             queryObject = null;
             if (query == null)
             {
@@ -1789,7 +1789,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData
                         SubNodes = subKeys
                            .Select(subKey => issues.FirstOrDefault(i => i.Key == subKey))
                            .Where(i => i != null)
-                           .Select(i => buildTreeNode(i as JiraIssue))
+                           .Select(i => buildTreeNode(i))
                            .ToList()
                      };
                      // A visited key is removed from hierarchy once its subtree is built. After

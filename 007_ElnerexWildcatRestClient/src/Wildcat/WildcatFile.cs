@@ -31,7 +31,7 @@ namespace Elnerex.Wildcat.RestClient.Wildcat
             if (CheckedOut)
             {
                 CheckedOutBy = (string)jObject["checkedOutBy"];
-                CheckedOutDate = ((JToken)jObject["checkedOutDate"]).ToDateTime();
+                CheckedOutDate = jObject["checkedOutDate"].ToDateTime();
                 CheckoutToken = (string)jObject["checkoutToken"];
                 CheckoutUserAgent = (string)jObject["checkoutUserAgent"];
             }
@@ -107,7 +107,7 @@ namespace Elnerex.Wildcat.RestClient.Wildcat
             VersionCreatedBy = (string)jObject["versionCreatedBy"];
             // A non-nullable property, unlike CheckedOutDate, so the date must be present in the
             // JSON.
-            VersionCreatedDate = ((JToken)jObject["versionCreatedDate"]).ToDateTime();
+            VersionCreatedDate = jObject["versionCreatedDate"].ToDateTime();
         }
 
         /// <summary>

@@ -26,9 +26,8 @@ namespace Elnerex.MmExcel.Core
         {
             get
             {
-                // If Levels is null, the cast yields null. The layout is valid only when it has at
-                // least one level.
-                var levels = this.Levels as List<Level>;
+                // The layout is valid only when it has at least one level (a null Levels is not).
+                var levels = this.Levels;
                 if (levels == null)
                 {
                     return false;

@@ -15,7 +15,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             : base (client.Host.HostHWND)
         {
             var viewModel = new TodoSendToViewModel();
-            viewModel.Initialize(client, this as IBaseSendToDialogService);
+            viewModel.Initialize(client, this);
 
             Init(viewModel);
         }
@@ -27,7 +27,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteData.O365Int
             : base (client.Host.HostHWND)
         {
             var viewModel = new TodoSendToViewModel();
-            viewModel.Initialize(client, query, this as IBaseSendToDialogService);
+            viewModel.Initialize(client, query, this);
 
             Init(viewModel);
         }

@@ -97,7 +97,7 @@ namespace Elnerex.UI.WPF.Behaviors
                 // applied, because that event fires once per window.
                 window.SourceInitialized -= handler;
                 // When true, the bit goes in the third argument; when false, in the second.
-                WinApi.ModifyStyle(new WindowInteropHelper(window).Handle, addStyle ? 0 : (int)MinimumBox, addStyle ? (int)MinimumBox : 0);
+                WinApi.ModifyStyle(new WindowInteropHelper(window).Handle, addStyle ? 0 : MinimumBox, addStyle ? MinimumBox : 0);
             };
 
             window.SourceInitialized += handler;
@@ -116,7 +116,7 @@ namespace Elnerex.UI.WPF.Behaviors
             handler = (s, e) =>
             {
                 window.SourceInitialized -= handler;
-                WinApi.ModifyStyle(new WindowInteropHelper(window).Handle, addStyle ? 0 : (int)MaximizeBox, addStyle ? (int)MaximizeBox : 0);
+                WinApi.ModifyStyle(new WindowInteropHelper(window).Handle, addStyle ? 0 : MaximizeBox, addStyle ? MaximizeBox : 0);
             };
 
             window.SourceInitialized += handler;
@@ -137,7 +137,7 @@ namespace Elnerex.UI.WPF.Behaviors
                 window.SourceInitialized -= handler;
                 // Removing the caption bits removes the title bar, together with the buttons shown
                 // on it.
-                WinApi.ModifyStyle(new WindowInteropHelper(window).Handle, addStyle ? 0 : (int)CaptionStyle, addStyle ? (int)CaptionStyle : 0);
+                WinApi.ModifyStyle(new WindowInteropHelper(window).Handle, addStyle ? 0 : CaptionStyle, addStyle ? CaptionStyle : 0);
             };
 
             window.SourceInitialized += handler;

@@ -277,7 +277,7 @@ namespace Elnerex.MmExcel.Core.ImportViews
             Name = formulaProperty.Name,
             ReadOnly = formulaProperty.ReadOnly,
             Format = inheritedProperty.Format,
-            FormattingOptions = (object)inheritedProperty.FormattingOptions
+            FormattingOptions = inheritedProperty.FormattingOptions
           };
           done = writer.AddProperty(formulaProperty) && (writer.AddFormula(formula) != null);
         }
