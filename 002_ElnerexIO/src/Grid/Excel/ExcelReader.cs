@@ -215,17 +215,17 @@ namespace Elnerex.IO.Grid.Excel
                             // integer or double and may be refined from a custom format string.
                             switch (style.Number)
                             {
-                                case 5:
-                                case 6:
-                                case 7:
-                                case 8:
+                                case (int)ExcelCellFormat.PredefinedFormats.Currency:
+                                case (int)ExcelCellFormat.PredefinedFormats.CurrencyRed:
+                                case (int)ExcelCellFormat.PredefinedFormats.Currency2Decimals:
+                                case (int)ExcelCellFormat.PredefinedFormats.CurrencyRed2Decimals:
                                     valueType = GridValueType.Currency;
                                     break;
-                                case 9:
-                                case 10:
+                                case (int)ExcelCellFormat.PredefinedFormats.Percentage:
+                                case (int)ExcelCellFormat.PredefinedFormats.Percentage2Decimals:
                                     valueType = GridValueType.Percentage;
                                     break;
-                                case 49:
+                                case (int)ExcelCellFormat.PredefinedFormats.Text:
                                     valueType = GridValueType.String;
                                     break;
                                 default:

@@ -1050,13 +1050,13 @@ namespace Elnerex.IO.Grid.Excel
                 case GridDateTimeFormat.DateOnly:
                     // These are built-in number format indexes of the spreadsheet format. Any
                     // value that is not listed leaves the style's number format unchanged.
-                    style.Number = 14; // Short date format.
+                    style.Number = (int)ExcelCellFormat.PredefinedFormats.DateOnly; // Short date format.
                     break;
                 case GridDateTimeFormat.TimeOnly:
-                    style.Number = 20; // Short time format.
+                    style.Number = (int)ExcelCellFormat.PredefinedFormats.TimeOnly; // Short time format.
                     break;
                 case GridDateTimeFormat.DateAndTime:
-                    style.Number = 22; // General date time format.
+                    style.Number = (int)ExcelCellFormat.PredefinedFormats.DateAndTime; // General date time format.
                     break;
             }
         }
@@ -1138,10 +1138,10 @@ namespace Elnerex.IO.Grid.Excel
                 switch (decimalPlaces.Value)
                 {
                     case 0:
-                        style.Number = 1; // 0
+                        style.Number = (int)ExcelCellFormat.PredefinedFormats.Numeric; // 0
                         break;
                     case 2:
-                        style.Number = 2; // 0.00
+                        style.Number = (int)ExcelCellFormat.PredefinedFormats.Numeric2Decimals; // 0.00
                         break;
                     default:
                         {
@@ -1156,16 +1156,16 @@ namespace Elnerex.IO.Grid.Excel
         {
             // A null value falls back to two decimal places, the same as passing 2.
             if (decimalPlaces == null)
-                style.Number = 10; // 0.00%
+                style.Number = (int)ExcelCellFormat.PredefinedFormats.Percentage2Decimals; // 0.00%
             else
             {
                 switch (decimalPlaces.Value)
                 {
                     case 0:
-                        style.Number = 9; // 0%
+                        style.Number = (int)ExcelCellFormat.PredefinedFormats.Percentage; // 0%
                         break;
                     case 2:
-                        style.Number = 10; // 0.00%
+                        style.Number = (int)ExcelCellFormat.PredefinedFormats.Percentage2Decimals; // 0.00%
                         break;
                     default:
                         {
@@ -1180,7 +1180,7 @@ namespace Elnerex.IO.Grid.Excel
         {
             // A null format uses the built-in generic currency format.
             if (format == null)
-                style.Number = 5; // $#,##0;($#,##0);
+                style.Number = (int)ExcelCellFormat.PredefinedFormats.Currency; // $#,##0;($#,##0);
             else
                 style.Custom = ExcelCellFormat.BuildCustomCurrencyFormat(format);
         }
@@ -1198,11 +1198,11 @@ namespace Elnerex.IO.Grid.Excel
                 sheetName = string.Format(Resources.SheetName_Format, proposedSheetName, count);
                 // Sheet names in the file format are limited to 31 characters. The base name is
                 // shortened by the overflow so the numbered suffix always fits.
-                if (sheetName.Length > 31)
+                if (sheetName.Length > c_maxSheetNameLength)
                 {
                     // Math.Max stops the substring length from going negative when the suffix
                     // alone is longer than the limit.
-                    var prefix = proposedSheetName.Substring(0, Math.Max(proposedSheetName.Length - (sheetName.Length - 31), 0)).Trim();
+                    var prefix = proposedSheetName.Substring(0, Math.Max(proposedSheetName.Length - (sheetName.Length - c_maxSheetNameLength), 0)).Trim();
                     sheetName = string.Format(Resources.SheetName_Format, prefix, count);
                 }
             }
