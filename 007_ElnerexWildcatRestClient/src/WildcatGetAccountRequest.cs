@@ -32,8 +32,7 @@ namespace Elnerex.Wildcat.RestClient
             // failure.
             _accountId = accountId;
             string url = AccountRequestsUrls.GetAccountUrl(_accountId);
-            bool success = SendGetRequest(url);
-            return success;
+            return SendGetRequest(url);
         }
 
         // sends the appropriate send request to the server

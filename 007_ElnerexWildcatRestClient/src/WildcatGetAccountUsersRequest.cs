@@ -52,8 +52,7 @@ namespace Elnerex.Wildcat.RestClient
             _accountRefId = accountRefId;
             _accountRole = accountRole;
             string url = UserRequestsUrls.GetAccountUsersUrl(_accountRefId, _accountRole);
-            bool success = SendGetRequest(url);
-            return success;
+            return SendGetRequest(url);
         }
 
         // sends the appropriate send request to the server

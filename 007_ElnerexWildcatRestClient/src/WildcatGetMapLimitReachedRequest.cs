@@ -33,8 +33,7 @@ namespace Elnerex.Wildcat.RestClient
             _accountId = accountId;
             _rootFolderId = rootFolderId;
             var url = AccountRequestsUrls.GetMapLimitReachedUrl(_accountId, _rootFolderId);
-            bool success = SendGetRequest(url);
-            return success;
+            return SendGetRequest(url);
         }
 
         // sends the appropriate send request to the server

@@ -41,8 +41,7 @@ namespace Elnerex.Wildcat.RestClient
             // when a retry is allowed.
             _userId = userId;
             string url = UserRequestsUrls.GetUserUrl(_userId);
-            bool success = SendGetRequest(url);
-            return success;
+            return SendGetRequest(url);
         }
 
         // sends the appropriate send request to the server

@@ -991,14 +991,12 @@ namespace MindManagerViewer
         /// <returns></returns>
         private bool IsCloudShareLink(string url)
         {
-            bool isCloudLink = _appHelper.Application.Utilities.IsCloudShareLink(url);
-            return isCloudLink;
+            return _appHelper.Application.Utilities.IsCloudShareLink(url);
         }
 
         private bool IsRemoteMapLink(string url)
         {
-            bool isRemoteMapLink=_appHelper.Application.RemotePlacesManager.IsRemoteMapUrl(url);
-            return isRemoteMapLink;
+            return _appHelper.Application.RemotePlacesManager.IsRemoteMapUrl(url);
         }
 
         /// <summary>

@@ -10,11 +10,10 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         /// </summary>
         public static IRemoteRequestHost CreateHost(CancellationToken? cancellationToken = null)
         {
-            var res = new RequestHost()
+            return new RequestHost()
             {
                 CancellationToken = cancellationToken ?? CancellationToken.None
             };
-            return res;
         }
 
         /// <summary>
@@ -31,8 +30,7 @@ namespace Elnerex.Wildcat.RestClient.RemoteFiles
         {
             // A null host gives a null window, so dialogs open without an owner.
             if (host == null) return null;
-            IWin32Window hostWindow = new Win32Window(host.HostHWND);
-            return hostWindow;
+            return new Win32Window(host.HostHWND);
         }
 
         public static CancellationToken GetCancellationToken(this IRemoteRequestHost host)

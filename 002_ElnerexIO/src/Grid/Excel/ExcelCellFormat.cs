@@ -246,10 +246,9 @@ namespace Elnerex.IO.Grid.Excel
         /// </summary>
         internal static string BuildCustomRealFormat(int decimalPlaces)
         {
-            var value = decimalPlaces > 0
+            return decimalPlaces > 0
                 ? $"0.{new string('0', decimalPlaces)}"
                 : "0";
-            return value;
         }
 
         /// <summary>
@@ -257,10 +256,9 @@ namespace Elnerex.IO.Grid.Excel
         /// </summary>
         internal static string BuildCustomPercentageFormat(int decimalPlaces)
         {
-            var value = decimalPlaces > 0
+            return decimalPlaces > 0
                 ? $"0.{new string('0', decimalPlaces)}%"
                 : "0%";
-            return value;
         }
 
         /// <summary>

@@ -681,8 +681,7 @@ namespace Elnerex.IO.Grid.Excel
 
             public SD.Color GetCellBackgroundColor(int row, int column)
             {
-                SD.Color bkColor = m_worksheet.Cells[row, column].GetStyle().ForegroundColor;
-                return bkColor;
+                return m_worksheet.Cells[row, column].GetStyle().ForegroundColor;
             }
             #endregion
         }

@@ -213,8 +213,7 @@ namespace Elnerex.IO.Grid.Excel
             var ltName = CellName(ltRow, ltColumn);
             var rbName = CellName(rbRow, rbColumn);
 
-            var name = ltName + c_rangeSeparator + rbName;
-            return name;
+            return ltName + c_rangeSeparator + rbName;
         }
         /// <summary>
         /// The pattern allows no '$' and needs both ends. Any exception yields false with all four

@@ -49,8 +49,7 @@ namespace Elnerex.MmExcel.Core.ImportViews
 
     internal static bool HasData(TopicData topicData)
     {
-      bool res = topicData?.Hyperlinks?.Any(h => HasData(h)) ?? false;
-      return res;
+      return topicData?.Hyperlinks?.Any(h => HasData(h)) ?? false;
     }
 
     private static bool HasData(TopicData.Hyperlink hyperlink)
