@@ -91,6 +91,19 @@ namespace MMSharePointConnector.SPConnector
             var maxParallelRequests = 5;
             var crtRequests = 0;
             var tasks = new List<Task<bool>>();
+            // A list whose read fails only drops out of the result; cancellation still ends the wait.
+            async Task waitForTasksSoFar()
+            {
+                try
+                {
+                    _ = await Task
+                        .WhenAll(tasks)
+                        .ConfigureAwait(false);
+                }
+                catch (Exception) when (!cancellationToken.IsCancellationRequested)
+                {
+                }
+            }
             foreach (List list in spLists)
             {
                 tasks.Add(GetListInfoAsync(list, cancellationToken));
@@ -99,27 +112,11 @@ namespace MMSharePointConnector.SPConnector
                 // final wait covers 11 and 12.
                 if (++crtRequests == maxParallelRequests)
                 {
-                    try
-                    {
-                        _ = await Task
-                            .WhenAll(tasks)
-                            .ConfigureAwait(false);
-                    }
-                    catch (Exception) when (!cancellationToken.IsCancellationRequested)
-                    {
-                    }
+                    await waitForTasksSoFar().ConfigureAwait(false);
                     crtRequests = 0;
                 }
             }
-            try
-            {
-                _ = await Task
-                    .WhenAll(tasks)
-                    .ConfigureAwait(false);
-            }
-            catch (Exception) when (!cancellationToken.IsCancellationRequested)
-            {
-            }
+            await waitForTasksSoFar().ConfigureAwait(false);
 
             cancellationToken.ThrowIfCancellationRequested();
             // Index i of tasks lines up with element i of spLists, so the input must enumerate the
