@@ -877,6 +877,7 @@ namespace MindManagerViewer
                                 if (opened)
                                 {
                                     pCancel = true;
+                                    _openingType.OpenExernally = false;
                                     return;
                                 }
                             }
@@ -898,6 +899,7 @@ namespace MindManagerViewer
                             bool opened = OpenPdfWithPageNumber(linkTarget, pageNum);
                             if (opened)
                             {
+                                _openingType.OpenExernally = false;
                                 return;  // Successfully opened with page number
                             }
                         }
@@ -909,6 +911,7 @@ namespace MindManagerViewer
                         bool opened = OpenCloudPdfWithPageFragment(linkTarget);
                         if (opened)
                         {
+                            _openingType.OpenExernally = false;
                             return;  // Successfully opened cloud PDF with cache-busting
                         }
                     }

@@ -20,6 +20,7 @@ public class UtilitiesTests
         Assert.True(later > d && d < later && d != later);
         Assert.Equal(2.0, (later - d).Hours);
         Assert.True(d + new Duration(2) == later);
+        Assert.True(later - new Duration(2) == d && d.DateTime.Hour == 7 && later.DateTime.Hour == 9);
     }
 
     [Fact]
@@ -42,6 +43,14 @@ public class UtilitiesTests
         Assert.True(size.IsValid);
         Assert.Equal(new[] { 640, 480 }, new[] { size.Width, size.Height });
         Assert.False(new Size("640").IsValid);
+    }
+
+    [Fact]
+    public void FileIcon_LeavesNoTemporaryFileBehind()
+    {
+        string extension = "icon" + Guid.NewGuid().ToString("N").Substring(0, 8);
+        using (OSImages.GetFileIcon(extension)) { }
+        Assert.Empty(Directory.GetFiles(Path.GetTempPath(), "*." + extension));
     }
 
     [Fact]

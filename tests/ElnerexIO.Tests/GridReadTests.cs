@@ -46,6 +46,7 @@ namespace ElnerexIO.Tests
                 Assert.Equal(Color.FromArgb(255, 200, 0).ToArgb(), grid.GetCellBackgroundColor(0, 0).ToArgb());
                 Assert.False(grid.HasCellBackgroundColor(0, 1));
                 Assert.Equal(42, grid.GetCellIntegerValue(0, 1));
+                Assert.Equal(new object[] { 42, 2.75 }, new[] { grid.GetCellValue(0, 1), grid.GetCellValue(0, 2) });
                 Assert.Equal(2.75, grid.GetCellRealValue(0, 2));
                 Assert.Equal(new DateTime(2024, 3, 1), grid.GetCellDateTimeValue(0, 3));
                 Assert.Equal(1234.5, grid.GetCellCurrencyValue(0, 4, out var currency));

@@ -61,11 +61,12 @@ namespace ElnerexIO.Tests
             {
                 writer.Initialize("Map", false);
                 Assert.True(writer.SetCellCurrencyValue(0, 0, 12, new CurrencyFormat { Symbol = "$", DecimalPaces = 0 }));
+                Assert.True(writer.SetCellCurrencyValue(0, 1, 12, new CurrencyFormat { Symbol = "Rs", DecimalPaces = 0 }));
                 Assert.True(await writer.FinalizeAsync(CancellationToken.None));
             }
 
             using (var workbook = new ClosedXML.Excel.XLWorkbook(path))
-                Assert.Equal("$12", workbook.Worksheet(1).Cell(1, 1).GetFormattedString());
+                Assert.Equal(new[] { "$12", "Rs12" }, workbook.Worksheet(1).Row(1).Cells(1, 2).Select(c => c.GetFormattedString()));
         }
 
         [Fact]

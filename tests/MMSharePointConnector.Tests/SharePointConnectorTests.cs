@@ -175,6 +175,7 @@ namespace MMSharePointConnector.Tests
         public void ManageSites_AddEditRemoveImport_AreStoredAndReadBack()
         {
             string importFile = Path.Combine(_dir, "shared.xml");
+            string sharedFile = Path.Combine(_dir, "mine.xml");
             File.WriteAllText(importFile, "<?xml version=\"1.0\"?><SPSiteConnections><Items><SPSiteConnection><Key>k9</Key>"
                 + "<DisplayName>Sales</DisplayName><SiteUrl>" + SalesUrl + "</SiteUrl></SPSiteConnection></Items></SPSiteConnections>");
             Connect();
@@ -214,6 +215,12 @@ namespace MMSharePointConnector.Tests
                         All(form).OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = importFile;
                         Find<Button>(form, "Open").PerformClick();
                     });
+                    // Sharing writes a copy without the user's own data, and the user's file keeps it.
+                    WithDialogs(Find<Button>(optionPane, "btnShareSites").PerformClick, form =>
+                    {
+                        All(form).OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = sharedFile;
+                        Find<Button>(form, "Save").PerformClick();
+                    });
                     shown = Rows(list);
                     host.Controls.Remove(optionPane);
                 }
@@ -229,6 +236,8 @@ namespace MMSharePointConnector.Tests
             Assert.Equal(new[] { "Ann Lee", "Owners" }, people.Cast<CustomResource>().Select(r => r.DisplayName).OrderBy(n => n));
             Assert.Equal(new[] { "Sales | " + SalesUrl, "Team A | " + TeamUrl },
                 SPSiteConnections.LoadConnections(ConnectionsFile).Items.Select(c => c.DisplayName + " | " + c.SiteUrl).OrderBy(r => r));
+            Assert.Equal(new[] { true, false }, new[] { ConnectionsFile, sharedFile }
+                .Select(f => SPSiteConnections.LoadConnections(f).GetSiteConnectionByName("Team A").LastSuccessfulConnection.Year > 2000));
         }
 
         [Fact]

@@ -529,11 +529,10 @@ namespace MMSharePointConnector.SiteConnections
 
         public static void ClearUserData(string siteConnectionsPath)
         {
-            // Loads, clears and saves back. The saved copy goes to the default file path, not to
-            // siteConnectionsPath, unless the two are the same.
+            // Loads, clears and saves back to the same file.
             SPSiteConnections siteConnections = LoadConnections(siteConnectionsPath);
             ClearUserData(siteConnections);
-            Store(siteConnections);
+            Store(siteConnections, siteConnectionsPath);
         }
 
         public static void ClearUserData(SPSiteConnections siteConnections)

@@ -370,7 +370,7 @@ namespace DraraVan.Connectors
             HttpWebResponse response = null;
             try
             {
-                response = (HttpWebResponse)request.GetResponse();
+                response = (HttpWebResponse)request.EndGetResponse(ar);
                 //if the page does not throw an exception, we hit the end point
 
                 mLoginType = LoginTypes.Claims;

@@ -220,31 +220,32 @@ namespace DraraVan.Utilities
     public string ToZuluString()
     {
       StringBuilder sb = new StringBuilder();
+      // A local (or unspecified) value is converted first, so the Z marker is true.
+      DateTime utc = mDateTime.ToUniversalTime();
       
       // render in year-month-date format.
-      sb.Append(mDateTime.Year);
+      sb.Append(utc.Year);
       
       sb.Append(@"-");
-      if(mDateTime.Month < 10) sb.Append(@"0");
-      sb.Append(mDateTime.Month);
+      if(utc.Month < 10) sb.Append(@"0");
+      sb.Append(utc.Month);
       
       sb.Append(@"-");
-      if(mDateTime.Day < 10) sb.Append(@"0");
-      sb.Append(mDateTime.Day);
+      if(utc.Day < 10) sb.Append(@"0");
+      sb.Append(utc.Day);
 
       sb.Append(@"T");
-      if(mDateTime.Hour < 10) sb.Append(@"0");
-      sb.Append(mDateTime.Hour);
+      if(utc.Hour < 10) sb.Append(@"0");
+      sb.Append(utc.Hour);
       
       sb.Append(@":");
-      if(mDateTime.Minute < 10) sb.Append(@"0");
-      sb.Append(mDateTime.Minute);
+      if(utc.Minute < 10) sb.Append(@"0");
+      sb.Append(utc.Minute);
       
       sb.Append(@":");
-      if(mDateTime.Second < 10) sb.Append(@"0");
-      sb.Append(mDateTime.Second);
+      if(utc.Second < 10) sb.Append(@"0");
+      sb.Append(utc.Second);
 
-      // Z is appended without converting the value, so a local time is labelled as UTC.
       sb.Append("Z");
       return sb.ToString();
     }
@@ -309,21 +310,19 @@ namespace DraraVan.Utilities
     }
 
     /// <summary>
-    /// Changes p1 in place and returns that same instance, so the left operand is changed too.
+    /// Returns a new instance and leaves p1 unchanged.
     /// </summary>
     public static ISODateTime operator-(ISODateTime p1, Duration p2)
     {
-      p1.AddHours( 0 - p2.Hours );
-      return p1;
+      return new ISODateTime(p1.DateTime.AddHours( 0 - p2.Hours ));
     }
 
     /// <summary>
-    /// Changes p1 in place and returns it, as the subtraction operator does.
+    /// Returns a new instance and leaves p1 unchanged, as the subtraction operator does.
     /// </summary>
     public static ISODateTime operator+(ISODateTime p1, Duration p2)
     {
-      p1.AddHours( p2.Hours );
-      return p1;
+      return new ISODateTime(p1.DateTime.AddHours( p2.Hours ));
     }
 
     public static bool operator>(ISODateTime p1, ISODateTime p2)

@@ -29,14 +29,14 @@ namespace DraraVan.Utilities
         return GetFolderIcon(System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal));
 
       TempFileCollection tempFileCollection = new TempFileCollection();
-      // The false flag means the collection does not keep the file, so it is not removed when the
-      // collection is deleted.
+      // The false flag means the collection does not keep the file, so Delete below removes it.
       string fileName = tempFileCollection.AddExtension(fileExtension, false);
       if (fileName.Length > 0)
       {
 
-        // The file must exist for the shell to resolve its type. The stream is never closed.
+        // The file must exist for the shell to resolve its type; it is closed at once.
         FileStream stm = File.Create(fileName);  // create a tempfile.
+        stm.Close();
    
         SHFILEINFO shinfo = new SHFILEINFO();
 
@@ -52,6 +52,10 @@ namespace DraraVan.Utilities
         {
           // No Windows shell (Mono elsewhere): the system's application icon stands for every file type.
           return (Icon)SystemIcons.Application.Clone();
+        }
+        finally
+        {
+          tempFileCollection.Delete();
         }
 
         // icon from file.

@@ -264,14 +264,15 @@ namespace Elnerex.IO.Grid.Excel
         /// <summary>
         /// Builds a two-section code, so zero values reuse the positive section when read back.
         /// DecimalPaces must not be negative, or new string throws. With "$", 2 places,
-        /// SymbolBeforeValueWithSpace and MinusBeforeSymbolBeforeValue, the result is "$\
-        /// 0.00;-$0.00".
+        /// SymbolBeforeValueWithSpace and MinusBeforeSymbolBeforeValue, the result is
+        /// "$"\ 0.00;-"$"0.00: the symbol is quoted, so letters in it are not read as codes.
         /// </summary>
         internal static string BuildCustomCurrencyFormat(Elnerex.AddInLibrary.Data.CurrencyFormat format)
         {
             string value = format.DecimalPaces == 0 ? "0" : "0." + new string('0', format.DecimalPaces);
-            var positiveFormat = BuildCurrencyPositiveSectionFormat(format.PositiveRepresentation, format.Symbol, value);
-            var negativeFormat = BuildCurrencyNegativeSectionFormat(format.NegativeRepresentation, format.Symbol, value);
+            string symbol = "\"" + format.Symbol + "\"";
+            var positiveFormat = BuildCurrencyPositiveSectionFormat(format.PositiveRepresentation, symbol, value);
+            var negativeFormat = BuildCurrencyNegativeSectionFormat(format.NegativeRepresentation, symbol, value);
             return positiveFormat + ";" + negativeFormat;
         }
 

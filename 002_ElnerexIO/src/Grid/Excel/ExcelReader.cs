@@ -260,7 +260,7 @@ namespace Elnerex.IO.Grid.Excel
             }
 
             /// <summary>
-            /// Whatever the switch sets, the raw cell value is what is returned in the end.
+            /// Whole numbers come back as int, error and unknown cells as GridValueType.Unknown.
             /// </summary>
             public object GetCellValue(int row, int column)
             {
@@ -281,10 +281,9 @@ namespace Elnerex.IO.Grid.Excel
                             value = GridValueType.Unknown;
                             break;
                         case CellValueType.IsNumeric:
-                            value = cell.DoubleValue.IsInteger() ? cell.IntValue : cell.DoubleValue;
+                            value = cell.DoubleValue.IsInteger() ? (object)cell.IntValue : cell.DoubleValue;
                             break;
                     }
-                    value = cell.Value;
                 }
                 catch (Exception e)
                 {
